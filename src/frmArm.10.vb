@@ -3,9 +3,6 @@ Option Explicit On
 Partial Public Class frmArm
     Inherits System.Windows.Forms.Form
 
-    Public Const ERRBIT_OVERHEAT = 4
-    Public Const ERRBIT_OVERLOAD = 32
-    Public Const constCOMM_RXSUCCESS = 1
 
     ' Arm dimensions.  Measure in mm 
 

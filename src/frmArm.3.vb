@@ -5,21 +5,6 @@ Imports System.IO.Ports
 Partial Public Class frmArm
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' Dynamixel broadcast ID. A write to it reaches every servo on the bus at once, and no servo
-    ''' sends a status reply to it.
-    ''' </summary>
-    Public Const BROADCAST_ID As Integer = 254
-
-    ''' <summary>
-    ''' Servo control-table addresses. Compliance settings are written as single bytes, and the
-    ''' torque limit is written as a two-byte word.
-    ''' </summary>
-    Private Const constCWComplianceMargin As Integer = 26
-    Private Const constCWComplianceSlope As Integer = 28
-    Private Const constCCWComplianceSlope As Integer = 29
-    Public Const constTorqueLimit As Integer = 34
-    Public Const constTorqueEnable As Integer = 24
 
     ''' <summary>
     ''' Loads the form and connects to the servos. Pass True to have this routine take and release
@@ -261,7 +246,6 @@ Partial Public Class frmArm
         Next
         If boolGetArmAccess Then subReleaseArmAccess()
     End Function
-    Delegate Sub DelegateArmExit()
     ''' <summary>
     ''' Homes the arm, drops torque, closes the bus, then closes the form. Me.Close raises
     ''' FormClosing again, which lands back here; the flag set first makes that second call do

@@ -400,7 +400,6 @@ Partial Public Class frmArm
 
     End Sub
 
-    Delegate Sub DelegateHome(ByVal boolSetGripperToOpen As Boolean)
     ''' <summary>
     ''' Can be called from any thread. Off the UI thread it re-invokes itself through Invoke, which
     ''' blocks the caller until this routine has returned on the UI thread.
@@ -526,7 +525,7 @@ Partial Public Class frmArm
             If Not boolStop And Not boolShutDown Then
 
                 'Is the shift key down?
-                If NativeMethods.GetAsyncKeyState(Keys.LShiftKey) Then
+                If frmSlam.NativeMethods.GetAsyncKeyState(Keys.LShiftKey) Then
                     'Go to home without opening the gripper
                     Call subHome(False)
                 Else

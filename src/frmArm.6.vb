@@ -8,10 +8,6 @@ Imports TorreRio.modUtilities
 Partial Public Class frmArm
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' Margin in mm kept between the object's height above the shoulder and the full arm length.
-    ''' </summary>
-    Private Const constGoalPosition As Integer = 30
 
     ''' <summary>
     ''' Pull object to bot

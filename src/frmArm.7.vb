@@ -7,7 +7,6 @@ Imports System.Runtime.CompilerServices
 Partial Public Class frmArm
     Inherits System.Windows.Forms.Form
 
-    Public Const MAXNUM_TXPARAM As Integer = 150
 
     ''' <summary>                'modBotMovementControl
     ''' Turn bot until an object is centered in the camera view. Then move the bot towards the object.

@@ -33,8 +33,6 @@ Partial Public Class frmArm
     '   ***  EEPROM AREA  ***
 
     '   ***  RAM AREA  ***
-    Private Const constPresentPosition As Integer = 36      ' R - (2) ram address to read current Dynamixel motor direction
-    Private Const constMoving As Integer = 46               ' RW - (1) Indicates if there is any movement in the Dynamixel
 
     '******************************************************************************************************************************************************************
 

@@ -112,6 +112,17 @@ Partial Public Class frmArm
     Private Const constWristSegment As Byte = (5)
     Private Const constGripperSegment As Byte = (6)
     ''' <summary>
+    ''' The values of intArmSegmentSelect, as the constants above number them.
+    ''' </summary>
+    Public Enum ARM_SEGMENT
+        XGRIPPER = constYSegment
+        ZGRIPPER = constZSegment
+        SHOULDER = constShoulderSegment
+        ELBOW = constElbowSegment
+        WRIST_ROTATE = constWristRotateSegment
+        GRIPPER = constGripperSegment
+    End Enum
+    ''' <summary>
     ''' Servo IDs 1 to 8 must stay unique. ShoulderL2 takes 8 because 4 to 7 are already used by the
     ''' elbow, wrist rotate and gripper servos.
     ''' </summary>

@@ -30,7 +30,7 @@ Public Class frmManualControl
                     frmDebug.subWriteLogs("))))))  Manual Control:  BACK")
                     tbpBotPose = ftnBotFwdDistance(tbpBotPose, -sngMaxTravel_i)
                     If boolKinectConnected Or boolURGConnected Then
-                        tbpBotPose = ftnLocalizeTop(tbpBotPose, intBestParticle)
+                        tbpBotPose = ftnLocalizeTop(tbpBotPose, intBestParticle, 0)
                     End If
                 ElseIf e.KeyCode = Keys.Up Or e.KeyCode = Keys.W Then
                     boolStop = False
@@ -38,7 +38,7 @@ Public Class frmManualControl
                     ftoEstimatedPose.Location = ftnLocationFromEstimatedPose(tbpBotPose, 0, sngMaxTravel_i)
                     tbpBotPose = ftnBotFwdDistance(tbpBotPose, sngMaxTravel_i)
                     If boolKinectConnected Or boolURGConnected Then
-                        tbpBotPose = ftnLocalizeTop(tbpBotPose, intBestParticle)
+                        tbpBotPose = ftnLocalizeTop(tbpBotPose, intBestParticle, 0)
                     End If
                 ElseIf e.KeyCode = Keys.Right Or e.KeyCode = Keys.D Then  'This is the code for right arrow.
                     boolStop = False
@@ -137,7 +137,7 @@ Public Class frmManualControl
                 ' boolManualControl was set True above, so this halt runs only if something such
                 ' as Form_KeyUp cleared it in the meantime.
                 If Not boolManualControl Then
-                    ftnSetMoveInfo(TypeOfMove.HALT, tbpBotPose, tbpBotPose)
+                    ftnSetMoveInfo(TypeOfMove.HALT, tbpBotPose, tbpBotPose, True)
                 End If
             End If
         Catch ex As Exception

@@ -1,6 +1,5 @@
 Imports System.Runtime.InteropServices
 Imports System.Threading
-Imports Windows.Devices.Radios
 
 Public Class frmSlam
     Public Delegate Sub DelegateSlamInit()

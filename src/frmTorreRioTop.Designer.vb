@@ -1,5 +1,22 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Class frmTorreRioTop
     Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
 
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
@@ -868,4 +885,104 @@ Partial Class frmTorreRioTop
         Me.PerformLayout()
 
     End Sub
+    Friend WithEvents MenuStrip1 As System.Windows.Forms.MenuStrip
+    Friend WithEvents FileToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLoadSettings As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLoadSettingsFileSelect As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSaveSettings As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSaveSettingsFileSelect As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuNewLog As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuOpenMapLog As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator10 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuExit As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuConfigure As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuBotConfigure As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuBotSelect As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuER1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuHero As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuGBot825 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuAnkiVector As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuBotComPort As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSN_Left As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSN_Right As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSerialNumber As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSwapWheels As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuBotDiameter As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuWheelSeparation As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator4 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuBotAcceleration As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuVelocity As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuAngularAcceleration As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuAngularVelocity As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSteeringBiasCorrection As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuDistanceCompensation As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator11 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuPowerMoving As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuPowerStopped As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuCarpetCompensation As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuIPAddress As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuDockConfigure As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuScannerConfigure As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMap As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuOpenMap As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuEditMap As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSaveMap As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuOptions As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSimulatedMovement As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMute As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLogFileEnable As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuEnableBumperSwitches As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuGuardMode As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuTiltDetect As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuBotPose As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLandmarkSetup As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuObjects As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuApiPassword As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuTools As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuViewDebug As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLocalize As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSLAM As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuDock As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuArmControl As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuVideo As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFind As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuClean As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuDraw As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuDrawFile As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuPenToBotCentermm As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuCurveCompensation As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuGames As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuPong As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents HelpToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuHelpContents As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents toolStripSeparator5 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuAbout As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ColorDialog1 As System.Windows.Forms.ColorDialog
+    Friend WithEvents StatusStrip2 As System.Windows.Forms.StatusStrip
+    Friend WithEvents StatusDriving As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents OpenFD As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents toolStripSeparator6 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents toolStripSeparator7 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStrip1 As System.Windows.Forms.ToolStrip
+    Friend WithEvents OpenToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents SaveToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents HelpToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripButton1 As System.Windows.Forms.ToolStripButton
+    Friend WithEvents updnOrientation As System.Windows.Forms.NumericUpDown
+    Friend WithEvents lblupdnOrientation As System.Windows.Forms.Label
+    Friend WithEvents MapContextMenu As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents mnuLocalizeContext As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents API_Thread As System.ComponentModel.BackgroundWorker
+    Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
+    Friend WithEvents timerWatchDog As System.Windows.Forms.Timer
+    Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
+    Friend WithEvents picDestination As System.Windows.Forms.PictureBox
+    Friend WithEvents picBot As System.Windows.Forms.PictureBox
+    Friend WithEvents picPause As System.Windows.Forms.PictureBox
+    Friend WithEvents picStop As System.Windows.Forms.PictureBox
+    Friend WithEvents pgbProgressBar1 As System.Windows.Forms.ProgressBar
+    Friend WithEvents timerGUI As System.Windows.Forms.Timer
+    Friend WithEvents myMap As System.Windows.Forms.PictureBox
 End Class

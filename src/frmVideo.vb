@@ -685,7 +685,7 @@ Partial Public Class frmVideo
                     subInitializeCapture()
                     subWait_ms(200)
                 ElseIf boolVectorSelected And boolBotConnected And boolSimulatedMovement = False Then
-                    Await avrVector.Screen.DisplaySolidColor(Types.Color.Black)
+                    Await avrVector.Screen.DisplaySolidColor(Types.Color.Black, 200, True)
                     avrVector.Animation.PlayAnimation("anim_eyepose_default").ConfigureAwait(False)
                 End If
             End If
@@ -716,7 +716,7 @@ Partial Public Class frmVideo
                         ' The webcam frame is scaled to 184x136, then rows 20 to 115 are cut out
                         ' to give the 184x96 image sent to Vector's screen.
                         bmpTemp = grabber.QueryFrame.Resize(184, 136, CvEnum.INTER.CV_INTER_CUBIC).GetSubRect(New Rectangle(0, 20, 184, 96)).ToBitmap.Clone(New Rectangle(0, 0, 184, 96), System.Drawing.Imaging.PixelFormat.Format32bppArgb)
-                        Await avrVector.Screen.DisplayImageRgb24(ftnConvertBitMapToRGB(bmpTemp))
+                        Await avrVector.Screen.DisplayImageRgb24(ftnConvertBitMapToRGB(bmpTemp), 0, False)
                     End If
                 Else
                     'Capture Webcam

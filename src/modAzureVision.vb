@@ -15,9 +15,9 @@ Module modAzureVision
     ''' Each list asks for a single feature, so each request fetches only the section its function
     ''' reads.
     ''' </summary>
-    Private ReadOnly listFeaturesDescription As List(Of VisualFeatureTypes) = New List(Of VisualFeatureTypes)() From {VisualFeatureTypes.Description}
-    Private ReadOnly listFeaturesTags As List(Of VisualFeatureTypes) = New List(Of VisualFeatureTypes)() From {VisualFeatureTypes.Tags}
-    Private ReadOnly listFeaturesObjects As List(Of VisualFeatureTypes) = New List(Of VisualFeatureTypes)() From {VisualFeatureTypes.Objects}
+    Private ReadOnly listFeaturesDescription As List(Of VisualFeatureTypes?) = New List(Of VisualFeatureTypes?)() From {VisualFeatureTypes.Description}
+    Private ReadOnly listFeaturesTags As List(Of VisualFeatureTypes?) = New List(Of VisualFeatureTypes?)() From {VisualFeatureTypes.Tags}
+    Private ReadOnly listFeaturesObjects As List(Of VisualFeatureTypes?) = New List(Of VisualFeatureTypes?)() From {VisualFeatureTypes.Objects}
 
     ''' <summary>
     ''' Checks the file before the Azure flag, so a missing image is reported even when Azure is

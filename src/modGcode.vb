@@ -241,7 +241,7 @@ Module modGcode
             sngBotAngularAcceleration_dps2 = 10.0
             subRecalculateBotSpeeds()
 
-            ftnG0 = True
+            Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG0" & ex.ToString)
         End Try
@@ -302,7 +302,7 @@ Module modGcode
             sngBotAngularAcceleration_dps2 = 10.0
             subRecalculateBotSpeeds()
 
-            ftnG1 = True
+            Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG1" & ex.ToString)
         End Try
@@ -364,7 +364,7 @@ Module modGcode
             sngBotAngularAcceleration_dps2 = 10.0
             subRecalculateBotSpeeds()
 
-            ftnG2 = True
+            Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG2" & ex.ToString)
         End Try
@@ -420,7 +420,7 @@ Module modGcode
             sngBotAngularAcceleration_dps2 = 10.0
             subRecalculateBotSpeeds()
 
-            ftnG3 = True
+            Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG3" & ex.ToString)
         End Try

@@ -5,7 +5,6 @@ Imports System
 Imports System.IO
 Imports System.Speech.Synthesis
 Imports VB = Microsoft.VisualBasic
-Imports Windows
 Imports System.Threading
 
 Module modIF_Hero_Top

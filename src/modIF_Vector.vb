@@ -37,7 +37,7 @@ Partial Public Module modIF_Vector
 
     Private boolCopyWindowToVectorScreenBusy As Boolean = False
 
-    Private emcuFont As MCvFont = New MCvFont(FONT.CV_FONT_HERSHEY_TRIPLEX, 1, 1)
+    Private emcuFont As MCvFont = New MCvFont(CvEnum.FONT.CV_FONT_HERSHEY_TRIPLEX, 1, 1)
 
     Private boolPickUpBusy As Boolean = False
     ''' <summary>

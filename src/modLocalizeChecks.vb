@@ -36,7 +36,7 @@ Module modLocalizeChecks
             End If
 
             'test to see if the candidate pose is within the orientation range
-            If Math.Abs(modUtilities.ftnConvertTo180(ftnValue:=.Orientation - tbpReferencePose.Orientation)) > tbpReferencePose.OrientationUncertainty Then
+            If Math.Abs(modUtilities.ftnConvertTo180(sngAngle:=.Orientation - tbpReferencePose.Orientation)) > tbpReferencePose.OrientationUncertainty Then
                 boolValidPose = False
                 Exit Function
             End If
@@ -110,11 +110,11 @@ Module modLocalizeChecks
 
         ' Both angles are wrapped to the 180 range so the difference below compares them on the
         ' same scale.
-        sngAngleFromBot = modUtilities.ftnConvertTo180(ftnValue:=ftnP1ToP2Angle(p1:=tbpBotPose.Location, p2:=tlmLandMarkDetails.LandMarkLocation))
-        sngExpectedAngleToLM = modUtilities.ftnConvertTo180(ftnValue:=tbpBotPose.Orientation + sngBottoLMRelativeAngle)
+        sngAngleFromBot = modUtilities.ftnConvertTo180(sngAngle:=ftnP1ToP2Angle(tmcP1:=tbpBotPose.Location, tmcP2:=tlmLandMarkDetails.LandMarkLocation))
+        sngExpectedAngleToLM = modUtilities.ftnConvertTo180(sngAngle:=tbpBotPose.Orientation + sngBottoLMRelativeAngle)
         If (boolDebugInThisFunction Or boolDebugLM) Then
             ' Same test as the Else branch; this branch only adds a log line when the check fails.
-            If Math.Abs(modUtilities.ftnConvertTo180(ftnValue:=sngAngleFromBot - sngExpectedAngleToLM)) <= tbpBotPose.OrientationUncertainty Then
+            If Math.Abs(modUtilities.ftnConvertTo180(sngAngle:=sngAngleFromBot - sngExpectedAngleToLM)) <= tbpBotPose.OrientationUncertainty Then
                 Return True
             Else
 
@@ -122,7 +122,7 @@ Module modLocalizeChecks
                 Return False
             End If
         Else
-            Return Math.Abs(modUtilities.ftnConvertTo180(ftnValue:=sngAngleFromBot - sngExpectedAngleToLM)) <= tbpBotPose.OrientationUncertainty
+            Return Math.Abs(modUtilities.ftnConvertTo180(sngAngle:=sngAngleFromBot - sngExpectedAngleToLM)) <= tbpBotPose.OrientationUncertainty
 
         End If
 

@@ -16,7 +16,7 @@ Module modLocalizeLost
 
 
             While boolLostRecoveryBusy And Now < dtNow And boolShutDown = False
-                modUtilities.subWait_ms(intWaitTime:=15) 'wait for pending recovery to finish
+                modUtilities.subWait_ms(intMillseconds:=15) 'wait for pending recovery to finish
             End While
 
             ' Recovery proceeds only when the bot is lost, not stopped or shutting down, no other
@@ -32,8 +32,8 @@ Module modLocalizeLost
                     ftnLostRecoveryTop.OrientationUncertainty = Math.Max(35, ftnLostRecoveryTop.OrientationUncertainty + 10)
                     ftnLostRecoveryTop.LocationUncertainty.X += 10
                     ftnLostRecoveryTop.LocationUncertainty.Y += 10
-                    ftnLostRecoveryTop = modBotMovementControl.ftnGetUnStuck(tbpCurrentBotPose:=ftnLostRecoveryTop, Direction:=TypeOfMove.FWD)
-                    ftnLostRecoveryTop = modLocalizeTop.ftnLocalizeTop(tbpEstimatedPose:=ftnLostRecoveryTop, best_particle:=intBestParticle, boolInhibitRcc:=False)
+                    ftnLostRecoveryTop = modBotMovementControl.ftnGetUnStuck(tbpEstimatedPose:=ftnLostRecoveryTop, tomTypeOfMove:=TypeOfMove.FWD)
+                    ftnLostRecoveryTop = modLocalizeTop.ftnLocalizeTop(tbpEstimatedPose:=ftnLostRecoveryTop, intParticleNumber:=intBestParticle, boolGoodLocalization:=False)
                 Else
                     ' Up to three attempts with widening bands: 60/40, then 140/65, then 170/120.
                     ' Each later attempt runs only if the bot is still lost and neither stopped
@@ -44,14 +44,14 @@ Module modLocalizeLost
                     ftnLostRecoveryTop = ftnLostRecovery(tbpEstimatedPose:=ftnLostRecoveryTop)
                     If ftnIAmLost(ftnLostRecoveryTop) AndAlso boolStop = False AndAlso boolShutDown = False Then
                         ' Pause of 1.5 s before the wider search.
-                        modUtilities.subWait_ms(intWaitTime:=1500)
+                        modUtilities.subWait_ms(intMillseconds:=1500)
                         ftnLostRecoveryTop.OrientationUncertainty = 140
                         ftnLostRecoveryTop.LocationUncertainty.X = 65
                         ftnLostRecoveryTop.LocationUncertainty.Y = ftnLostRecoveryTop.LocationUncertainty.X
                         ftnLostRecoveryTop = ftnLostRecovery(tbpEstimatedPose:=ftnLostRecoveryTop)
                     End If
                     If ftnIAmLost(ftnLostRecoveryTop) AndAlso boolStop = False AndAlso boolShutDown = False Then
-                        modUtilities.subWait_ms(intWaitTime:=1500)
+                        modUtilities.subWait_ms(intMillseconds:=1500)
                         ftnLostRecoveryTop.OrientationUncertainty = 170
                         ftnLostRecoveryTop.LocationUncertainty.X = 120
                         ftnLostRecoveryTop.LocationUncertainty.Y = ftnLostRecoveryTop.LocationUncertainty.X
@@ -64,13 +64,13 @@ Module modLocalizeLost
                         'admit that the bot is lost but give the driving function a chance to recover by proceeding to the destination
                         frmDebug.subWriteLogs($"{intDrivingSequenceNumber} : HELP!  I'm lost - ")
                         strStatusDriving = $"{intDrivingSequenceNumber} : HELP!  I'm lost -"
-                        modBotMovementControl.ftnBotStop(tbpCurrentBotPose:=tbpBotPose, intWaitTime:=0)
+                        modBotMovementControl.ftnBotStop(tbpEstimatedPose:=tbpBotPose, intPowerStopped:=intPowerStopped)
                         If boolStop = False Then
-                            modUtilities.subSpeak(strSpeakText:="play phrase 'I give up'")
+                            modUtilities.subSpeak(strCommand:="play phrase 'I give up'")
                         End If
                         boolStop = True
                     ElseIf boolStop = False AndAlso boolShutDown = False Then
-                        modUtilities.subSpeak(strSpeakText:="play phraseA 'Ok. I know where I am.'")
+                        modUtilities.subSpeak(strCommand:="play phraseA 'Ok. I know where I am.'")
                     End If
                 End If
 
@@ -94,7 +94,7 @@ Module modLocalizeLost
 
         ftnIAmLost = False
         If boolSlamMode = False AndAlso (boolShutDown = False) Then
-            If ftnPoseUncertaintyFactor(tbpBotPose:=tbpEstimatedPose) > 1200 OrElse tbpEstimatedPose.OrientationUncertainty > 40 OrElse (tbpEstimatedPose.LocationUncertainty.X + tbpEstimatedPose.LocationUncertainty.Y) > 50 Then
+            If ftnPoseUncertaintyFactor(tbpPose:=tbpEstimatedPose) > 1200 OrElse tbpEstimatedPose.OrientationUncertainty > 40 OrElse (tbpEstimatedPose.LocationUncertainty.X + tbpEstimatedPose.LocationUncertainty.Y) > 50 Then
                 Return True
             Else
                 Return False
@@ -124,15 +124,15 @@ Module modLocalizeLost
                     shtScanTurnAngle = CType(sngCameraFOV, Int16)
                 End If
 
-                modUtilities.subSpeak(strSpeakText:="play phraseA 'i am lost'")
+                modUtilities.subSpeak(strCommand:="play phraseA 'i am lost'")
                 frmDebug.subWriteLogs(strDebugText:="@@@@@@@@@@@@@@@@ I'm lost, Attempting recovery........@@@@@@@@@@@@@@@@@@ ")
 
-                ftnLostRecovery = modBotMovementControl.ftnGetUnStuck(tbpCurrentBotPose:=ftnLostRecovery, Direction:=TypeOfMove.FWD)
+                ftnLostRecovery = modBotMovementControl.ftnGetUnStuck(tbpEstimatedPose:=ftnLostRecovery, tomTypeOfMove:=TypeOfMove.FWD)
 
                 'Reset the bot orientation uncertainty as if it were just calibrated
                 ftnLostRecovery.LocationUncertainty = tbpEstimatedPose.LocationUncertainty
                 ftnLostRecovery.OrientationUncertainty = tbpEstimatedPose.OrientationUncertainty
-                ftnLostRecovery = modLocalizeTop.ftnLocalizeTop(tbpEstimatedPose:=ftnLostRecovery, best_particle:=intBestParticle, boolInhibitRcc:=False)
+                ftnLostRecovery = modLocalizeTop.ftnLocalizeTop(tbpEstimatedPose:=ftnLostRecovery, intParticleNumber:=intBestParticle, boolGoodLocalization:=False)
 
                 intAttempts = 0
                 ' The attempt limit caps the loop at about one full turn. The loop runs only while
@@ -148,8 +148,8 @@ Module modLocalizeLost
                     'It doesn't matter which direction it turns but turning to the right is the default
                     tbpTurnPose = ftnLostRecovery
                     ' Turns by one field of view, wrapped to 0..360.
-                    tbpTurnPose.Orientation = modUtilities.ftnConvertTo360(ftnValue:=ftnLostRecovery.Orientation + shtScanTurnAngle)
-                    ftnLostRecovery = modBotMovementControl.ftnBotTurn(tbpEstimatedPose:=ftnLostRecovery, boolUseCliffSensors:=False, tbpReferencePose:=tbpTurnPose)
+                    tbpTurnPose.Orientation = modUtilities.ftnConvertTo360(sngAngle:=ftnLostRecovery.Orientation + shtScanTurnAngle)
+                    ftnLostRecovery = modBotMovementControl.ftnBotTurn(tbpEstimatedPose:=ftnLostRecovery, boolRestrictConsecutiveTurns:=False, tbpTargetPose:=tbpTurnPose)
 
                     ' tbpBotPose is updated after each step so that other code reading it sees the
                     ' latest pose during recovery.
@@ -162,7 +162,7 @@ Module modLocalizeLost
                     tbpBotPose = ftnLostRecovery
                     'NO NEED TO UPDATE THE PATH ANGLE: tbpBotPose.Path
                     'JUST LOCALIZE IN THIS FUNCTION AND RETURN
-                    ftnLostRecovery = modLocalizeTop.ftnLocalizeTop(tbpEstimatedPose:=tbpBotPose, best_particle:=intBestParticle, boolInhibitRcc:=False)
+                    ftnLostRecovery = modLocalizeTop.ftnLocalizeTop(tbpEstimatedPose:=tbpBotPose, intParticleNumber:=intBestParticle, boolGoodLocalization:=False)
                     tbpBotPose = ftnLostRecovery
                     ftnLostRecovery = ftnRefineLocalization(tbpEstimatedPose:=ftnLostRecovery)
                     tbpBotPose = ftnLostRecovery
@@ -171,7 +171,7 @@ Module modLocalizeLost
 
                 ' If no route can be planned from the new pose, the original input pose is
                 ' returned and the localization result is discarded.
-                If ftnGeneratePathToDestination(pntDestination:=tbpDestination.Location, pntStart:=tbpBotPose.Location) = False Then
+                If ftnGeneratePathToDestination(tmcDestination:=tbpDestination.Location, tmcStartLocation:=tbpBotPose.Location) = False Then
                     ftnLostRecovery = tbpEstimatedPose  'set the Pose to the original pose because no path could be generated 
                 End If
             End If
@@ -193,7 +193,7 @@ Module modLocalizeLost
                     ' Localizes again only while heading uncertainty lies strictly between 20 and
                     ' 55 degrees; outside that range the loop does nothing.
                     If (ftnRefineLocalization.OrientationUncertainty > 20 AndAlso ftnRefineLocalization.OrientationUncertainty < 55) AndAlso (boolStop = False) Then
-                        ftnRefineLocalization = modLocalizeTop.ftnLocalizeTop(tbpEstimatedPose:=ftnRefineLocalization, best_particle:=intBestParticle, boolInhibitRcc:=boolInhibitRcc)
+                        ftnRefineLocalization = modLocalizeTop.ftnLocalizeTop(tbpEstimatedPose:=ftnRefineLocalization, intParticleNumber:=intBestParticle, boolGoodLocalization:=boolInhibitRcc)
                     End If
 
                 Next i

@@ -200,6 +200,7 @@ Public Module modPublicDeclarations
     Public sngDistanceCorrectionCoeff_x0 As Single = 0.0924
 
     Public intScanOffsetDegrees As Integer = 0
+    Public intScanAtBotAngleOffset As Integer = 0                          ' Hero sonar head angle that points straight ahead
 
     Public sngBotLinearVelocity_cmps As Single = 20
     ''' <summary>
@@ -335,6 +336,9 @@ Public Module modPublicDeclarations
     Public trvScanVectors(constMaxScannerBeams) As typeRangeVector
 
     Public intBeamStep As Integer = 1
+    Public intBeamTotal As Integer = constMaxScannerBeams                 ' beams 0 .. 639, FOV / 640 apart
+    Public intScanVectorsMaxIndex As Integer = constMaxScannerBeams - 1
+    Public Const INT_KINECT_PIXELS As Integer = 640 * 480                 ' Kinect depth frame, 640 x 480
 
     Public sngScanFOV As Single = 58.5
     Public intScanVectorsMaxRange_i As Integer = 177

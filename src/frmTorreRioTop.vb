@@ -1,0 +1,63 @@
+Imports System.IO
+
+''' <summary>
+''' The main window: the map, the bot on it, the menus and the status line.
+''' </summary>
+Public Class frmTorreRioTop
+
+    ''' <summary>
+    ''' The settings file read at start and written by Save Settings, in the working folder.
+    ''' </summary>
+    Public Const strDefaultSettingsFile As String = "TorreRio_Settings.xml"
+    Public Const strDefaultMapFile As String = "TorreRio_Map.bmp"
+
+    Public boolArmTest As Boolean = False
+    Public boolArmHorizontal As Boolean = False
+
+    Private Sub frmTorreRioTop_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Me.Text = String.Format(Me.Text, My.Application.Info.Version.Major, My.Application.Info.Version.Minor)
+        frmDebug.subWriteLogs(ftnElapsedTimeS() & " " & Me.Text & " starting in " & Directory.GetCurrentDirectory)
+        LoadSettings(strDefaultSettingsFile)
+        subRecalculateVariables()
+        subOpenMap(strDefaultMapFile)
+        ' After the variables are initialised, as modThreadControl asks.
+        subStartThreads()
+        timerGUI.Enabled = True
+        timerWatchDog.Enabled = True
+    End Sub
+
+    Public Sub mnuLoadSettings_Click(sender As Object, e As EventArgs) Handles mnuLoadSettings.Click
+        LoadSettings(strDefaultSettingsFile)
+        subRecalculateVariables()
+    End Sub
+
+    Public Sub mnuSaveSettings_Click(sender As Object, e As EventArgs) Handles mnuSaveSettings.Click
+        SaveSettings(strDefaultSettingsFile)
+    End Sub
+
+    ''' <summary>
+    ''' Sizes the map picture to the loaded map times sngZoom, the scale modMapDraw draws at, and
+    ''' the window to hold it.
+    ''' </summary>
+    Public Sub subResizeMap()
+        myMap.Size = New Size(CInt(intMapWidth * sngZoom), CInt(intMapHeight * sngZoom))
+        Me.ClientSize = New Size(Math.Max(Me.ClientSize.Width, myMap.Right + 8), Math.Max(Me.ClientSize.Height, myMap.Bottom + StatusStrip2.Height + 8))
+    End Sub
+
+    ''' <summary>
+    ''' Ends the link to the RCC vision server once an errand or a dock is done: image recognition
+    ''' stops and the er1 program that ftnStartRcc started is closed.
+    ''' </summary>
+    Public Sub subCloseRcc()
+        Try
+            subEndImageRecognition()
+            For Each procRcc As Process In Process.GetProcessesByName("er1")
+                procRcc.Kill()
+            Next
+            booRccConnected = False
+        Catch ex As Exception
+            frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in subCloseRcc :  " & ex.ToString)
+        End Try
+    End Sub
+
+End Class
