@@ -80,8 +80,8 @@ Namespace Anki.Vector.StandIn
         Friend Const LiftMin = 32.0, LiftMax = 92.0, LiftCarry = 75.0, LiftRelease = 45.0
         Private Const WheelBase = 48.0, BodyRadius = 40.0, FrontMm = 30.0
         Private Const LightSize = 44.0, LightMarker = 31.1
-        Private Const VoltsFull = 4.2, VoltsEmpty = 3.4, DrainIdle = 0.0005, DrainMoving = 0.001, ChargeRate = 0.01  ' V, V/s
-        Friend Const DockRange = 2000.0, CubeRange = 1500.0, PickupRange = 400.0
+        Private Const VoltsFull = 4.2, VoltsEmpty = 3.4, DrainIdle = 0.0002, DrainMoving = 0.0003, ChargeRate = 0.01  ' V, V/s
+        Friend Const DockRange = 4000.0, CubeRange = 1500.0, PickupRange = 400.0
 
         ' the world (VectorWorld.xml)
         Friend RobotName As String, RobotSerial As String
@@ -112,6 +112,7 @@ Namespace Anki.Vector.StandIn
         Private Sub New()
             Dim file = Path.Combine(Directory.GetCurrentDirectory(), "VectorWorld.xml")
             If Not IO.File.Exists(file) Then file = Path.Combine(Path.GetDirectoryName(GetType(Sim).Assembly.Location), "VectorWorld.xml")
+            If Not IO.File.Exists(file) Then Throw New FileNotFoundException("VectorWorld.xml is in neither the working directory nor " & Path.GetDirectoryName(file), file)
             Dim w = XElement.Load(file)
             Dim num = Function(e As XElement, a As String, def As Double) As Double
                           Dim v = e?.Attribute(a)?.Value
@@ -347,13 +348,13 @@ Namespace Anki.Vector.StandIn
         ''' being taken, as TorreRio's ftnObjectDistanceFromCamera_cm takes it, half a box above the box's top edge.
         ''' </summary>
         Private Function Project(x As Double, y As Double, z As Double, size As Double, markerSize As Double) As ImageRect
-            Dim p = DrivePose(), head = Value(HEAD)
+            Dim p = DrivePose(), tilt = Value(HEAD)
             Dim cx = p(0) + camFwd * Math.Cos(p(2)), cy = p(1) + camFwd * Math.Sin(p(2))
             Dim horiz = Math.Sqrt((x - cx) ^ 2 + (y - cy) ^ 2), dz = z - camZ
             Dim face = Math.Sqrt(horiz ^ 2 + dz ^ 2) - size / 2
             If face < 30 OrElse face > camRange Then Return Nothing
             Dim ax = Wrap(Math.Atan2(y - cy, x - cx) - p(2)) * 180 / Math.PI
-            Dim ay = (Math.Atan2(dz, horiz) - head) * 180 / Math.PI
+            Dim ay = (Math.Atan2(dz, horiz) - tilt) * 180 / Math.PI
             If Math.Abs(ax) > fovDeg / 2 Then Return Nothing
             Dim perDeg = CamW / fovDeg, f = CamW / 2 / Math.Tan(fovDeg / 2 * Math.PI / 180)
             Dim px = CamW / 2 - ax * perDeg, py = CamH / 2 - ay * perDeg, h = 0.0, ayProg = ay

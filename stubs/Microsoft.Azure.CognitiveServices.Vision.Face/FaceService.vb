@@ -101,6 +101,7 @@ Namespace Microsoft.Azure.CognitiveServices.Vision.Face
             Dim img = Decode(bytes)
             If img Is Nothing Then Throw Fail("InvalidImage", "Decoding error, image format unsupported.")
             Dim rects = FindFaces(img)
+            img.Bmp.Dispose()
             Dim r = If(rects.Count > 0 AndAlso rects(0).Width < 0.6 * img.W, rects(0), New Rectangle(0, 0, img.W, img.H))
             Dim face = Normalise(img, r)
             SyncLock gate
@@ -132,7 +133,9 @@ Namespace Microsoft.Azure.CognitiveServices.Vision.Face
             Dim result As New List(Of DetectedFace)
             Dim img = Decode(bytes)
             If img Is Nothing Then Return result
-            For Each r In FindFaces(img)
+            Dim rects = FindFaces(img)
+            img.Bmp.Dispose()
+            For Each r In rects
                 Dim face = Normalise(img, r)
                 Dim d As New DetectedFace With {.FaceRectangle = New FaceRectangle With {.Left = r.X, .Top = r.Y, .Width = r.Width, .Height = r.Height}}
                 If returnFaceId Then
@@ -202,7 +205,7 @@ Namespace Microsoft.Azure.CognitiveServices.Vision.Face
                     Next
                     Return img
                 End Using
-            Catch ex As ArgumentException
+            Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is OutOfMemoryException
                 Return Nothing
             End Try
         End Function
