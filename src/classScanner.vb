@@ -108,7 +108,7 @@ Public Class classScanner
             Dim tbpBotPoseSave As typeBotPose = tbpBotPose
             Dim tlmLandMarkArraySave(128) As typeLandMark
             tlmLandMarkArraySave = tlmLandMarkArray
-            frmTorreRioTop.mnuLoadSettings_Click(sender, e)
+            frmTorreRioTop.frmMain.mnuLoadSettings_Click(sender, e)
             tbpBotPose = tbpBotPoseSave
             tlmLandMarkArray = tlmLandMarkArraySave
             strStatusDriving = ""

@@ -143,7 +143,7 @@ Partial Public Class frmArm
                     pcTmp = ftnPointAndLocate(tbpBotPose, pcTmp, intXAPI, boolFacedTarget, False, 999) : boolPointLocate = False
 
 
-                ElseIf frmTorreRioTop.boolArmTest Then
+                ElseIf frmTorreRioTop.frmMain.boolArmTest Then
                     Dim cdsTmp As typeJointCoordinate
                     Dim cdsReported As typeJointCoordinate
                     Beep()
@@ -190,9 +190,9 @@ Partial Public Class frmArm
                     frmDebug.subWriteLogs("Gripper at " & cdsTmp.tpcGripperEnd.Y & ", " & cdsTmp.tpcGripperEnd.Z & " Desired / Reported = " & cdsReported.tpcGripperEnd.Y & ", " & cdsReported.tpcGripperEnd.Z)
                     MsgBox("Gripper at " & cdsTmp.tpcGripperEnd.Y & ", " & cdsTmp.tpcGripperEnd.Z & " Desired / Reported = " & cdsReported.tpcGripperEnd.Y & ", " & cdsReported.tpcGripperEnd.Z)
 
-                    frmTorreRioTop.boolArmTest = False
+                    frmTorreRioTop.frmMain.boolArmTest = False
 
-                ElseIf frmTorreRioTop.boolArmHorizontal Then
+                ElseIf frmTorreRioTop.frmMain.boolArmHorizontal Then
                     Dim newAngles As typeArmAngles
                     Beep()
                     boolStop = False
@@ -202,7 +202,7 @@ Partial Public Class frmArm
                     newAngles.sngGripperOpening = sngGripperOpenAngle
                     subMoveArmToNewAngles(newAngles, Not (ftnGripperGraspingObject(True)))
                     Beep()
-                    frmTorreRioTop.boolArmHorizontal = False
+                    frmTorreRioTop.frmMain.boolArmHorizontal = False
 
                 End If
                 ' Cleared together so the caller sees done and a new request can be accepted.

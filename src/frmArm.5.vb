@@ -31,7 +31,7 @@ Partial Public Class frmArm
         Try
             boolLocationFocused = False
             ' Double-clicking a flex factor sets the arm-horizontal flag on the main form.
-            frmTorreRioTop.boolArmHorizontal = True
+            frmTorreRioTop.frmMain.boolArmHorizontal = True
         Catch excError As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION In updnFlexFactor_Click :  " & excError.ToString)
         End Try
@@ -51,7 +51,7 @@ Partial Public Class frmArm
     Private Sub updnElbowFlexFactor_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles updnElbowFlexFactor.MouseDoubleClick
         Try
             boolLocationFocused = False
-            frmTorreRioTop.boolArmHorizontal = True
+            frmTorreRioTop.frmMain.boolArmHorizontal = True
         Catch excError As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION In updnElbowFlexFactor_Click :  " & excError.ToString)
         End Try
@@ -300,7 +300,7 @@ Partial Public Class frmArm
                     frmDebug.subWriteLogs(" ftnDriveToAndGetObject2:  DriveTo Failed ")
                 End If
                 ' The RCC is closed whether the pickup succeeded or failed.
-                frmTorreRioTop.subCloseRcc()
+                frmTorreRioTop.frmMain.subCloseRcc()
                 boolGetObjectBusy = False
                 If ftnDriveToAndGetObject Then
                     frmDebug.subWriteLogs(" ftnDriveToAndGetObject:  Complete ")

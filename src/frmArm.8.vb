@@ -486,7 +486,7 @@ Partial Public Class frmArm
                     Dim boolSuccessFindObject As Boolean = ftnDriveToAndGetObject(intObjectToGet)
                     ' One retry if the first attempt fails.
                     If Not boolSuccessFindObject Then boolSuccessFindObject = ftnDriveToAndGetObject(intObjectToGet)
-                    frmTorreRioTop.subCloseRcc()
+                    frmTorreRioTop.frmMain.subCloseRcc()
                     If boolSuccessFindObject Then subDeliver(True, intObjectToGet, tbpDestination)
                     boolTiltDetectEnable = boolTiltDetectSaveState
                 Else
@@ -503,7 +503,7 @@ Partial Public Class frmArm
                         frmObjects.UpDnObject.Value = intObjectToGet
                         ' In simulation, getting the item always counts as success.
                         Dim boolSuccessGetItemInFridge As Boolean = ftnGetItemFromFridge(intObjectToOpen, intObjectToGet) Or boolSimulatedMovement
-                        frmTorreRioTop.subCloseRcc()
+                        frmTorreRioTop.frmMain.subCloseRcc()
 
                         Dim intBotToDestinationPathSteps As Integer                                            ' path distance
                         ' Each call rebuilds intPathArray, so the step count to the destination
@@ -530,7 +530,7 @@ Partial Public Class frmArm
                         End If
                     Else
                         frmDebug.subWriteLogs(" subDeliverFridgeToDesk:  ftnDriveToAndPullObject failed")
-                        frmTorreRioTop.subCloseRcc()
+                        frmTorreRioTop.frmMain.subCloseRcc()
                     End If
                 End If
                 ' Docks only when the task was not stopped.

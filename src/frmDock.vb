@@ -102,7 +102,7 @@ Public Class frmDock
         Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
 
         Me.Close()
-        frmTorreRioTop.mnuLoadSettings_Click(sender, e)
+        frmTorreRioTop.frmMain.mnuLoadSettings_Click(sender, e)
 
     End Sub
 
@@ -214,7 +214,7 @@ Public Class frmDock
                         tbpBotPose = tbpDockedPose
                         tbpTargetPosePlanned = tbpDockedPose
 
-                        frmTorreRioTop.subCloseRcc()
+                        frmTorreRioTop.frmMain.subCloseRcc()
                         ftnBotStop(tbpBotPose, intPowerStopped / 3)
 
 

@@ -14,7 +14,18 @@ Public Class frmTorreRioTop
     Public boolArmTest As Boolean = False
     Public boolArmHorizontal As Boolean = False
 
+    Private Shared m_frmMain As frmTorreRioTop
+
+    ' VB's default instance (frmTorreRioTop.X) belongs to the thread that uses it: a worker thread
+    ' would get a hidden window of its own. The other files reach the one main window through this.
+    Public Shared ReadOnly Property frmMain As frmTorreRioTop
+        Get
+            Return If(m_frmMain, My.Forms.frmTorreRioTop)
+        End Get
+    End Property
+
     Private Sub frmTorreRioTop_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        m_frmMain = Me
         Me.Text = String.Format(Me.Text, My.Application.Info.Version.Major, My.Application.Info.Version.Minor)
         frmDebug.subWriteLogs(ftnElapsedTimeS() & " " & Me.Text & " starting in " & Directory.GetCurrentDirectory)
         LoadSettings(strDefaultSettingsFile)

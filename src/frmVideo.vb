@@ -162,7 +162,7 @@ Partial Public Class frmVideo
             boolEnableVideo = False
             boolVideoStarted = False
 
-            frmTorreRioTop.mnuVideo.Checked = False
+            frmTorreRioTop.frmMain.mnuVideo.Checked = False
             subStopCapture()
 
             'Erase Unknown Files if any exist

@@ -168,7 +168,7 @@ Module modAPICommands
         Dim result As String = ""
         Try
             frmDebug.subWriteLogs(Now & " >>>>>>>>>>>>>>>>>>>  API Command Received: " & strAPIMessage)
-            If frmTorreRioTop.InvokeRequired Then
+            If frmTorreRioTop.frmMain.InvokeRequired Then
                 frmDebug.subWriteLogs(ftnElapsedTimeS() & " ftnAPICommands :  strAPIMessage =  " & result)
                 Return result
             End If
@@ -459,7 +459,7 @@ Module modAPICommands
                             Dim y As Integer = ftnStringToNumber(strWords(3))
                             tmcPatrolDestination = ftnConvertToTMC(x, y)
                             intPatrolInterval_min = ftnStringToNumber(strWords(4))
-                            frmTorreRioTop.Invoke(method, tmcPatrolDestination, intPatrolInterval_min)
+                            frmTorreRioTop.frmMain.Invoke(method, tmcPatrolDestination, intPatrolInterval_min)
                         End If
                     ElseIf strWords(1) = "guard" And strWords(2) = "mode" Then
                         frmDebug.subWriteLogs("API Command Received: guard mode " & strWords(3))
@@ -512,7 +512,7 @@ Module modAPICommands
                         subOpenMap(strWords(3))
                     ElseIf strWords(1) = "save" And strWords(2) = "settings" Then
                         frmDebug.subWriteLogs("API Command Received: save settings")
-                        frmTorreRioTop.mnuSaveSettings_Click(tlmLandMarkArray, Nothing)
+                        frmTorreRioTop.frmMain.mnuSaveSettings_Click(tlmLandMarkArray, Nothing)
                     ElseIf strWords(1) = "get" And strWords(2) = "pose" Then
                         frmDebug.subWriteLogs("API Command Received: get pose")
                         result = "POSE = " & tbpBotPose.Location.X & " " & tbpBotPose.Location.Y & " " &

@@ -18,10 +18,10 @@ Module modDriveToDestination
     Public Function ftnDriveToUserChosenDestination() As Boolean
         Try
             ' Called off the UI thread: re-enter on the form's thread and run there.
-            If frmTorreRioTop.InvokeRequired Then
+            If frmTorreRioTop.frmMain.InvokeRequired Then
                 frmDebug.subWriteLogs(ftnElapsedTimeS() & " ===================  ftnDriveToUserChosenDestination:  INVOKE ")
                 Dim InvokeVariable As New DelegateDriveToUserChosenDestination(AddressOf ftnDriveToUserChosenDestination)
-                frmTorreRioTop.Invoke(InvokeVariable)
+                frmTorreRioTop.frmMain.Invoke(InvokeVariable)
             Else
                 Dim boolCancelDrive As Boolean = False
                 ' Clamp first, because the next line indexes the map arrays with this location.
@@ -62,10 +62,10 @@ Module modDriveToDestination
 
         Try
 
-            If boolUseInvoke And frmTorreRioTop.InvokeRequired Then
+            If boolUseInvoke And frmTorreRioTop.frmMain.InvokeRequired Then
                 frmDebug.subWriteLogs(ftnElapsedTimeS() & " ===================  ftnDriveToDestinationTop:  INVOKE ")
                 Dim InvokeVariable As New DelegateDriveToDestinationTop(AddressOf ftnDriveToDestinationTop)
-                frmTorreRioTop.Invoke(InvokeVariable, tbpEstimatedPose, tbpDestinationLocal, boolTurnToOrientation, sngCloseEnoughDistance_i, boolFinalDestination)
+                frmTorreRioTop.frmMain.Invoke(InvokeVariable, tbpEstimatedPose, tbpDestinationLocal, boolTurnToOrientation, sngCloseEnoughDistance_i, boolFinalDestination)
             Else
 
                 ' Re-entry guard. While a drive is under way this returns False at once ("already

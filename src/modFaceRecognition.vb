@@ -523,12 +523,12 @@ Public Module modFaceRecognition
         Dim Face As New HaarCascade("haarcascade_frontalface_alt2.xml")
 
         Try
-            With frmTorreRioTop.OpenFD
+            With frmTorreRioTop.frmMain.OpenFD
                 .Title = "Select a Photo"
                 .Filter = "(Image Files)|*.jpg;*.png;*.bmp;*.gif;*.ico|" & "Jpg, | *.jpg|Png, | *.png|Bmp, | *.bmp|Gif, | *.gif|Ico | *.ico"
                 If .ShowDialog() <> System.Windows.Forms.DialogResult.Cancel Then
-                    frmDebug.subWriteLogs("file " & frmTorreRioTop.OpenFD.FileName)
-                    faceImage = New Image(Of Bgr, Byte)(frmTorreRioTop.OpenFD.FileName)
+                    frmDebug.subWriteLogs("file " & frmTorreRioTop.frmMain.OpenFD.FileName)
+                    faceImage = New Image(Of Bgr, Byte)(frmTorreRioTop.frmMain.OpenFD.FileName)
                     Dim avgFaceArray() As MCvAvgComp
                     Dim GrayFrame As Image(Of Gray, Byte) = faceImage.Convert(Of Gray, Byte)        '  make a grayscale version
                     avgFaceArray = ftnFindFaces(GrayFrame)                                    '  Find faces in grayscale version

@@ -306,12 +306,12 @@ Module modFollow
        Dim armPose As typeArmAngles
 
 
-       If frmTorreRioTop.InvokeRequired And boolInvokeRequired Then
+       If frmTorreRioTop.frmMain.InvokeRequired And boolInvokeRequired Then
 
            frmDebug.subWriteLogs(vbCrLf & ftnElapsedTimeS() & " --------------  subFollow :  Invoke")
 
            Dim d As New DelegateFollow(AddressOf subFollow) ' 
-           frmTorreRioTop.Invoke(d, New Object() {}) ' 
+           frmTorreRioTop.frmMain.Invoke(d, New Object() {}) ' 
 
        Else
 

@@ -466,13 +466,13 @@ Module modIF_Hero_Top
                 strUnit = ""
 
                 srgS19File = New StreamReader("GOTAHERO.S19")
-                frmTorreRioTop.pgbProgressBar1.Visible = True
-                frmTorreRioTop.pgbProgressBar1.Value = 0
+                frmTorreRioTop.frmMain.pgbProgressBar1.Visible = True
+                frmTorreRioTop.frmMain.pgbProgressBar1.Value = 0
                 While srgS19File.Peek <> -1
                     strUnit = srgS19File.ReadLine & vbCrLf
                     If boolDebugHero Then frmDebug.subWriteLogs(strUnit)
                     intLinesDownloaded += 1
-                    frmTorreRioTop.pgbProgressBar1.Value = (intLinesDownloaded / intLineCount) * 100
+                    frmTorreRioTop.frmMain.pgbProgressBar1.Value = (intLinesDownloaded / intLineCount) * 100
 
                     ' Each S19 line is sent with CRLF and no prompt is awaited. The 80 ms pause
                     ' paces the robot between lines.
@@ -480,7 +480,7 @@ Module modIF_Hero_Top
                     subWait_ms(80)
                 End While
                 srgS19File.Close()
-                frmTorreRioTop.pgbProgressBar1.Visible = False
+                frmTorreRioTop.frmMain.pgbProgressBar1.Visible = False
 
             Else
                 MsgBox(" ERROR:  File GOTAHERO.S19 is missing")

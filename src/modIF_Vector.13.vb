@@ -10,9 +10,9 @@ Partial Public Module modIF_Vector
 
         Try
             ' Invoke returns at the first Await, not when the sweep ends.
-            If frmTorreRioTop.InvokeRequired Then
+            If frmTorreRioTop.frmMain.InvokeRequired Then
                 frmDebug.subWriteLogs(ftnElapsedTimeS() & " subVectorClean :  Invoke")
-                frmTorreRioTop.Invoke(New DelegateVectorClean(AddressOf subVectorClean))
+                frmTorreRioTop.frmMain.Invoke(New DelegateVectorClean(AddressOf subVectorClean))
                 Exit Sub
             End If
 

@@ -46,7 +46,7 @@ Partial Public Module modIF_Vector
         Try
 
             strStatusDriving = "Connecting to Vector "
-            If blnFlgTCP And frmTorreRioTop.mnuIPAddress.Checked Then
+            If blnFlgTCP And frmTorreRioTop.frmMain.mnuIPAddress.Checked Then
                 avrVector = Await Robot.NewConnection(config, 5000).ConfigureAwait(False)
 
             ElseIf strSerialNumber = "xxx" Then

@@ -23,7 +23,7 @@ Partial Public Module modIF_Vector
     Public Async Function ftnSetHeadAngle(intAngle As Integer) As Task(Of Boolean)
         Try
             ' In Pong mode the head is left alone but success is still reported.
-            If frmTorreRioTop.mnuPong.Checked Then Return True
+            If frmTorreRioTop.frmMain.mnuPong.Checked Then Return True
             boolHeadMoveComplete = False
 
             ' 999 picks a preset by mode, first match wins: docked 35, guard 27, snack fetch 14,

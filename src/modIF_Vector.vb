@@ -48,12 +48,12 @@ Partial Public Module modIF_Vector
     Function ftnVectorConnectTop() As Boolean
 
         Try
-            If frmTorreRioTop.InvokeRequired Then
+            If frmTorreRioTop.frmMain.InvokeRequired Then
                 frmDebug.subWriteLogs(ftnElapsedTimeS & " ftnVectorConnectTop :  Invoke")
                 ' Invoke waits for the UI-thread call to finish, so the boolBotConnected returned
                 ' below reflects that call even though its own result is dropped.
                 Dim o As DelegateVectorConnect = Sub() ftnVectorConnectTop()
-                frmTorreRioTop.Invoke(o)
+                frmTorreRioTop.frmMain.Invoke(o)
             Else
 
                 If boolDebugVectorIF Then
@@ -290,7 +290,7 @@ Partial Public Module modIF_Vector
                         Case "headangle"
                             boolHeadMoveComplete = False
                             ' With Pong checked, head commands do nothing but still reply "OK".
-                            If frmTorreRioTop.mnuPong.Checked Then
+                            If frmTorreRioTop.frmMain.mnuPong.Checked Then
                                 Exit Select
                             End If
                             ftnSetHeadAngle(Val(arrCommand(1)))

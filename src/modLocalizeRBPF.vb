@@ -386,9 +386,9 @@ Public Module modLocalizeRBPF
             Next
         Next
         Copy(arrayRGBValues, 0, ptrBuffer, intBytes)                            ' Convert array back to BitMap
-        frmTorreRioTop.myMap.Image = bmpMap.Clone()
+        frmTorreRioTop.frmMain.myMap.Image = bmpMap.Clone()
         Call subUnLockMap(bmdData)
-        frmTorreRioTop.myMap.Refresh()
+        frmTorreRioTop.frmMain.myMap.Refresh()
     End Sub
     Public Sub subPruneBadMaps()
         ' Eliminates runaway Particle Filters

@@ -28,7 +28,7 @@ Module modMapDraw
 
                 tbpPreviousPose = tbpBotPose
 
-                With frmTorreRioTop.myMap
+                With frmTorreRioTop.frmMain.myMap
                     ' Erasing paints a white disc of the same size over the old position.
                     .CreateGraphics().DrawArc(Pens.White, intMapBotX - intBotRadiusZoom, intMapBotY - intBotRadiusZoom, intBotDiameterZoom, intBotDiameterZoom, 0, 360)
                     .CreateGraphics().FillEllipse(Brushes.White, intMapBotX - intBotRadiusZoom, intMapBotY - intBotRadiusZoom, intBotDiameterZoom, intBotDiameterZoom)
@@ -44,7 +44,7 @@ Module modMapDraw
 
             tbpPreviousPose = tbpBotPose
 
-            With frmTorreRioTop.myMap
+            With frmTorreRioTop.frmMain.myMap
                 .CreateGraphics().DrawArc(Pens.Green, intMapBotX - intBotRadiusZoom, intMapBotY - intBotRadiusZoom, intBotDiameterZoom, intBotDiameterZoom, 0, 360)
                 .CreateGraphics().FillEllipse(Brushes.Green, intMapBotX - intBotRadiusZoom, intMapBotY - intBotRadiusZoom, intBotDiameterZoom, intBotDiameterZoom)
                 ' Screen Y grows downward, so the sine is subtracted and a heading of 90 points up
@@ -89,12 +89,12 @@ Module modMapDraw
         intY1 = tbpBotPose.Location.Y - tbpBotPose.LocationUncertainty.Y
         intX2 = tbpBotPose.Location.X + tbpBotPose.LocationUncertainty.X
         intY2 = tbpBotPose.Location.Y + tbpBotPose.LocationUncertainty.Y
-        frmTorreRioTop.myMap.CreateGraphics().DrawRectangle(System.Drawing.Pens.YellowGreen, intX1 * sngZoom, intY1 * sngZoom, (intX2 - intX1) * sngZoom, (intY2 - intY1) * sngZoom)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawRectangle(System.Drawing.Pens.YellowGreen, intX1 * sngZoom, intY1 * sngZoom, (intX2 - intX1) * sngZoom, (intY2 - intY1) * sngZoom)
 
         ' The two lines mark heading plus and minus the orientation uncertainty, each one bot
         ' radius long.
-        frmTorreRioTop.myMap.CreateGraphics().DrawLine(Pens.YellowGreen, intZoomBotX, intZoomBotY, CInt(intZoomBotX + intBotRadiusZoom * Math.Cos(sngOrientationR_i1)), CInt(intZoomBotY - intBotRadiusZoom * Math.Sin(sngOrientationR_i1)))
-        frmTorreRioTop.myMap.CreateGraphics().DrawLine(Pens.YellowGreen, intZoomBotX, intZoomBotY, CInt(intZoomBotX + intBotRadiusZoom * Math.Cos(sngOrientationR_i2)), CInt(intZoomBotY - intBotRadiusZoom * Math.Sin(sngOrientationR_i2)))
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawLine(Pens.YellowGreen, intZoomBotX, intZoomBotY, CInt(intZoomBotX + intBotRadiusZoom * Math.Cos(sngOrientationR_i1)), CInt(intZoomBotY - intBotRadiusZoom * Math.Sin(sngOrientationR_i1)))
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawLine(Pens.YellowGreen, intZoomBotX, intZoomBotY, CInt(intZoomBotX + intBotRadiusZoom * Math.Cos(sngOrientationR_i2)), CInt(intZoomBotY - intBotRadiusZoom * Math.Sin(sngOrientationR_i2)))
 
     End Sub
     Public Sub subDrawDestination(ByRef tmcDestination As typeMapCoordinate)
@@ -108,8 +108,8 @@ Module modMapDraw
         pnDestinationColor.LineJoin = LineJoin.Bevel
 
         ' The destination cross spans the zoomed bot diameter on both diagonals.
-        frmTorreRioTop.myMap.CreateGraphics().DrawLine(pnDestinationColor, intDestinationX - intBotRadiusZoom, intDestinationY - intBotRadiusZoom, intDestinationX + intBotRadiusZoom, intDestinationY + intBotRadiusZoom)
-        frmTorreRioTop.myMap.CreateGraphics().DrawLine(pnDestinationColor, intDestinationX - intBotRadiusZoom, intDestinationY + intBotRadiusZoom, intDestinationX + intBotRadiusZoom, intDestinationY - intBotRadiusZoom)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawLine(pnDestinationColor, intDestinationX - intBotRadiusZoom, intDestinationY - intBotRadiusZoom, intDestinationX + intBotRadiusZoom, intDestinationY + intBotRadiusZoom)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawLine(pnDestinationColor, intDestinationX - intBotRadiusZoom, intDestinationY + intBotRadiusZoom, intDestinationX + intBotRadiusZoom, intDestinationY - intBotRadiusZoom)
         pnDestinationColor.Dispose()
     End Sub
     Public Sub subDrawVectorFromBot(ByRef tbpEstimatedPose As typeBotPose, ByRef sngRange As Single, ByRef sngRelativeAngle As Single, ByRef colVector As Color)
@@ -119,7 +119,7 @@ Module modMapDraw
 
         tmcEndLocation = ftnLocationFromEstimatedPose(tbpEstimatedPose, sngRelativeAngle, sngRange)
 
-        frmTorreRioTop.myMap.CreateGraphics().DrawLine(New Pen(colVector), tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcEndLocation.X * sngZoom, tmcEndLocation.Y * sngZoom)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawLine(New Pen(colVector), tbpBotPose.Location.X * sngZoom, tbpBotPose.Location.Y * sngZoom, tmcEndLocation.X * sngZoom, tmcEndLocation.Y * sngZoom)
 
     End Sub
     Public Sub subDrawVector(ByRef tmcStartLocation As typeMapCoordinate, ByRef sngRange As Single, ByRef sngOrientation As Single, ByRef colVector As Color)
@@ -130,7 +130,7 @@ Module modMapDraw
         ' The angle here is absolute, not relative to the robot, and the end point gets a small
         ' circle.
         tmcEndLocation = ftnLocationFromLocation(tmcStartLocation, sngOrientation, sngRange)
-        frmTorreRioTop.myMap.CreateGraphics().DrawLine(New Pen(colVector), tmcStartLocation.X * sngZoom, tmcStartLocation.Y * sngZoom, tmcEndLocation.X * sngZoom, tmcEndLocation.Y * sngZoom)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawLine(New Pen(colVector), tmcStartLocation.X * sngZoom, tmcStartLocation.Y * sngZoom, tmcEndLocation.X * sngZoom, tmcEndLocation.Y * sngZoom)
         subDrawSmallCircle(tmcEndLocation, colVector)
     End Sub
     Public Sub subDrawLandMark()
@@ -160,10 +160,10 @@ Module modMapDraw
         ' Four map units scaled, e.g. 12 pixels at zoom 3.
         sngLandMarkDiameter = 4 * sngZoom
 
-        frmTorreRioTop.myMap.CreateGraphics().DrawArc(System.Drawing.Pens.CornflowerBlue, (sngLandMarkX * sngZoom) - (sngLandMarkDiameter / 2), (sngLandMarkY * sngZoom) - (sngLandMarkDiameter / 2), sngLandMarkDiameter, sngLandMarkDiameter, 0, 360)
-        frmTorreRioTop.myMap.CreateGraphics().FillEllipse(System.Drawing.Brushes.CornflowerBlue, (sngLandMarkX * sngZoom) - (sngLandMarkDiameter / 2), (sngLandMarkY * sngZoom) - (sngLandMarkDiameter / 2), sngLandMarkDiameter, sngLandMarkDiameter)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawArc(System.Drawing.Pens.CornflowerBlue, (sngLandMarkX * sngZoom) - (sngLandMarkDiameter / 2), (sngLandMarkY * sngZoom) - (sngLandMarkDiameter / 2), sngLandMarkDiameter, sngLandMarkDiameter, 0, 360)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().FillEllipse(System.Drawing.Brushes.CornflowerBlue, (sngLandMarkX * sngZoom) - (sngLandMarkDiameter / 2), (sngLandMarkY * sngZoom) - (sngLandMarkDiameter / 2), sngLandMarkDiameter, sngLandMarkDiameter)
 
-        frmTorreRioTop.myMap.CreateGraphics().DrawRectangle(Pens.CornflowerBlue, sngValidMinX_i * sngZoom, sngValidMinY_i * sngZoom, sngValidMaxX_i * sngZoom, sngValidMaxY_i * sngZoom)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawRectangle(Pens.CornflowerBlue, sngValidMinX_i * sngZoom, sngValidMinY_i * sngZoom, sngValidMaxX_i * sngZoom, sngValidMaxY_i * sngZoom)
     End Sub
     ''' <summary>
     ''' The clamp writes back through ByRef, so the caller's variables change too.
@@ -182,8 +182,8 @@ Module modMapDraw
         intPixelXa = CInt(intPixelX * sngZoom - sngZoom)
         intPixelYa = CInt(intPixelY * sngZoom - sngZoom)
 
-        frmTorreRioTop.myMap.CreateGraphics().DrawRectangle(pnBorder, intPixelXa, intPixelYa, sngZoom, sngZoom)
-        frmTorreRioTop.myMap.CreateGraphics().FillRectangle(bshFill, intPixelXa, intPixelYa, sngZoom, sngZoom)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawRectangle(pnBorder, intPixelXa, intPixelYa, sngZoom, sngZoom)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().FillRectangle(bshFill, intPixelXa, intPixelYa, sngZoom, sngZoom)
     End Sub
     Public Sub subDrawPath(ByRef tmcDestination As typeMapCoordinate)
         'Draws A Path From Start To End Location Where Assigned (Orientation Is Ignored)
@@ -239,7 +239,7 @@ Module modMapDraw
         intMapPathX = CInt(intPathX * sngZoom - intBotRadiusZoom)
         intmapPathY = CInt(intPathY * sngZoom - intBotRadiusZoom)
 
-        frmTorreRioTop.myMap.CreateGraphics().DrawArc(Pens.Yellow, intMapPathX, intmapPathY, intBotDiameterZoom, intBotDiameterZoom, 0, 360)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawArc(Pens.Yellow, intMapPathX, intmapPathY, intBotDiameterZoom, intBotDiameterZoom, 0, 360)
     End Sub
     Public Sub subDrawSmallCircle(ByRef tmcMapLocation As typeMapCoordinate, ByRef colCircle As Color)
         'Draws A Five Pixel Wide Circle With Two Pixel Offset From The Map Location
@@ -252,8 +252,8 @@ Module modMapDraw
         intFillY = CInt((tmcMapLocation.Y - 2.5) * sngZoom)
         intSmallCircleDiameter = CInt(5 * sngZoom)
 
-        frmTorreRioTop.myMap.CreateGraphics().DrawArc(New Pen(colCircle), intFillX, intFillY, intSmallCircleDiameter, intSmallCircleDiameter, 0, 360)
-        frmTorreRioTop.myMap.CreateGraphics().FillEllipse(New SolidBrush(colCircle), intFillX, intFillY, intSmallCircleDiameter, intSmallCircleDiameter)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawArc(New Pen(colCircle), intFillX, intFillY, intSmallCircleDiameter, intSmallCircleDiameter, 0, 360)
+        frmTorreRioTop.frmMain.myMap.CreateGraphics().FillEllipse(New SolidBrush(colCircle), intFillX, intFillY, intSmallCircleDiameter, intSmallCircleDiameter)
     End Sub
     Public Sub subDrawBumperSwitch(ByRef tbpEstimatedPose As typeBotPose, ByRef sngRelativeAngle As Single)
         'Draws a small filled circle where the bumper switch is pressed
@@ -265,8 +265,8 @@ Module modMapDraw
         tmcEndLocation = ftnLocationFromEstimatedPose(tbpEstimatedPose, sngRelativeAngle, sngBotRadius_i)
         ' A result of (0,0) is taken to mean no point, and nothing is drawn.
         If Not (tmcEndLocation.X = 0 And tmcEndLocation.Y = 0) Then
-            frmTorreRioTop.myMap.CreateGraphics().DrawArc(Pens.Red, (tmcEndLocation.X * sngZoom) - sngBotRadius_i, (tmcEndLocation.Y * sngZoom) - sngBotRadius_i, sngSize, sngSize, 0, 360)
-            frmTorreRioTop.myMap.CreateGraphics().FillEllipse(Brushes.Red, (tmcEndLocation.X * sngZoom) - sngBotRadius_i, (tmcEndLocation.Y * sngZoom) - sngBotRadius_i, sngSize, sngSize)
+            frmTorreRioTop.frmMain.myMap.CreateGraphics().DrawArc(Pens.Red, (tmcEndLocation.X * sngZoom) - sngBotRadius_i, (tmcEndLocation.Y * sngZoom) - sngBotRadius_i, sngSize, sngSize, 0, 360)
+            frmTorreRioTop.frmMain.myMap.CreateGraphics().FillEllipse(Brushes.Red, (tmcEndLocation.X * sngZoom) - sngBotRadius_i, (tmcEndLocation.Y * sngZoom) - sngBotRadius_i, sngSize, sngSize)
         End If
 
     End Sub

@@ -139,9 +139,9 @@ Public Module modObstacle
         Try
             ' Called from the detection path off the UI thread, so it re-enters itself on the
             ' form's thread. Invoke blocks the caller until the stop has been issued.
-            If frmTorreRioTop.InvokeRequired Then
+            If frmTorreRioTop.frmMain.InvokeRequired Then
                 Dim d As New DelegateCollisionPredicted(AddressOf subCollisionPrevent)
-                frmTorreRioTop.Invoke(d)
+                frmTorreRioTop.frmMain.Invoke(d)
             Else
                 ' A stop is issued only while moving, so a repeated prediction after the bot has
                 ' stopped adds no further uncertainty.

@@ -4,7 +4,7 @@ Option Explicit On
 Imports System.Xml.Serialization
 Imports System.IO
 
-Module modSettings
+Public Module modSettings
   '==============================================================================================
   Public Sub SaveSettings(ByVal strFileName As String)
     '''  Purpose:  Save current application settings to file strFileName.
@@ -80,7 +80,7 @@ Module modSettings
         .xml_boolSimulatedMovement = boolSimulatedMovement
         ' Saved from the menu item's checked state; LoadSettings writes it back to the same menu
         ' item.
-        .xml_boolUseBotIpAddr = frmTorreRioTop.mnuIPAddress.Checked
+        .xml_boolUseBotIpAddr = frmTorreRioTop.frmMain.mnuIPAddress.Checked
         .xml_mnuEnableRcc = boolEnableRcc
         .xml_mnuEnableArm = frmArm.boolEnableArm
         .xml_boolEnableCoolDown = frmArm.boolEnableCoolDown
@@ -233,7 +233,7 @@ Module modSettings
         If frmArm.taoObjectArray(ivcnt).intGripOffset_mm <> Nothing Then frmArm.taoObjectArray(ivcnt).intGripOffsetZ_mm = frmArm.taoObjectArray(ivcnt).intGripOffset_mm
       Next
       boolSimulatedMovement = SettingInstance.xml_boolSimulatedMovement
-      frmTorreRioTop.mnuIPAddress.Checked = SettingInstance.xml_boolUseBotIpAddr
+      frmTorreRioTop.frmMain.mnuIPAddress.Checked = SettingInstance.xml_boolUseBotIpAddr
       boolEnableRcc = SettingInstance.xml_mnuEnableRcc
       frmArm.boolEnableArm = SettingInstance.xml_mnuEnableArm
       frmArm.boolEnableCoolDown = SettingInstance.xml_boolEnableCoolDown
@@ -551,7 +551,7 @@ Module modSettings
         tlmLandMarkArray = xml_tlmLandMarkArray
         frmArm.taoObjectArray = xml_taoObjectArray
         boolSimulatedMovement = xml_boolSimulatedMovement
-        frmTorreRioTop.mnuIPAddress.Checked = xml_boolUseBotIpAddr
+        frmTorreRioTop.frmMain.mnuIPAddress.Checked = xml_boolUseBotIpAddr
         boolEnableRcc = xml_mnuEnableRcc
         frmArm.boolEnableArm = xml_mnuEnableArm
         frmArm.boolEnableCoolDown = xml_boolEnableCoolDown

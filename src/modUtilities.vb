@@ -1066,12 +1066,12 @@ Module modUtilities
     Public Delegate Function DelegateStartRcc() As Boolean
     Public Function ftnStartRcc() As Boolean
         Dim boolInvoke As Boolean = False
-        If boolInvoke And frmTorreRioTop.InvokeRequired Then
+        If boolInvoke And frmTorreRioTop.frmMain.InvokeRequired Then
             ftnStartRcc = Dir("C:\Program Files (x86)\ER1\er1.exe", FileAttribute.Normal) <> "" Or
                 Dir("C:\Program Files\ER1\er1.exe", FileAttribute.Normal) <> "" Or
                 Dir(".\ER1\er1.exe", FileAttribute.Normal) <> ""
             Dim d As New DelegateStartRcc(AddressOf ftnStartRcc)
-            frmTorreRioTop.Invoke(d, New Object() {})
+            frmTorreRioTop.frmMain.Invoke(d, New Object() {})
         Else
             ' Returns True without starting another copy if the program is already running or
             ' reported connected. Otherwise it launches the first er1.exe found and returns True
@@ -1273,9 +1273,9 @@ Module modUtilities
     ''' </summary>
     Public Sub subOpenMap(ByRef strFileName As String)
         Try
-            If frmTorrerioTop.InvokeRequired Then
+            If frmTorrerioTop.frmMain.InvokeRequired Then
                 Dim d As New DelegateOpenMap(AddressOf subOpenMap)
-                frmTorrerioTop.BeginInvoke(d, New Object() {strFileName})
+                frmTorrerioTop.frmMain.BeginInvoke(d, New Object() {strFileName})
 
             Else
                 ' If bmpMap is Nothing this throws; the error is only logged and the previous map
@@ -1285,18 +1285,18 @@ Module modUtilities
                 ' The dimensions are set before the resize and recalculation steps below run.
                 intMapHeight = bmpMap.Height
                 intMapWidth = bmpMap.Width
-                frmTorrerioTop.subResizeMap()
-                If frmTorrerioTop.myMap.Image IsNot Nothing Then
-                    frmTorrerioTop.myMap.Image.Dispose()
+                frmTorrerioTop.frmMain.subResizeMap()
+                If frmTorrerioTop.frmMain.myMap.Image IsNot Nothing Then
+                    frmTorrerioTop.frmMain.myMap.Image.Dispose()
                 End If
                 ' The display gets its own clone, so locking bmpMap's bits does not touch the
                 ' image being shown.
-                frmTorrerioTop.myMap.Image = CType(bmpMap.Clone, Image)
+                frmTorrerioTop.frmMain.myMap.Image = CType(bmpMap.Clone, Image)
                 subRecalculateVariables()
                 subConvertMapToArrays(intBestParticle)
                 subInitParticles(tbpBotPose)
                 strMapFileName = strFileName
-                frmTorrerioTop.Refresh()
+                frmTorrerioTop.frmMain.Refresh()
             End If
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in subOpenMap :  " & ex.ToString)

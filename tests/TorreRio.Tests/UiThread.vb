@@ -7,6 +7,8 @@ Imports System.Threading
 ''' </summary>
 Friend Module UiThread
 
+    Public Const strTestPassword As String = "test-password"
+
     Private ReadOnly frmSync As Form = ftnStartUiThread()
 
     Private Function ftnStartUiThread() As Form
@@ -33,16 +35,7 @@ Friend Module UiThread
     End Function
 
     ''' <summary>
-    ''' Starts an Async body on the UI thread and waits here while the UI thread runs it.
-    ''' </summary>
-    Public Function RunAsync(Of T)(fncBody As Func(Of Task(Of T)), Optional intTimeout_ms As Integer = 60000) As T
-        Dim tskBody As Task(Of T) = Run(fncBody)
-        Assert.True(tskBody.Wait(intTimeout_ms), "timed out")
-        Return tskBody.Result
-    End Function
-
-    ''' <summary>
-    ''' Lets the UI thread work (timers, BeginInvoke) until bCondition holds or the time is up.
+    ''' Lets the UI thread work (timers, BeginInvoke) until the condition holds or the time is up.
     ''' </summary>
     Public Function WaitFor(fncCondition As Func(Of Boolean), Optional intTimeout_ms As Integer = 20000) As Boolean
         Dim dtEnd As DateTime = Now.AddMilliseconds(intTimeout_ms)
@@ -54,15 +47,32 @@ Friend Module UiThread
     End Function
 
     ''' <summary>
-    ''' Shows the main window once, in the test output folder, as the program's start does.
+    ''' Shows the main window once, as the program's start does, in a working folder of its own.
     ''' </summary>
     Public Sub EnsureStarted()
         Run(Sub()
-                If Not frmTorreRioTop.Visible Then
-                    Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
-                    frmTorreRioTop.Show()
+                If Not My.MyProject.Forms.frmTorreRioTop.Visible Then
+                    Directory.SetCurrentDirectory(ftnMakeWorkFolder())
+                    My.MyProject.Forms.frmTorreRioTop.Show()
                 End If
             End Sub)
     End Sub
+
+    ''' <summary>
+    ''' The program's files, with the shipped settings but for the API password, so that a test
+    ''' can tell the start read them.
+    ''' </summary>
+    Private Function ftnMakeWorkFolder() As String
+        Dim strBin As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim strWork As String = Path.Combine(Path.GetTempPath(), "TorreRio.Tests." & Process.GetCurrentProcess().Id)
+        Directory.CreateDirectory(strWork)
+        For Each strFile In {"TorreRio_Map.bmp", "haarcascade_frontalface_alt2.xml", "VectorWorld.xml"}
+            File.Copy(Path.Combine(strBin, strFile), Path.Combine(strWork, strFile), True)
+        Next
+        Dim xdSettings = XDocument.Load(Path.Combine(strBin, frmTorreRioTop.strDefaultSettingsFile))
+        xdSettings.Root.Element("xml_strApiPassword").Value = strTestPassword
+        xdSettings.Save(Path.Combine(strWork, frmTorreRioTop.strDefaultSettingsFile))
+        Return strWork
+    End Function
 
 End Module
