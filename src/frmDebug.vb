@@ -55,7 +55,7 @@ Public Class frmDebug
     End Sub
 
     ''' <summary>
-    ''' Starts a new log file, named by the time, beside the program.
+    ''' Starts a new log file, named by the time, in the working folder.
     ''' </summary>
     Public Shared Sub subNewLogFile()
         SyncLock objLogFileLock
@@ -65,7 +65,7 @@ Public Class frmDebug
     End Sub
 
     Private Shared Function ftnNewLogFileName() As String
-        Return Path.Combine(Application.StartupPath, "TorreRio_Log_" & Now.ToString("yyyyMMdd_HHmmss_fff") & ".txt")
+        Return Path.GetFullPath("TorreRio_Log_" & Now.ToString("yyyyMMdd_HHmmss_fff") & ".txt")
     End Function
 
     Private Shared Function ftnPoseText(tbpPose As typeBotPose) As String
