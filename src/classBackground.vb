@@ -1,5 +1,8 @@
 ''' <summary>
 ''' Background monitor, run on its own thread by modThreadControl.subStartThreads until boolShutDown.
+''' It watches what must be acted on at once: the API's shutdown/quit, requests to start the video,
+''' and the end of ER1/GBot moves. The battery and the robot link are checked once a minute by
+''' frmTorreRioTop's timerWatchDog.
 ''' </summary>
 Public Class classBackground
 
@@ -9,6 +12,53 @@ Public Class classBackground
     Public Shared boolTilt As Boolean = False
 
     Public Sub subBackgroundMonitor()
+        frmDebug.subWriteLogs(ftnElapsedTimeS() & " subBackgroundMonitor : START")
+        Do While Not boolShutDown
+            Try
+                ' API "shutdown" / "quit": the program exits as File -> Exit does
+                If boolApiShutDown Or boolApiQuit Then
+                    boolApiShutDown = False
+                    boolApiQuit = False
+                    frmTorreRioTop.frmMain.BeginInvoke(New MethodInvoker(AddressOf frmTorreRioTop.frmMain.Close))
+                End If
+
+                ' Patrol, follow, face recognition and photos ask for the video window
+                If boolVideoStart And Not boolVideoStartBusy Then
+                    boolVideoStart = False
+                    frmTorreRioTop.frmMain.BeginInvoke(New MethodInvoker(AddressOf subShowVideo))
+                End If
+
+                ' ER1 and GBot moves wait until the move is no longer "moving": the bot is asked,
+                ' and a finished move is closed at the pose it reached
+                If (boolER1Selected Or boolGBotSelected) And tmiMoveInfo.boolBotIsMoving And Not tmiMoveInfo.boolMoveCommandInProgress And Not boolSimulatedMovement Then
+                    If ftnSendCommand("moving") = "False" Then
+                        Dim tbpReached As typeBotPose = ftnLocalizeUsingDeadReckoning(tbpBotPose, 0, True)
+                        ftnSetMoveInfo(TypeOfMove.HALT, tbpReached, tbpReached, False)
+                        tbpBotPose = tbpReached
+                    End If
+                End If
+            Catch ex As Exception
+                frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in subBackgroundMonitor :  " & ex.ToString)
+            End Try
+            Threading.Thread.Sleep(100)
+        Loop
+        frmDebug.subWriteLogs(ftnElapsedTimeS() & " subBackgroundMonitor : END")
+    End Sub
+
+    ''' <summary>
+    ''' On the UI thread: opens the video window as Tools -> Video does.
+    ''' </summary>
+    Private Shared Sub subShowVideo()
+        Try
+            boolEnableVideo = True
+            frmTorreRioTop.frmMain.mnuVideo.Checked = True
+            Dim boolLoaded As Boolean = frmVideo.Created
+            frmVideo.Show()
+            ' Show runs subVideoStart only when it loads the window
+            If boolLoaded Then frmVideo.subVideoStart()
+        Catch ex As Exception
+            frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in subShowVideo :  " & ex.ToString)
+        End Try
     End Sub
 
 End Class

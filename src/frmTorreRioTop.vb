@@ -71,4 +71,30 @@ Public Class frmTorreRioTop
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Once a minute: the Vector link, and, while the bot is idle off the dock, its battery. A battery
+    ''' that reads as disconnected stops the bot (ftnBatteryDisconnected); one below its dock trigger,
+    ''' or a laptop below intDockTriggerPC, sends the bot to recharge as the API's "dock" does.
+    ''' </summary>
+    Private Sub timerWatchDog_Tick(sender As Object, e As EventArgs) Handles timerWatchDog.Tick
+        Try
+            If boolSimulatedMovement Or boolShutDown Then Exit Sub
+            If boolVectorSelected Then subCheckForDisconnect()
+            If boolBotConnected And Not tmiMoveInfo.boolBotIsMoving And Not boolDockMode And Not boolDocked Then
+                If boolVectorSelected Then ftnSendCommand("battery")
+                If Not ftnBatteryDisconnected() AndAlso (sngBotBatteryVoltage < sngDockTriggerBot OrElse
+                        Int(SystemInformation.PowerStatus.BatteryLifePercent * 100) < intDockTriggerPC) Then
+                    frmDebug.subWriteLogs(ftnElapsedTimeS() & " timerWatchDog_Tick : battery low " & sngBotBatteryVoltage & " V, going to recharge")
+                    subSpeak("play phrase 'battery is low'")
+                    boolDockMode = True
+                    boolStop = False
+                    Dim thDock As New System.Threading.Thread(AddressOf frmDock.subDock)
+                    thDock.Start()
+                End If
+            End If
+        Catch ex As Exception
+            frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in timerWatchDog_Tick :  " & ex.ToString)
+        End Try
+    End Sub
+
 End Class

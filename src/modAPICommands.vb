@@ -545,7 +545,10 @@ Module modAPICommands
                         tbpDestination.Location = ftnCheckMapArrayLimits(tbpDestination.Location)
                         ftnGeneratePathToDestination(tbpDestination.Location, tbpBotPose.Location)
                         Do Until ftnCoordinatesEqual(tbpDestination.Location, tbpBotPose.Location) Or boolStop Or boolShutDown
+                            Dim tmcLast As typeMapCoordinate = tbpBotPose.Location
                             tbpBotPose = ftnFindTargetPose(tbpBotPose, tbpDestination.Location)
+                            ' The target finder may stop a cell short of the destination: no progress ends the path
+                            If ftnCoordinatesEqual(tmcLast, tbpBotPose.Location) Then Exit Do
                             strMessage &= " " & tbpBotPose.Location.X & "  " & tbpBotPose.Location.Y & vbCrLf
                         Loop
                         tbpBotPose = tbpBotPoseOld

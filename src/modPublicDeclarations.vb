@@ -296,6 +296,8 @@ Public Module modPublicDeclarations
 
 
     Public strApiPassword As String = "<API_PASSWORD>"
+    Public intAPI1Port As Integer = 8101 '   API server #1 (plain text lines over TCP), on 127.0.0.1
+    Public intAPI2Port As Integer = 8102 '   API server #2 (HTTP POST), on 127.0.0.1
     Public boolApiShutDown As Boolean = False
     Public boolApiQuit As Boolean = False
 

@@ -54,6 +54,8 @@ Public Module modSettings
         .xml_intPowerMoving = intPowerMoving
         .xml_intPowerStopped = intPowerStopped
         .xml_strApiPassword = strApiPassword
+        .xml_intAPI1Port = intAPI1Port
+        .xml_intAPI2Port = intAPI2Port
         ' Saves the port name currently set on comBot, which may differ from strBotComName.
         .xml_strBotComName = comBot.PortName
         .xml_strBotIpAddr = strBotIpAddr
@@ -193,6 +195,9 @@ Public Module modSettings
       If intPowerMoving = 0 Then intPowerMoving = 80
       intPowerStopped = SettingInstance.xml_intPowerStopped
       strApiPassword = SettingInstance.xml_strApiPassword
+      ' 0 (element missing) keeps the default port
+      If SettingInstance.xml_intAPI1Port > 0 Then intAPI1Port = SettingInstance.xml_intAPI1Port
+      If SettingInstance.xml_intAPI2Port > 0 Then intAPI2Port = SettingInstance.xml_intAPI2Port
       strBotComName = SettingInstance.xml_strBotComName
       strBotIpAddr = SettingInstance.xml_strBotIpAddr
       ' The port name is applied straight away. If this assignment throws, every setting after it
@@ -324,6 +329,8 @@ Public Module modSettings
     Public Property xml_intPowerMoving As Integer
     Public Property xml_intPowerStopped As Integer
     Public Property xml_strApiPassword As String
+    Public Property xml_intAPI1Port As Integer
+    Public Property xml_intAPI2Port As Integer
     Public Property xml_strBotComName As String
     Public Property xml_strBotIpAddr As String
     Public Property xml_strGBot825SNR As String

@@ -1,0 +1,212 @@
+Imports System.Net
+Imports System.Net.Http
+Imports System.Net.Sockets
+Imports System.Text
+
+''' <summary>
+''' The API servers of the running program: plain lines over TCP (API #1) and HTTP POST (API #2) on
+''' 127.0.0.1, at the ports of the settings; and the background monitor.
+''' </summary>
+Public Class ApiServerTests
+
+    Private Shared ReadOnly strPw As String = UiThread.strTestPassword
+
+    ''' <summary>Sends lines to API #1 and returns what came back up to the last "OK >".</summary>
+    Private Shared Function ftnSendLines(intPort As Integer, ParamArray strLines() As String) As String
+        Dim dtEnd As DateTime = Now.AddSeconds(20)
+        Dim tcpClient As TcpClient = Nothing
+        Do Until tcpClient IsNot Nothing
+            Try
+                tcpClient = New TcpClient("127.0.0.1", intPort)
+            Catch ex As SocketException When Now < dtEnd
+                Threading.Thread.Sleep(200)
+            End Try
+        Loop
+        Using tcpClient
+            tcpClient.ReceiveTimeout = 20000
+            Dim stmClient = tcpClient.GetStream()
+            Dim byteLines = Encoding.ASCII.GetBytes(String.Join(vbCrLf, strLines) & vbCrLf)
+            stmClient.Write(byteLines, 0, byteLines.Length)
+            Dim sbReply As New StringBuilder
+            Dim byteBuffer(4095) As Byte
+            Do Until Text.RegularExpressions.Regex.Matches(sbReply.ToString, "OK >").Count = strLines.Length
+                Dim intBytes = stmClient.Read(byteBuffer, 0, byteBuffer.Length)
+                If intBytes = 0 Then Exit Do
+                sbReply.Append(Encoding.ASCII.GetString(byteBuffer, 0, intBytes))
+            Loop
+            Return sbReply.ToString
+        End Using
+    End Function
+
+    Private Shared Function ftnSend(ParamArray strLines() As String) As String
+        UiThread.EnsureStarted()
+        Return ftnSendLines(UiThread.Run(Function() intAPI1Port), strLines)
+    End Function
+
+    Private Shared Function ftnPost(strPathAndQuery As String) As String
+        UiThread.EnsureStarted()
+        Using htcClient As New HttpClient With {.Timeout = TimeSpan.FromSeconds(20)}
+            Dim hrmReply = htcClient.PostAsync("http://127.0.0.1:" & UiThread.Run(Function() intAPI2Port) & strPathAndQuery, New StringContent("")).Result
+            Assert.Equal(HttpStatusCode.OK, hrmReply.StatusCode)
+            Return hrmReply.Content.ReadAsStringAsync().Result
+        End Using
+    End Function
+
+    ''' <summary>Runs the body with the bot at a known pose and simulated movement, then restores both.</summary>
+    Private Shared Sub subWithPose(intX As Integer, intY As Integer, sngO As Single, actBody As Action)
+        UiThread.EnsureStarted()
+        Dim tbpSaved As typeBotPose = UiThread.Run(Function() tbpBotPose)
+        Dim boolSimulatedSaved As Boolean = UiThread.Run(Function() boolSimulatedMovement)
+        Try
+            UiThread.Run(Sub()
+                             boolSimulatedMovement = True
+                             boolStop = False
+                             tbpBotPose = ftnConvertToPose(ftnConvertToTMC(intX, intY), sngO)
+                             tbpBotPose.LocationUncertainty.X = 2
+                             tbpBotPose.LocationUncertainty.Y = 2
+                             tbpBotPose.OrientationUncertainty = 3
+                         End Sub)
+            actBody()
+        Finally
+            UiThread.Run(Sub()
+                             tbpBotPose = tbpSaved
+                             boolSimulatedMovement = boolSimulatedSaved
+                             boolStop = False
+                         End Sub)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PlainLines_SetPoseThenGetPose_OneConnection()
+        subWithPose(50, 60, 0, Sub()
+                                   Dim strReply = ftnSend(strPw & " set pose 100 90 2 2 45 3", strPw & " get pose")
+                                   Assert.Equal(vbCrLf & "OK >" & vbCrLf & "POSE = 100 90 2 2 45 3" & vbCrLf & vbCrLf & "OK >" & vbCrLf, strReply)
+                                   Assert.Equal(100, UiThread.Run(Function() tbpBotPose.Location.X))
+                               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub HttpPost_GetPose()
+        subWithPose(120, 70, 90, Sub()
+                                     Dim strReply = ftnPost("/?p=" & strPw & "&c=get&d=pose&")
+                                     Assert.Equal("POSE = 120 70 2 2 90 3" & vbCrLf & vbCrLf & "OK >" & vbCrLf, strReply)
+                                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Forward10_SimulatedMovement_MovesTheBot()
+        subWithPose(100, 90, 0, Sub()
+                                    Assert.EndsWith("OK >" & vbCrLf, ftnSend(strPw & " forward 10"))
+                                    Assert.Equal("POSE = 110 90", ftnSend(strPw & " get pose").Substring(0, 13))
+                                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Localize_RepliesThePose()
+        subWithPose(100, 90, 0, Sub()
+                                    Assert.StartsWith("Pose = 100 90 ", ftnPost("/?cmd=" & strPw & "%20localize%20"))
+                                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub GetPath_ListsStepsToTheDestination_PoseKept()
+        subWithPose(100, 90, 0, Sub()
+                                    Dim strReply = ftnSend(strPw & " get path 130 90")
+                                    Assert.Matches("^PATH = \r\n( \d+  \d+\r\n)+\r\nOK >", strReply)
+                                    Assert.Contains(" 129  90" & vbCrLf, strReply)
+                                    Assert.Equal(100, UiThread.Run(Function() tbpBotPose.Location.X))
+                                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Stop_SetsStopMode()
+        subWithPose(100, 90, 0, Sub()
+                                    Assert.Equal(vbCrLf & "OK >" & vbCrLf, ftnSend(strPw & " stop"))
+                                    Assert.True(UiThread.Run(Function() boolStop))
+                                    Assert.Equal("STOP mode", UiThread.Run(Function() strStatusDriving))
+                                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Help_ListsTheCommands()
+        Dim strReply = ftnPost("/?p=" & strPw & "&c=help&")
+        Assert.StartsWith("VALID COMMANDS :", strReply)
+        Assert.Contains("    get path xxx xxx" & vbCrLf, strReply)
+        Assert.EndsWith("OK >" & vbCrLf, strReply)
+    End Sub
+
+    <Fact>
+    Public Sub WrongPassword_RefusedAndNotRun()
+        subWithPose(100, 90, 0, Sub()
+                                    Dim strReply = ftnSend("wrong set pose 10 10 1 1 0 1")
+                                    Assert.StartsWith("ERROR  Wrong Password wrong set pose", strReply)
+                                    Assert.Equal(100, UiThread.Run(Function() tbpBotPose.Location.X))
+                                    Assert.StartsWith("ERROR  Wrong Password", ftnPost("/?p=wrong&c=stop&"))
+                                    Assert.False(UiThread.Run(Function() boolStop))
+                                End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' An ER1 move waits until it is no longer "moving": the monitor asks the bot and ends the move
+    ''' (no ER1 is connected here, so the bot reports it is not moving).
+    ''' </summary>
+    <Fact>
+    Public Sub Monitor_EndsER1MoveWhenBotReportsStopped()
+        subWithPose(100, 90, 0, Sub()
+                                    Try
+                                        UiThread.Run(Sub()
+                                                         boolSimulatedMovement = False
+                                                         boolER1Selected = True
+                                                         Dim tbpTarget = ftnConvertToPose(ftnConvertToTMC(150, 90), 0)
+                                                         ftnSetMoveInfo(TypeOfMove.FWD, tbpBotPose, tbpTarget, True)
+                                                         tmiMoveInfo.boolMoveCommandInProgress = False
+                                                     End Sub)
+                                        Assert.True(UiThread.WaitFor(Function() Not tmiMoveInfo.boolBotIsMoving, 5000))
+                                        Assert.Equal(TypeOfMove.HALT, UiThread.Run(Function() tmiMoveInfo.tomTypeOfMove))
+                                    Finally
+                                        UiThread.Run(Sub()
+                                                         boolER1Selected = False
+                                                         ftnSetMoveInfo(TypeOfMove.HALT, tbpBotPose, tbpBotPose, False)
+                                                     End Sub)
+                                    End Try
+                                End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' "shutdown" closes the program: run in a process of its own, started as a user would.
+    ''' </summary>
+    <Fact>
+    Public Sub Shutdown_ClosesTheProgram()
+        Dim strBin As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim strWork As String = Path.Combine(Path.GetTempPath(), "TorreRio.Shutdown." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(strWork)
+        For Each strFile In {"TorreRio_Map.bmp", "haarcascade_frontalface_alt2.xml"}
+            File.Copy(Path.Combine(strBin, strFile), Path.Combine(strWork, strFile))
+        Next
+        Dim intPorts() As Integer = {ftnFreePort(), ftnFreePort()}
+        Dim xdSettings = XDocument.Load(Path.Combine(strBin, "TorreRio_Settings.xml"))
+        xdSettings.Root.Element("xml_strApiPassword").Value = strPw
+        xdSettings.Root.Element("xml_intAPI1Port").Value = intPorts(0).ToString
+        xdSettings.Root.Element("xml_intAPI2Port").Value = intPorts(1).ToString
+        xdSettings.Save(Path.Combine(strWork, "TorreRio_Settings.xml"))
+        Dim psiProgram As New ProcessStartInfo("mono", """" & Path.Combine(strBin, "TorreRio.exe") & """") With {
+            .WorkingDirectory = strWork, .UseShellExecute = False}
+        psiProgram.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using prcProgram As Process = Process.Start(psiProgram)
+            Try
+                Assert.EndsWith("OK >" & vbCrLf, ftnSendLines(intPorts(0), strPw & " shutdown"))
+                Assert.True(prcProgram.WaitForExit(20000))
+            Finally
+                If Not prcProgram.HasExited Then prcProgram.Kill()
+            End Try
+        End Using
+    End Sub
+
+    Private Shared Function ftnFreePort() As Integer
+        Dim tcpListener As New TcpListener(IPAddress.Loopback, 0)
+        tcpListener.Start()
+        ftnFreePort = CType(tcpListener.LocalEndpoint, IPEndPoint).Port
+        tcpListener.Stop()
+    End Function
+
+End Class
