@@ -207,8 +207,9 @@ Module modRccClient
                     sock = ar.AsyncState
                     client = sock.workSocket
                     ' Returns 0 once the service has closed its end. Nothing is appended then, and
-                    ' Connected is refreshed below.
+                    ' the link counts as down, so subMain closes it and connects again.
                     intReceivedLength = client.EndReceive(ar)
+                    If intReceivedLength = 0 Then client.Disconnect(False) : Connected = False
                     If Connected And Not boolErrorDetected And intReceivedLength > 0 And Not (boolShutDown) And Not client Is Nothing Then
                         ' A chunk is kept only while the held text plus the chunk fits within the
                         ' buffer size. For example, with a 4096-byte buffer (UBound 4095), a
