@@ -210,7 +210,8 @@ Module modIF_Hero
     Public Function ftnReceiveSerialData() As String
 
         Try
-            ftnReceiveSerialData = comBot.ReadExisting()
+            ' Mono's ReadExisting waits for data (up to ReadTimeout) instead of returning "" at once.
+            If comBot.BytesToRead > 0 Then ftnReceiveSerialData = comBot.ReadExisting() Else ftnReceiveSerialData = ""
             comBot.DiscardInBuffer()
 
         Catch ex As TimeoutException
