@@ -114,7 +114,7 @@ Module modScanVectors
                     End If
 
                     ' Read Kinect
-                    If boolKinectConnected And K_Sensor.IsRunning And Not boolShutDown And Not boolURGConnected Then
+                    If boolKinectConnected AndAlso K_Sensor.IsRunning And Not boolShutDown And Not boolURGConnected Then
 
                         Thread.CurrentThread.Priority = ThreadPriority.AboveNormal
 
