@@ -29,13 +29,9 @@ Public Class classBackground
                 End If
 
                 ' ER1 and GBot moves wait until the move is no longer "moving": the bot is asked,
-                ' and a finished move is closed at the pose it reached
+                ' and the wait ends when it has stopped; the mover then reads where it is
                 If (boolER1Selected Or boolGBotSelected) And tmiMoveInfo.boolBotIsMoving And Not tmiMoveInfo.boolMoveCommandInProgress And Not boolSimulatedMovement Then
-                    If ftnSendCommand("moving") = "False" Then
-                        Dim tbpReached As typeBotPose = ftnLocalizeUsingDeadReckoning(tbpBotPose, 0, True)
-                        ftnSetMoveInfo(TypeOfMove.HALT, tbpReached, tbpReached, False)
-                        tbpBotPose = tbpReached
-                    End If
+                    If ftnSendCommand("moving") = "False" Then tmiMoveInfo.boolBotIsMoving = False
                 End If
             Catch ex As Exception
                 frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in subBackgroundMonitor :  " & ex.ToString)

@@ -162,7 +162,6 @@ Public Class ApiServerTests
                                                          tmiMoveInfo.boolMoveCommandInProgress = False
                                                      End Sub)
                                         Assert.True(UiThread.WaitFor(Function() Not tmiMoveInfo.boolBotIsMoving, 5000))
-                                        Assert.Equal(TypeOfMove.HALT, UiThread.Run(Function() tmiMoveInfo.tomTypeOfMove))
                                     Finally
                                         UiThread.Run(Sub()
                                                          boolER1Selected = False

@@ -111,22 +111,8 @@ Public Class DeviceTests
                 Assert.Equal("00330001", strGBot825SNL.Trim())
                 Assert.Equal("00330002", strGBot825SNR.Trim())
 
-                ' A move from rest ends when the robot stops moving (HOSTS §2.7): the background
-                ' monitor's part, done here as it would be.
-                Dim boolDone As Boolean = False
-                Dim thdEndOfMove As New Thread(Sub()
-                                                   Do Until boolDone
-                                                       If tmiMoveInfo.boolBotIsMoving AndAlso Not boolMoveCommandBusy AndAlso
-                                                               ftnSendCommand("moving") = "False" Then tmiMoveInfo.boolBotIsMoving = False
-                                                       Thread.Sleep(100)
-                                                   Loop
-                                               End Sub) With {.IsBackground = True}
-                thdEndOfMove.Start()
-                Try
-                    UiThread.Run(Function() ftnDriveToUserChosenDestination())
-                Finally
-                    boolDone = True
-                End Try
+                ' A move from rest ends when the background monitor sees the robot stopped (HOSTS §2.7).
+                UiThread.Run(Function() ftnDriveToUserChosenDestination())
 
                 UiThread.Run(Sub()
                                  Dim strPose() As String = ftnSendCommand("pose").Split(" "c)
