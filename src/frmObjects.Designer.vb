@@ -17,31 +17,283 @@ Partial Class frmObjects
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
 
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
+        Me.Label1 = New System.Windows.Forms.Label()
         Me.UpDnObject = New System.Windows.Forms.NumericUpDown()
+        Me.Label2 = New System.Windows.Forms.Label()
+        Me.txtObjectName = New System.Windows.Forms.TextBox()
+        Me.Label3 = New System.Windows.Forms.Label()
+        Me.UpDnLocX = New System.Windows.Forms.NumericUpDown()
+        Me.Label4 = New System.Windows.Forms.Label()
+        Me.UpDnLocY = New System.Windows.Forms.NumericUpDown()
+        Me.Label5 = New System.Windows.Forms.Label()
+        Me.UpDnHeight = New System.Windows.Forms.NumericUpDown()
+        Me.Label6 = New System.Windows.Forms.Label()
+        Me.UpDnOrientation = New System.Windows.Forms.NumericUpDown()
+        Me.Label7 = New System.Windows.Forms.Label()
+        Me.UpDnRotation = New System.Windows.Forms.NumericUpDown()
+        Me.Label8 = New System.Windows.Forms.Label()
+        Me.UpDnGripOffsetX = New System.Windows.Forms.NumericUpDown()
+        Me.Label9 = New System.Windows.Forms.Label()
+        Me.UpDnGripOffsetY = New System.Windows.Forms.NumericUpDown()
+        Me.Label10 = New System.Windows.Forms.Label()
+        Me.UpDnGripOffsetZ = New System.Windows.Forms.NumericUpDown()
+        Me.OK_Button = New System.Windows.Forms.Button()
+        CType(Me.UpDnObject, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.UpDnLocX, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.UpDnLocY, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.UpDnHeight, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.UpDnOrientation, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.UpDnRotation, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.UpDnGripOffsetX, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.UpDnGripOffsetY, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.UpDnGripOffsetZ, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
+        '
+        'Label1
+        '
+        Me.Label1.AutoSize = True
+        Me.Label1.Location = New System.Drawing.Point(12, 14)
+        Me.Label1.Name = "Label1"
+        Me.Label1.TabIndex = 0
+        Me.Label1.Text = "Object"
         '
         'UpDnObject
         '
-        Me.UpDnObject.Location = New System.Drawing.Point(150, 10)
+        Me.UpDnObject.Location = New System.Drawing.Point(150, 12)
         Me.UpDnObject.Maximum = New Decimal(New Integer() {32, 0, 0, 0})
         Me.UpDnObject.Minimum = New Decimal(New Integer() {0, 0, 0, 0})
         Me.UpDnObject.Name = "UpDnObject"
         Me.UpDnObject.Size = New System.Drawing.Size(120, 20)
+        Me.UpDnObject.TabIndex = 1
+        '
+        'Label2
+        '
+        Me.Label2.AutoSize = True
+        Me.Label2.Location = New System.Drawing.Point(12, 42)
+        Me.Label2.Name = "Label2"
+        Me.Label2.TabIndex = 2
+        Me.Label2.Text = "Name"
+        '
+        'txtObjectName
+        '
+        Me.txtObjectName.Location = New System.Drawing.Point(150, 40)
+        Me.txtObjectName.Name = "txtObjectName"
+        Me.txtObjectName.Size = New System.Drawing.Size(120, 20)
+        Me.txtObjectName.TabIndex = 3
+        '
+        'Label3
+        '
+        Me.Label3.AutoSize = True
+        Me.Label3.Location = New System.Drawing.Point(12, 70)
+        Me.Label3.Name = "Label3"
+        Me.Label3.TabIndex = 4
+        Me.Label3.Text = "Location X"
+        '
+        'UpDnLocX
+        '
+        Me.UpDnLocX.Location = New System.Drawing.Point(150, 68)
+        Me.UpDnLocX.Maximum = New Decimal(New Integer() {10000, 0, 0, 0})
+        Me.UpDnLocX.Minimum = New Decimal(New Integer() {0, 0, 0, 0})
+        Me.UpDnLocX.Name = "UpDnLocX"
+        Me.UpDnLocX.Size = New System.Drawing.Size(120, 20)
+        Me.UpDnLocX.TabIndex = 5
+        '
+        'Label4
+        '
+        Me.Label4.AutoSize = True
+        Me.Label4.Location = New System.Drawing.Point(12, 98)
+        Me.Label4.Name = "Label4"
+        Me.Label4.TabIndex = 6
+        Me.Label4.Text = "Location Y"
+        '
+        'UpDnLocY
+        '
+        Me.UpDnLocY.Location = New System.Drawing.Point(150, 96)
+        Me.UpDnLocY.Maximum = New Decimal(New Integer() {10000, 0, 0, 0})
+        Me.UpDnLocY.Minimum = New Decimal(New Integer() {0, 0, 0, 0})
+        Me.UpDnLocY.Name = "UpDnLocY"
+        Me.UpDnLocY.Size = New System.Drawing.Size(120, 20)
+        Me.UpDnLocY.TabIndex = 7
+        '
+        'Label5
+        '
+        Me.Label5.AutoSize = True
+        Me.Label5.Location = New System.Drawing.Point(12, 126)
+        Me.Label5.Name = "Label5"
+        Me.Label5.TabIndex = 8
+        Me.Label5.Text = "Height (mm)"
+        '
+        'UpDnHeight
+        '
+        Me.UpDnHeight.Location = New System.Drawing.Point(150, 124)
+        Me.UpDnHeight.Maximum = New Decimal(New Integer() {10000, 0, 0, 0})
+        Me.UpDnHeight.Minimum = New Decimal(New Integer() {0, 0, 0, 0})
+        Me.UpDnHeight.Name = "UpDnHeight"
+        Me.UpDnHeight.Size = New System.Drawing.Size(120, 20)
+        Me.UpDnHeight.TabIndex = 9
+        '
+        'Label6
+        '
+        Me.Label6.AutoSize = True
+        Me.Label6.Location = New System.Drawing.Point(12, 154)
+        Me.Label6.Name = "Label6"
+        Me.Label6.TabIndex = 10
+        Me.Label6.Text = "Orientation (deg)"
+        '
+        'UpDnOrientation
+        '
+        Me.UpDnOrientation.Location = New System.Drawing.Point(150, 152)
+        Me.UpDnOrientation.Maximum = New Decimal(New Integer() {360, 0, 0, 0})
+        Me.UpDnOrientation.Minimum = New Decimal(New Integer() {0, 0, 0, 0})
+        Me.UpDnOrientation.Name = "UpDnOrientation"
+        Me.UpDnOrientation.Size = New System.Drawing.Size(120, 20)
+        Me.UpDnOrientation.TabIndex = 11
+        '
+        'Label7
+        '
+        Me.Label7.AutoSize = True
+        Me.Label7.Location = New System.Drawing.Point(12, 182)
+        Me.Label7.Name = "Label7"
+        Me.Label7.TabIndex = 12
+        Me.Label7.Text = "Gripper rotation (deg)"
+        '
+        'UpDnRotation
+        '
+        Me.UpDnRotation.Location = New System.Drawing.Point(150, 180)
+        Me.UpDnRotation.Maximum = New Decimal(New Integer() {180, 0, 0, 0})
+        Me.UpDnRotation.Minimum = New Decimal(New Integer() {180, 0, 0, -2147483648})
+        Me.UpDnRotation.Name = "UpDnRotation"
+        Me.UpDnRotation.Size = New System.Drawing.Size(120, 20)
+        Me.UpDnRotation.TabIndex = 13
+        '
+        'Label8
+        '
+        Me.Label8.AutoSize = True
+        Me.Label8.Location = New System.Drawing.Point(12, 210)
+        Me.Label8.Name = "Label8"
+        Me.Label8.TabIndex = 14
+        Me.Label8.Text = "Grip offset X (mm)"
+        '
+        'UpDnGripOffsetX
+        '
+        Me.UpDnGripOffsetX.Location = New System.Drawing.Point(150, 208)
+        Me.UpDnGripOffsetX.Maximum = New Decimal(New Integer() {500, 0, 0, 0})
+        Me.UpDnGripOffsetX.Minimum = New Decimal(New Integer() {500, 0, 0, -2147483648})
+        Me.UpDnGripOffsetX.Name = "UpDnGripOffsetX"
+        Me.UpDnGripOffsetX.Size = New System.Drawing.Size(120, 20)
+        Me.UpDnGripOffsetX.TabIndex = 15
+        '
+        'Label9
+        '
+        Me.Label9.AutoSize = True
+        Me.Label9.Location = New System.Drawing.Point(12, 238)
+        Me.Label9.Name = "Label9"
+        Me.Label9.TabIndex = 16
+        Me.Label9.Text = "Grip offset Y (mm)"
+        '
+        'UpDnGripOffsetY
+        '
+        Me.UpDnGripOffsetY.Location = New System.Drawing.Point(150, 236)
+        Me.UpDnGripOffsetY.Maximum = New Decimal(New Integer() {500, 0, 0, 0})
+        Me.UpDnGripOffsetY.Minimum = New Decimal(New Integer() {500, 0, 0, -2147483648})
+        Me.UpDnGripOffsetY.Name = "UpDnGripOffsetY"
+        Me.UpDnGripOffsetY.Size = New System.Drawing.Size(120, 20)
+        Me.UpDnGripOffsetY.TabIndex = 17
+        '
+        'Label10
+        '
+        Me.Label10.AutoSize = True
+        Me.Label10.Location = New System.Drawing.Point(12, 266)
+        Me.Label10.Name = "Label10"
+        Me.Label10.TabIndex = 18
+        Me.Label10.Text = "Grip offset Z (mm)"
+        '
+        'UpDnGripOffsetZ
+        '
+        Me.UpDnGripOffsetZ.Location = New System.Drawing.Point(150, 264)
+        Me.UpDnGripOffsetZ.Maximum = New Decimal(New Integer() {500, 0, 0, 0})
+        Me.UpDnGripOffsetZ.Minimum = New Decimal(New Integer() {500, 0, 0, -2147483648})
+        Me.UpDnGripOffsetZ.Name = "UpDnGripOffsetZ"
+        Me.UpDnGripOffsetZ.Size = New System.Drawing.Size(120, 20)
+        Me.UpDnGripOffsetZ.TabIndex = 19
+        '
+        'OK_Button
+        '
+        Me.OK_Button.Location = New System.Drawing.Point(195, 292)
+        Me.OK_Button.Name = "OK_Button"
+        Me.OK_Button.Size = New System.Drawing.Size(75, 23)
+        Me.OK_Button.TabIndex = 20
+        Me.OK_Button.Text = "OK"
+        Me.OK_Button.UseVisualStyleBackColor = True
         '
         'frmObjects
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(300, 260)
+        Me.ClientSize = New System.Drawing.Size(290, 327)
+        Me.Controls.Add(Me.Label1)
         Me.Controls.Add(Me.UpDnObject)
+        Me.Controls.Add(Me.Label2)
+        Me.Controls.Add(Me.txtObjectName)
+        Me.Controls.Add(Me.Label3)
+        Me.Controls.Add(Me.UpDnLocX)
+        Me.Controls.Add(Me.Label4)
+        Me.Controls.Add(Me.UpDnLocY)
+        Me.Controls.Add(Me.Label5)
+        Me.Controls.Add(Me.UpDnHeight)
+        Me.Controls.Add(Me.Label6)
+        Me.Controls.Add(Me.UpDnOrientation)
+        Me.Controls.Add(Me.Label7)
+        Me.Controls.Add(Me.UpDnRotation)
+        Me.Controls.Add(Me.Label8)
+        Me.Controls.Add(Me.UpDnGripOffsetX)
+        Me.Controls.Add(Me.Label9)
+        Me.Controls.Add(Me.UpDnGripOffsetY)
+        Me.Controls.Add(Me.Label10)
+        Me.Controls.Add(Me.UpDnGripOffsetZ)
+        Me.Controls.Add(Me.OK_Button)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedToolWindow
         Me.Name = "frmObjects"
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
         Me.Text = "Objects"
+        CType(Me.UpDnObject, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.UpDnLocX, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.UpDnLocY, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.UpDnHeight, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.UpDnOrientation, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.UpDnRotation, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.UpDnGripOffsetX, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.UpDnGripOffsetY, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.UpDnGripOffsetZ, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
         Me.PerformLayout()
 
     End Sub
 
+    Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents UpDnObject As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents txtObjectName As System.Windows.Forms.TextBox
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents UpDnLocX As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents UpDnLocY As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents UpDnHeight As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label6 As System.Windows.Forms.Label
+    Friend WithEvents UpDnOrientation As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label7 As System.Windows.Forms.Label
+    Friend WithEvents UpDnRotation As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label8 As System.Windows.Forms.Label
+    Friend WithEvents UpDnGripOffsetX As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents UpDnGripOffsetY As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Label10 As System.Windows.Forms.Label
+    Friend WithEvents UpDnGripOffsetZ As System.Windows.Forms.NumericUpDown
+    Friend WithEvents OK_Button As System.Windows.Forms.Button
 End Class

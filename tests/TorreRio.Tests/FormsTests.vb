@@ -1,0 +1,199 @@
+Imports System.Threading
+
+''' <summary>
+''' The editors of Configure (Landmarks, Objects) and Tools, Find, opened as their menus open them.
+''' </summary>
+Public Class FormsTests
+
+    <Fact>
+    Public Sub Landmarks_AddedDrawnSavedAndLoadedBack()
+        UiThread.EnsureStarted()
+        Dim strSettings As String = File.ReadAllText(frmTorreRioTop.strDefaultSettingsFile)
+        Dim tlmSaved() As typeLandMark = CType(tlmLandMarkArray.Clone(), typeLandMark())
+        Try
+            UiThread.Run(Sub()
+                             Dim frm = My.MyProject.Forms.frmLandMarkEdit
+                             frm.Show()
+                             frm.Location = New Point(frmTorreRioTop.frmMain.Right + 10, 0)
+                             frm.UpDnLandMark.Value = 120
+                             Application.DoEvents()
+                             Dim ptOnScreen As Point = frmTorreRioTop.frmMain.myMap.PointToScreen(New Point(CInt(50 * sngZoom), CInt(60 * sngZoom)))
+                             Dim colBefore As Color = ftnScreenPixel(ptOnScreen)
+                             frm.txtLandMarkName.Text = "kitchen door"
+                             frm.UpDnLocX.Value = 50
+                             frm.UpDnLocY.Value = 60
+                             frm.UpDnHeight.Value = 400
+                             frm.UpDnValidX.Value = 30
+                             frm.UpDnValidY.Value = 40
+                             frm.UpDnValidWidth.Value = 70
+                             frm.UpDnValidHeight.Value = 50
+                             ' Drawn on the map where the editor places it, in the landmark's colour.
+                             Dim colAfter As Color = ftnScreenPixel(ptOnScreen)
+                             Assert.NotEqual(colBefore, colAfter)
+                             Assert.True(colAfter.B > colAfter.R)
+                             frmTorreRioTop.frmMain.mnuSaveSettings_Click(Nothing, Nothing)
+                             tlmLandMarkArray(120) = Nothing
+                             frmTorreRioTop.frmMain.mnuLoadSettings_Click(Nothing, Nothing)
+                             Assert.Equal("kitchen door", tlmLandMarkArray(120).LandMarkName)
+                             Assert.Equal(50, tlmLandMarkArray(120).LandMarkLocation.X)
+                             Assert.Equal(60, tlmLandMarkArray(120).LandMarkLocation.Y)
+                             Assert.Equal(400, tlmLandMarkArray(120).intLandMarkHeight)
+                             Assert.Equal(New Rectangle(30, 40, 70, 50), tlmLandMarkArray(120).LandMarkValidRegion)
+                             ' Choosing it again shows what was loaded.
+                             frm.UpDnLandMark.Value = 0
+                             frm.UpDnLandMark.Value = 120
+                             Assert.Equal("kitchen door", frm.txtLandMarkName.Text)
+                             Assert.Equal(70D, frm.UpDnValidWidth.Value)
+                             frm.OK_Button.PerformClick()
+                         End Sub)
+        Finally
+            File.WriteAllText(frmTorreRioTop.strDefaultSettingsFile, strSettings)
+            tlmLandMarkArray = tlmSaved
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Objects_EditedSavedLoadedBackAndSelectedByTheArmsFetch()
+        UiThread.EnsureStarted()
+        Dim strSettings As String = File.ReadAllText(frmTorreRioTop.strDefaultSettingsFile)
+        Dim taoSaved() As frmArm.typeArmObject = CType(frmArm.taoObjectArray.Clone(), frmArm.typeArmObject())
+        Dim boolStopSaved As Boolean = boolStop
+        Try
+            UiThread.Run(Sub()
+                             Dim frm = My.MyProject.Forms.frmObjects
+                             frm.Show()
+                             frm.UpDnObject.Value = 30
+                             frm.txtObjectName.Text = "coffee cup"
+                             frm.UpDnLocX.Value = 120
+                             frm.UpDnLocY.Value = 90
+                             frm.UpDnHeight.Value = 750
+                             frm.UpDnOrientation.Value = 270
+                             frm.UpDnRotation.Value = -45
+                             frm.UpDnGripOffsetZ.Value = 12
+                             frmTorreRioTop.frmMain.mnuSaveSettings_Click(Nothing, Nothing)
+                             frmArm.taoObjectArray(30) = Nothing
+                             frmTorreRioTop.frmMain.mnuLoadSettings_Click(Nothing, Nothing)
+                             With frmArm.taoObjectArray(30)
+                                 Assert.Equal("coffee cup", .strName)
+                                 Assert.Equal(120, .tmcLocation.X)
+                                 Assert.Equal(90, .tmcLocation.Y)
+                                 Assert.Equal(750, .intObjectHeight)
+                                 Assert.Equal(270, .intOrientation)
+                                 Assert.Equal(-45, .intRotation)
+                                 Assert.Equal(12, .intGripOffsetZ_mm)
+                             End With
+                             frm.UpDnObject.Value = 0
+                         End Sub)
+            ' The fetch (get object 999 30 ...) run off the UI thread, as when the arm window is not
+            ' open: the editor shown selects the object fetched. With no scanner the errand stops.
+            Dim thdFetch As New Thread(Sub() My.MyProject.Forms.frmArm.subDeliverObjectToDestination(999, 30, tbpBotPose))
+            thdFetch.Start()
+            Assert.True(thdFetch.Join(30000))
+            Assert.True(UiThread.WaitFor(Function() My.MyProject.Forms.frmObjects.UpDnObject.Value = 30 And
+                                             My.MyProject.Forms.frmObjects.txtObjectName.Text = "coffee cup"))
+            UiThread.Run(Sub() My.MyProject.Forms.frmObjects.OK_Button.PerformClick())
+        Finally
+            File.WriteAllText(frmTorreRioTop.strDefaultSettingsFile, strSettings)
+            frmArm.taoObjectArray = taoSaved
+            boolStop = boolStopSaved
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Find_FromTheWindow_AnswersFoundWithWhereOrNotFound()
+        subWithCameraAndAzure(Sub()
+                                  Dim frm = My.MyProject.Forms.frmFind
+                                  UiThread.Run(Sub()
+                                                   frm.Show()
+                                                   frm.txtObjectName.Text = "person"
+                                                   frm.butFind.PerformClick()
+                                               End Sub)
+                                  Assert.True(UiThread.WaitFor(Function() frm.butFind.Enabled))
+                                  Assert.Equal("person found at 300, 160, 100, 200", UiThread.Run(Function() frm.lblResult.Text))
+                                  UiThread.Run(Sub()
+                                                   frm.txtObjectName.Text = "cat"
+                                                   frm.butFind.PerformClick()
+                                               End Sub)
+                                  Assert.True(UiThread.WaitFor(Function() frm.butFind.Enabled, 60000))
+                                  Assert.Equal("cat not found", UiThread.Run(Function() frm.lblResult.Text))
+                                  UiThread.Run(Sub() frm.Close())
+                              End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Find_FromTheApi_AnswersWhereOrNotFound()
+        subWithCameraAndAzure(Sub()
+                                  Assert.Equal("300, 160, 100, 200", ftnApi("find person"))
+                                  Assert.Equal("cat not found", ftnApi("find cat"))
+                              End Sub)
+    End Sub
+
+    Private Shared Function ftnApi(strCommand As String) As String
+        Dim tskReply As Task(Of String) = UiThread.Run(Function() ftnAPICommands(UiThread.strTestPassword & " " & strCommand))
+        Assert.True(UiThread.WaitFor(Function() tskReply.IsCompleted, 60000))
+        Return tskReply.Result
+    End Function
+
+    Private Shared Function ftnScreenPixel(ptOnScreen As Point) As Color
+        Using bmp As New Bitmap(1, 1)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.CopyFromScreen(ptOnScreen, Point.Empty, New Size(1, 1))
+            End Using
+            Return bmp.GetPixel(0, 0)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The camera (./Camera: a person on a white wall) seen through the Vector stand-in, connected
+    ''' as the program connects it, the video window running, and Azure vision pointed at the
+    ''' VisionServer stand-in. All is put back afterwards.
+    ''' </summary>
+    Private Shared Sub subWithCameraAndAzure(actBody As Action)
+        UiThread.EnsureStarted()
+        Dim intPort As Integer = 5600 + Process.GetCurrentProcess().Id Mod 300
+        Dim strServer As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory,
+                                                                "../../../../../stubs/VisionServer/bin/Debug/net48/VisionServer.exe"))
+        Dim procServer As Process = Process.Start(New ProcessStartInfo("mono", """" & strServer & """ " & intPort) With {
+                                                      .UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim strSaved() As String = UiThread.Run(Function() {strVisionEndPoint, strVisionSubscriptionKey})
+        Dim boolSaved() As Boolean = UiThread.Run(Function() {boolEnableAzure, boolVectorSelected, boolSimulatedMovement, boolEnableVideo})
+        Try
+            procServer.StandardOutput.ReadLine()
+            UiThread.Run(Sub()
+                             Directory.CreateDirectory("Camera")
+                             Using bmp As New Bitmap(640, 480)
+                                 Using g As Graphics = Graphics.FromImage(bmp)
+                                     g.Clear(Color.White)
+                                     g.FillRectangle(New SolidBrush(Color.FromArgb(210, 150, 120)), 300, 160, 100, 200)
+                                 End Using
+                                 bmp.Save(Path.Combine("Camera", "person.png"), Imaging.ImageFormat.Png)
+                             End Using
+                             strVisionEndPoint = "http://127.0.0.1:" & intPort & "/"
+                             strVisionSubscriptionKey = "test-key"
+                             boolEnableAzure = True
+                             boolSimulatedMovement = False
+                             boolVectorSelected = True
+                             Assert.True(ftnVectorConnectTop())
+                             boolEnableVideo = True
+                             My.MyProject.Forms.frmVideo.Show()
+                         End Sub)
+            Assert.True(UiThread.WaitFor(Function() boolVideoStarted))
+            actBody()
+        Finally
+            UiThread.Run(Sub()
+                             My.MyProject.Forms.frmVideo.Close()
+                             ftnVectorExit().Wait()
+                             strVisionEndPoint = strSaved(0)
+                             strVisionSubscriptionKey = strSaved(1)
+                             boolEnableAzure = boolSaved(0)
+                             boolVectorSelected = boolSaved(1)
+                             boolSimulatedMovement = boolSaved(2)
+                             boolEnableVideo = boolSaved(3)
+                             Directory.Delete("Camera", True)
+                         End Sub)
+            procServer.Kill()
+            procServer.WaitForExit()
+        End Try
+    End Sub
+
+End Class
