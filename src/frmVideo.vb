@@ -746,9 +746,10 @@ Partial Public Class frmVideo
                 End If
 
                 ' This is the other half of the handshake in subTakePhoto. Saving
-                ' WebCamCapture.jpg and clearing the flag releases the caller's wait.
+                ' WebCamCapture.jpg (in the working folder, where its readers look) and clearing
+                ' the flag releases the caller's wait.
                 If boolTakePhoto Then
-                    imgCurrentFrame.ToBitmap.Save(Application.StartupPath & "\WebCamCapture.jpg", Drawing.Imaging.ImageFormat.Jpeg)
+                    imgCurrentFrame.ToBitmap.Save("./WebCamCapture.jpg", Drawing.Imaging.ImageFormat.Jpeg)
                     boolTakePhoto = False
                 End If
 

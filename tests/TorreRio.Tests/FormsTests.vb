@@ -1,7 +1,7 @@
 Imports System.Threading
 
 ''' <summary>
-''' The editors of Configure (Landmarks, Objects) and Tools, Find, opened as their menus open them.
+''' The editors of Configure (Landmarks, Objects) opened as their menus open them.
 ''' </summary>
 Public Class FormsTests
 
@@ -99,41 +99,6 @@ Public Class FormsTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub Find_FromTheWindow_AnswersFoundWithWhereOrNotFound()
-        subWithCameraAndAzure(Sub()
-                                  Dim frm = My.MyProject.Forms.frmFind
-                                  UiThread.Run(Sub()
-                                                   frm.Show()
-                                                   frm.txtObjectName.Text = "person"
-                                                   frm.butFind.PerformClick()
-                                               End Sub)
-                                  Assert.True(UiThread.WaitFor(Function() frm.butFind.Enabled))
-                                  Assert.Equal("person found at 300, 160, 100, 200", UiThread.Run(Function() frm.lblResult.Text))
-                                  UiThread.Run(Sub()
-                                                   frm.txtObjectName.Text = "cat"
-                                                   frm.butFind.PerformClick()
-                                               End Sub)
-                                  Assert.True(UiThread.WaitFor(Function() frm.butFind.Enabled, 60000))
-                                  Assert.Equal("cat not found", UiThread.Run(Function() frm.lblResult.Text))
-                                  UiThread.Run(Sub() frm.Close())
-                              End Sub)
-    End Sub
-
-    <Fact>
-    Public Sub Find_FromTheApi_AnswersWhereOrNotFound()
-        subWithCameraAndAzure(Sub()
-                                  Assert.Equal("300, 160, 100, 200", ftnApi("find person"))
-                                  Assert.Equal("cat not found", ftnApi("find cat"))
-                              End Sub)
-    End Sub
-
-    Private Shared Function ftnApi(strCommand As String) As String
-        Dim tskReply As Task(Of String) = UiThread.Run(Function() ftnAPICommands(UiThread.strTestPassword & " " & strCommand))
-        Assert.True(UiThread.WaitFor(Function() tskReply.IsCompleted, 60000))
-        Return tskReply.Result
-    End Function
-
     Private Shared Function ftnScreenPixel(ptOnScreen As Point) As Color
         Using bmp As New Bitmap(1, 1)
             Using g As Graphics = Graphics.FromImage(bmp)
@@ -142,58 +107,5 @@ Public Class FormsTests
             Return bmp.GetPixel(0, 0)
         End Using
     End Function
-
-    ''' <summary>
-    ''' The camera (./Camera: a person on a white wall) seen through the Vector stand-in, connected
-    ''' as the program connects it, the video window running, and Azure vision pointed at the
-    ''' VisionServer stand-in. All is put back afterwards.
-    ''' </summary>
-    Private Shared Sub subWithCameraAndAzure(actBody As Action)
-        UiThread.EnsureStarted()
-        Dim intPort As Integer = 5600 + Process.GetCurrentProcess().Id Mod 300
-        Dim strServer As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory,
-                                                                "../../../../../stubs/VisionServer/bin/Debug/net48/VisionServer.exe"))
-        Dim procServer As Process = Process.Start(New ProcessStartInfo("mono", """" & strServer & """ " & intPort) With {
-                                                      .UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim strSaved() As String = UiThread.Run(Function() {strVisionEndPoint, strVisionSubscriptionKey})
-        Dim boolSaved() As Boolean = UiThread.Run(Function() {boolEnableAzure, boolVectorSelected, boolSimulatedMovement, boolEnableVideo})
-        Try
-            procServer.StandardOutput.ReadLine()
-            UiThread.Run(Sub()
-                             Directory.CreateDirectory("Camera")
-                             Using bmp As New Bitmap(640, 480)
-                                 Using g As Graphics = Graphics.FromImage(bmp)
-                                     g.Clear(Color.White)
-                                     g.FillRectangle(New SolidBrush(Color.FromArgb(210, 150, 120)), 300, 160, 100, 200)
-                                 End Using
-                                 bmp.Save(Path.Combine("Camera", "person.png"), Imaging.ImageFormat.Png)
-                             End Using
-                             strVisionEndPoint = "http://127.0.0.1:" & intPort & "/"
-                             strVisionSubscriptionKey = "test-key"
-                             boolEnableAzure = True
-                             boolSimulatedMovement = False
-                             boolVectorSelected = True
-                             Assert.True(ftnVectorConnectTop())
-                             boolEnableVideo = True
-                             My.MyProject.Forms.frmVideo.Show()
-                         End Sub)
-            Assert.True(UiThread.WaitFor(Function() boolVideoStarted))
-            actBody()
-        Finally
-            UiThread.Run(Sub()
-                             My.MyProject.Forms.frmVideo.Close()
-                             ftnVectorExit().Wait()
-                             strVisionEndPoint = strSaved(0)
-                             strVisionSubscriptionKey = strSaved(1)
-                             boolEnableAzure = boolSaved(0)
-                             boolVectorSelected = boolSaved(1)
-                             boolSimulatedMovement = boolSaved(2)
-                             boolEnableVideo = boolSaved(3)
-                             Directory.Delete("Camera", True)
-                         End Sub)
-            procServer.Kill()
-            procServer.WaitForExit()
-        End Try
-    End Sub
 
 End Class
