@@ -10,6 +10,7 @@ Public Class VectorTests
 
     Private Shared boolWorldShortened As Boolean
     Private ReadOnly sngDockTriggerBotBefore As Single = sngDockTriggerBot
+    Private ReadOnly ticCameraResolutionBefore As typeImageCoordinate = ticCameraResolution
 
     Public Sub New()
         UiThread.EnsureStarted()
@@ -24,6 +25,7 @@ Public Class VectorTests
                          boolSimulatedMovement = False : boolLogFileEnable = True : boolDebugVectorIF = True : frmDebug.strLogFileName = "/tmp/wtE_vec.log" 'DEBUG
                          boolStop = False
                          sngDockTriggerBot = 3.6F         ' the Dock window's bot trigger, for Vector's 4 V battery
+                         ticCameraResolution.X = 640 : ticCameraResolution.Y = 360' Video's resolution menu, Vector's camera
                          boolVectorSelected = True
                          ftnVectorConnectTop()
                          subRecalculateVariables()
@@ -41,6 +43,7 @@ Public Class VectorTests
                          boolPauseCommands = False
                          boolStop = False
                          sngDockTriggerBot = sngDockTriggerBotBefore
+                         ticCameraResolution = ticCameraResolutionBefore
                      End Sub)
     End Sub
 
@@ -87,6 +90,132 @@ Public Class VectorTests
         Dim ptEnd = UiThread.Run(Function() ftnMapPoseOfRobot())
         Assert.InRange(Math.Sqrt((ptEnd.X - ptStart.X) ^ 2 + (ptEnd.Y - ptStart.Y) ^ 2), 9, 11)
         subAssertMapFollowsRobot()
+    End Sub
+
+    <Fact>
+    Public Sub KeyboardAndSlamButtons_DriveTheRobot()
+        Dim ptStart = UiThread.Run(Function() ftnMapPoseOfRobot())
+        ' W held for half a second: the wheels run until the key is released
+        UiThread.Run(Sub() frmTorreRioTop.frmMain.BeginInvoke(Sub() My.MyProject.Forms.frmManualControl.Form_KeyDown(Nothing, New KeyEventArgs(Keys.W))))
+        Thread.Sleep(500)
+        UiThread.Run(Sub() My.MyProject.Forms.frmManualControl.Form_KeyUp(Nothing, New KeyEventArgs(Keys.W)))
+        Assert.True(UiThread.WaitFor(Function() Not boolManualControl AndAlso Not avrVector.Status.IsRobotMoving))
+        Dim ptKey = UiThread.Run(Function() ftnMapPoseOfRobot())
+        Assert.True(Math.Abs(ptKey.X - ptStart.X) + Math.Abs(ptKey.Y - ptStart.Y) > 1)
+        ' frmSlam's FWD, left button: 10 in
+        subPoseFromRobot()
+        UiThread.Run(Sub()
+                         Dim frm = My.MyProject.Forms.frmSlam
+                         GetType(frmSlam).GetMethod("butFWD_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                             Invoke(frm, {frm.butFWD, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+                     End Sub)
+        Dim ptSlam = UiThread.Run(Function() ftnMapPoseOfRobot())
+        Assert.InRange(Math.Sqrt((ptSlam.X - ptKey.X) ^ 2 + (ptSlam.Y - ptKey.Y) ^ 2), 9, 11)
+        subAssertMapFollowsRobot()
+    End Sub
+
+    <Fact>
+    Public Sub Battery_RepliesVoltageOnTheStatusLine()
+        Dim strReply = UiThread.Run(Function() ftnSendCommand("battery"))
+        Assert.Matches("^Bot: [34]\.\dV$", strReply)
+        Assert.Equal(strReply, UiThread.Run(Function() strStatusBotVoltage))
+        Assert.InRange(UiThread.Run(Function() sngBotBatteryVoltage), 3.4F, 4.2F)
+    End Sub
+
+    <Fact>
+    Public Sub Speak_SaysTextThroughTheRobot()
+        Dim dtStart = Now
+        ftnApi("speak hello there")
+        Assert.True(Now.Subtract(dtStart).TotalMilliseconds > 300)   ' SayText takes 60 ms a character
+    End Sub
+
+    <Fact>
+    Public Sub Disconnect_IsFoundAndReconnected()
+        UiThread.Run(Sub()
+                         avrVector.Disconnect().Wait()
+                         subCheckForDisconnect()
+                         Assert.True(boolBotConnected)
+                         Assert.True(avrVector.IsConnected And avrVector.Control.HasControl)
+                     End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DockAndUndock_RobotEndsOnItsChargerAndLeavesIt()
+        Dim tmcBefore = tmcDock
+        Try
+            UiThread.Run(Sub() tmcDock = ftnConvertToTMC(12, 75))     ' the charger of VectorWorld.xml
+            ftnApi("dock")
+            Assert.True(UiThread.WaitFor(Function() avrVector.Status.IsOnCharger AndAlso boolDocked, 60000))
+            UiThread.Run(Sub() ftnSendCommand("undock"))
+            Assert.False(UiThread.Run(Function() avrVector.Status.IsOnCharger Or boolDocked))
+        Finally
+            UiThread.Run(Sub() tmcDock = tmcBefore)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Clean_DrivesItsLanes()
+        Dim lstPoses As New List(Of PointF)
+        Dim ptStart = UiThread.Run(Function() ftnMapPoseOfRobot())
+        ftnApi("clean")
+        Dim dtEnd = Now.AddSeconds(40)
+        Do
+            Thread.Sleep(100)
+            lstPoses.Add(UiThread.Run(Function() ftnMapPoseOfRobot()))
+        Loop Until UiThread.Run(Function() strStatusDriving = "Cleaning Complete") Or Now > dtEnd
+        Assert.Equal("Cleaning Complete", UiThread.Run(Function() strStatusDriving))
+        ' first lane 600 mm ahead, the robot's sweep spans the longest lane (845 mm = 33 in)
+        Assert.InRange(lstPoses.Max(Function(p) Math.Sqrt((p.X - ptStart.X) ^ 2 + (p.Y - ptStart.Y) ^ 2)), 23, 40)
+    End Sub
+
+    <Fact>
+    Public Sub DrawFile_SquareReturnsNearItsStartAndArcMoves()
+        Dim strFile = Path.Combine(Path.GetTempPath(), "square." & Guid.NewGuid().ToString() & ".gcode")
+        File.WriteAllText(strFile, "G0 X0 Y0 F5" & vbCrLf & "G1 X4 Y0" & vbCrLf & "G1 X4 Y4" & vbCrLf & "G1 X0 Y4" & vbCrLf & "G1 X0 Y0" & vbCrLf & "M2" & vbCrLf & "G2 X2 Y2 I1 J1" & vbCrLf)
+        Dim strGcode = File.ReadAllText(strFile)
+        File.Delete(strFile)
+        Dim p0 = UiThread.Run(Function() avrVector.Pose)
+        Assert.True(UiThread.Run(Function() modGcode.ftnGCode_Top(strGcode)).Result)
+        Dim p1 = UiThread.Run(Function() avrVector.Pose)
+        Assert.InRange(Math.Sqrt((p1.Position.X - p0.Position.X) ^ 2 + (p1.Position.Y - p0.Position.Y) ^ 2), 0, 25)
+        ' the arc after the end code
+        Assert.True(UiThread.Run(Function() modGcode.ftnGCode_Top(strGcode.Substring(strGcode.IndexOf("G2")))).Result)
+        Dim p2 = UiThread.Run(Function() avrVector.Pose)
+        Assert.True(Math.Sqrt((p2.Position.X - p1.Position.X) ^ 2 + (p2.Position.Y - p1.Position.Y) ^ 2) > 20)
+    End Sub
+
+    <Fact>
+    Public Sub Pong_PaddleFromProximityScreenUpdatedTouchRestarts()
+        UiThread.Run(Sub() My.MyProject.Forms.frmPong.Show())
+        Try
+            Assert.True(UiThread.WaitFor(Function() avrVector.Screen.LastImage IsNot Nothing, 5000))
+            Assert.Equal(184 * 96 * 3, UiThread.Run(Function() avrVector.Screen.LastImage.Length))
+            Assert.Equal(UiThread.Run(Function() My.MyProject.Forms.frmPong.ftnPlayerPaddlePosition()), UiThread.Run(Function() My.MyProject.Forms.frmPong.lblPaddleRight.Top))
+            UiThread.Run(Sub() My.MyProject.Forms.frmPong.lblLeftScore.Text = "3")
+            File.WriteAllText("VectorTouch", "")
+            Assert.True(UiThread.WaitFor(Function() My.MyProject.Forms.frmPong.lblLeftScore.Text = "0", 5000))
+        Finally
+            File.Delete("VectorTouch")
+            UiThread.Run(Sub() My.MyProject.Forms.frmPong.Close())
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Localize_GivesThePoseFromTheCubesInView()
+        UiThread.Run(Sub()
+                         ' face the east wall's cubes, the map pose 6 in off
+                         avrVector.Behavior.TurnInPlace(0, 0, 0, 0, True, 0).Wait()
+                     End Sub)
+        subPoseFromRobot()
+        UiThread.Run(Sub()
+                         tbpBotPose.Location.X += 6
+                         tbpBotPose.LocationUncertainty = ftnConvertToTMC(12, 12)
+                         tbpBotPose.OrientationUncertainty = 15
+                         ftnVectorCaptureCameraImage()
+                     End Sub)
+        Dim strReply = ftnApi("localize")
+        Assert.StartsWith("Pose = ", strReply)
+        subAssertMapFollowsRobot(3)
     End Sub
 
 End Class
