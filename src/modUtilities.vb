@@ -84,7 +84,7 @@ Module modUtilities
     ''' </summary>
     Public Function ftnP1ToP2Angle(ByRef tmcP1 As typeMapCoordinate, ByRef tmcP2 As typeMapCoordinate) As Single
         If (tmcP1.X = tmcP2.X) Then
-            ftnP1ToP2Angle = 90
+            ftnP1ToP2Angle = If(tmcP1.Y < tmcP2.Y, 270, 90)
         Else
             ' 57.29578 converts radians to degrees. The atan of |dy/dx| lies in 0..90, and the
             ' branches below move it into its quadrant.

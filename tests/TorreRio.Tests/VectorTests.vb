@@ -22,7 +22,7 @@ Public Class VectorTests
                              xdWorld.Save("VectorWorld.xml")
                              boolWorldShortened = True
                          End If
-                         boolSimulatedMovement = False : boolLogFileEnable = True : boolDebugVectorIF = True : frmDebug.strLogFileName = "/tmp/wtE_vec.log" 'DEBUG
+                         boolSimulatedMovement = False
                          boolStop = False
                          sngDockTriggerBot = 3.6F         ' the Dock window's bot trigger, for Vector's 4 V battery
                          ticCameraResolution.X = 640 : ticCameraResolution.Y = 360' Video's resolution menu, Vector's camera
@@ -171,17 +171,22 @@ Public Class VectorTests
     <Fact>
     Public Sub DrawFile_SquareReturnsNearItsStartAndArcMoves()
         Dim strFile = Path.Combine(Path.GetTempPath(), "square." & Guid.NewGuid().ToString() & ".gcode")
-        File.WriteAllText(strFile, "G0 X0 Y0 F5" & vbCrLf & "G1 X4 Y0" & vbCrLf & "G1 X4 Y4" & vbCrLf & "G1 X0 Y4" & vbCrLf & "G1 X0 Y0" & vbCrLf & "M2" & vbCrLf & "G2 X2 Y2 I1 J1" & vbCrLf)
+        File.WriteAllText(strFile, "G0 X0 Y0 F5" & vbCrLf & "G1 X50 Y0" & vbCrLf & "G1 X50 Y50" & vbCrLf & "G1 X0 Y50" & vbCrLf & "G1 X0 Y0" & vbCrLf & "M2" & vbCrLf & "G2 X50 Y0 I25 J0" & vbCrLf)
         Dim strGcode = File.ReadAllText(strFile)
         File.Delete(strFile)
-        Dim p0 = UiThread.Run(Function() avrVector.Pose)
+        ' the pen sits sngPenToBotCenter_mm ahead of the robot's centre
+        Dim fncPen = Function()
+                         Dim p = avrVector.Pose
+                         Return New PointF(p.Position.X + sngPenToBotCenter_mm * Math.Cos(p.Rotation.AngleZ), p.Position.Y + sngPenToBotCenter_mm * Math.Sin(p.Rotation.AngleZ))
+                     End Function
+        Dim pt0 = UiThread.Run(fncPen)
         Assert.True(UiThread.Run(Function() modGcode.ftnGCode_Top(strGcode)).Result)
-        Dim p1 = UiThread.Run(Function() avrVector.Pose)
-        Assert.InRange(Math.Sqrt((p1.Position.X - p0.Position.X) ^ 2 + (p1.Position.Y - p0.Position.Y) ^ 2), 0, 25)
-        ' the arc after the end code
+        Dim pt1 = UiThread.Run(fncPen)
+        Assert.InRange(Math.Sqrt((pt1.X - pt0.X) ^ 2 + (pt1.Y - pt0.Y) ^ 2), 0, 5)
+        ' the arc after the end code moves the pen
         Assert.True(UiThread.Run(Function() modGcode.ftnGCode_Top(strGcode.Substring(strGcode.IndexOf("G2")))).Result)
-        Dim p2 = UiThread.Run(Function() avrVector.Pose)
-        Assert.True(Math.Sqrt((p2.Position.X - p1.Position.X) ^ 2 + (p2.Position.Y - p1.Position.Y) ^ 2) > 20)
+        Dim pt2 = UiThread.Run(fncPen)
+        Assert.True(Math.Sqrt((pt2.X - pt1.X) ^ 2 + (pt2.Y - pt1.Y) ^ 2) > 20)
     End Sub
 
     <Fact>
@@ -216,6 +221,24 @@ Public Class VectorTests
         Dim strReply = ftnApi("localize")
         Assert.StartsWith("Pose = ", strReply)
         subAssertMapFollowsRobot(3)
+    End Sub
+
+    <Fact>
+    Public Sub PickUpAndPutDown_TheLightCube()
+        Dim taoBefore = frmArm.taoObjectArray(1)
+        Try
+            ' object 1 = the light cube of VectorWorld.xml, map (100, 111), approached facing 270
+            UiThread.Run(Sub()
+                             frmArm.taoObjectArray(1).tmcLocation = ftnConvertToTMC(100, 111)
+                             frmArm.taoObjectArray(1).intOrientation = 270
+                         End Sub)
+            ftnApi("pick up 1")
+            Assert.True(UiThread.WaitFor(Function() avrVector.Status.IsCarryingBlock, 90000), UiThread.Run(Function() avrVector.Pose.Position.X & " " & avrVector.Pose.Position.Y & " " & avrVector.Pose.Rotation.AngleZ & " map " & tbpBotPose.Location.X & " " & tbpBotPose.Location.Y & " " & tbpBotPose.Orientation))
+            ftnApi("put down 1")
+            Assert.True(UiThread.WaitFor(Function() Not avrVector.Status.IsCarryingBlock, 20000))
+        Finally
+            UiThread.Run(Sub() frmArm.taoObjectArray(1) = taoBefore)
+        End Try
     End Sub
 
 End Class
