@@ -24,19 +24,20 @@ Public Class VectorTests
                          End If
                          boolSimulatedMovement = False
                          boolStop = False
+                         boolManualControl = False : boolLocalizationInProgress = False
                          sngDockTriggerBot = 3.6F         ' the Dock window's bot trigger, for Vector's 4 V battery
                          ticCameraResolution.X = 640 : ticCameraResolution.Y = 360' Video's resolution menu, Vector's camera
                          boolVectorSelected = True
-                         ftnVectorConnectTop()
-                         subRecalculateVariables()
                      End Sub)
-        Assert.True(UiThread.Run(Function() boolBotConnected AndAlso avrVector.IsConnected AndAlso avrVector.Control.HasControl))
+        ' as the menu does; again while a reconnect left by an earlier test still runs
+        Assert.True(UiThread.WaitFor(Function() ftnVectorConnectTop() AndAlso avrVector.IsConnected AndAlso avrVector.Control.HasControl, 30000))
+        UiThread.Run(Sub() subRecalculateVariables())
         subPoseFromRobot()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         UiThread.Run(Sub()
-                         avrVector.Motors.StopAllMotors()
+                         If avrVector.IsConnected Then avrVector.Motors.StopAllMotors()
                          avrVector.Disconnect().Wait()
                          boolBotConnected = False
                          boolVectorSelected = False
@@ -238,6 +239,40 @@ Public Class VectorTests
             Assert.True(UiThread.WaitFor(Function() Not avrVector.Status.IsCarryingBlock, 20000))
         Finally
             UiThread.Run(Sub() frmArm.taoObjectArray(1) = taoBefore)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GetSnack_DrivesToTheSnackDeliversAndDocks()
+        Dim taoBefore = frmArm.taoObjectArray(1)
+        Dim tmcBefore = tmcDock
+        Dim sngNearest As Double = Double.MaxValue, boolDone As Boolean
+        Dim thdTrack As New Thread(Sub()
+                                       Do Until boolDone
+                                           Dim p = avrVector.Pose
+                                           sngNearest = Math.Min(sngNearest, Math.Sqrt((p.Position.X - 2540) ^ 2 + (p.Position.Y - 1000) ^ 2))
+                                           Thread.Sleep(50)
+                                       Loop
+                                   End Sub)
+        Try
+            UiThread.Run(Sub()
+                             frmArm.taoObjectArray(1).tmcLocation = ftnConvertToTMC(100, 111)    ' the snack: VectorWorld.xml's light cube
+                             frmArm.taoObjectArray(1).intOrientation = 270
+                             tmcDock = ftnConvertToTMC(12, 75)
+                         End Sub)
+            thdTrack.Start()
+            ftnApi("get snack 1 100 80 0")
+            Assert.True(UiThread.WaitFor(Function() avrVector.Status.IsOnCharger, 90000))
+            boolDone = True
+            thdTrack.Join()
+            Assert.InRange(sngNearest, 0, 120)
+        Finally
+            boolDone = True
+            UiThread.Run(Sub()
+                             ftnSendCommand("undock")
+                             frmArm.taoObjectArray(1) = taoBefore
+                             tmcDock = tmcBefore
+                         End Sub)
         End Try
     End Sub
 
