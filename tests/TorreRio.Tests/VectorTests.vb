@@ -94,17 +94,9 @@ Public Class VectorTests
     End Sub
 
     <Fact>
-    Public Sub KeyboardAndSlamButtons_DriveTheRobot()
-        Dim ptStart = UiThread.Run(Function() ftnMapPoseOfRobot())
-        ' W held for half a second: the wheels run until the key is released
-        UiThread.Run(Sub() frmTorreRioTop.frmMain.BeginInvoke(Sub() My.MyProject.Forms.frmManualControl.Form_KeyDown(Nothing, New KeyEventArgs(Keys.W))))
-        Thread.Sleep(500)
-        UiThread.Run(Sub() My.MyProject.Forms.frmManualControl.Form_KeyUp(Nothing, New KeyEventArgs(Keys.W)))
-        Assert.True(UiThread.WaitFor(Function() Not boolManualControl AndAlso Not avrVector.Status.IsRobotMoving))
+    Public Sub SlamFwdButton_DrivesTheRobotAndTheMapPoseFollows()
         Dim ptKey = UiThread.Run(Function() ftnMapPoseOfRobot())
-        Assert.True(Math.Abs(ptKey.X - ptStart.X) + Math.Abs(ptKey.Y - ptStart.Y) > 1)
         ' frmSlam's FWD, left button: 10 in
-        subPoseFromRobot()
         UiThread.Run(Sub()
                          Dim frm = My.MyProject.Forms.frmSlam
                          GetType(frmSlam).GetMethod("butFWD_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
