@@ -14,15 +14,22 @@ Friend Module UiThread
     Private Function ftnStartUiThread() As Form
         Dim frmHidden As Form = Nothing
         Dim evtReady As New ManualResetEventSlim(False)
+        Dim exStart As Exception = Nothing
         Dim thdUi As New Thread(Sub()
-                                    frmHidden = New Form With {.ShowInTaskbar = False}
-                                    Dim hwnd = frmHidden.Handle
-                                    evtReady.Set()
-                                    Application.Run()
+                                    Try
+                                        frmHidden = New Form With {.ShowInTaskbar = False}
+                                        Dim hwnd = frmHidden.Handle
+                                    Catch ex As Exception
+                                        exStart = ex
+                                    Finally
+                                        evtReady.Set()
+                                    End Try
+                                    If exStart Is Nothing Then Application.Run()
                                 End Sub) With {.IsBackground = True}
         thdUi.SetApartmentState(ApartmentState.STA)
         thdUi.Start()
-        evtReady.Wait()
+        If Not evtReady.Wait(60000) Then Throw New TimeoutException("the UI thread did not start")
+        If exStart IsNot Nothing Then Throw New InvalidOperationException("the UI thread did not start", exStart)
         Return frmHidden
     End Function
 
