@@ -715,7 +715,8 @@ Partial Public Class frmVideo
                         imgTemp = New Image(Of Bgr, Byte)(32, 96)
                         ' The webcam frame is scaled to 184x136, then rows 20 to 115 are cut out
                         ' to give the 184x96 image sent to Vector's screen.
-                        bmpTemp = grabber.QueryFrame.Resize(184, 136, CvEnum.INTER.CV_INTER_CUBIC).GetSubRect(New Rectangle(0, 20, 184, 96)).ToBitmap.Clone(New Rectangle(0, 0, 184, 96), System.Drawing.Imaging.PixelFormat.Format32bppArgb)
+                        ' New Bitmap gives the 32 bpp that ftnConvertBitMapToRGB needs (Mono's Clone keeps 24 bpp).
+                        bmpTemp = New System.Drawing.Bitmap(grabber.QueryFrame.Resize(184, 136, CvEnum.INTER.CV_INTER_CUBIC).GetSubRect(New Rectangle(0, 20, 184, 96)).ToBitmap)
                         Await avrVector.Screen.DisplayImageRgb24(ftnConvertBitMapToRGB(bmpTemp), 0, False)
                     End If
                 Else
@@ -791,6 +792,7 @@ Partial Public Class frmVideo
         Else
             subSpeak("play phrase fail")
         End If
+        Return strOutput
     End Function
 
     Private Async Function ftnDescribeMe_Click() As Task(Of String) Handles mnuDescribePerson.Click

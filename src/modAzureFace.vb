@@ -4,8 +4,8 @@ Imports Microsoft.Azure.CognitiveServices.Vision.Face.Models
 Module modAzureFace
 
     ''' <summary>
-    ''' Created once when the module loads, with the subscription key. Every call sets Endpoint
-    ''' again before it uses the client.
+    ''' Created when the module loads and again by each subAzureFaceLoad, with the subscription key
+    ''' of that moment. Every call sets Endpoint again before it uses the client.
     ''' </summary>
     Dim faceClient As IFaceClient = New FaceClient(New Microsoft.Azure.CognitiveServices.Vision.Face.ApiKeyServiceClientCredentials(strFaceSubscriptionKey))
     Dim personGroupId As String = Guid.NewGuid.ToString
@@ -73,6 +73,7 @@ Module modAzureFace
                         boolTrained_Azure = False
                         boolAzureFaceLoadBusy = True
                         frmDebug.subWriteLogs(ftnElapsedTimeS() & " subAzureFaceLoad  : START ")
+                        faceClient = New FaceClient(New Microsoft.Azure.CognitiveServices.Vision.Face.ApiKeyServiceClientCredentials(strFaceSubscriptionKey))
                         faceClient.Endpoint = strFaceEndPoint
                         ' CREATE EMPTY PERSON GROUP
                         personGroupId = Guid.NewGuid.ToString

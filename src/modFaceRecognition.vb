@@ -813,7 +813,7 @@ Public Module modFaceRecognition
                 Else
                     '
                     If tvcFaceRecognized.rect.Height > 36 And Now.Subtract(timeAzureRecognition).TotalSeconds > 3 Then ' then we need to see if Azure can identify it.
-                        imgCurrentFrame.ToBitmap().Save(Convert.ToString((Application.StartupPath & "./WebCamCapture.jpg")), System.Drawing.Imaging.ImageFormat.Jpeg)
+                        imgCurrentFrame.ToBitmap().Save(Convert.ToString((Application.StartupPath & "/WebCamCapture.jpg")), System.Drawing.Imaging.ImageFormat.Jpeg)
                         tvcFaceRecognized = Await ftnAzureIdentify("./WebCamCapture.jpg")
                         Call subFaceRecognitionPostProcess(imgCurrentFrame, tvcFaceRecognized)
                         timeAzureRecognition = Now
