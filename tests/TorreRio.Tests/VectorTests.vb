@@ -137,7 +137,7 @@ Public Class VectorTests
         Dim tmcBefore = tmcDock
         Try
             UiThread.Run(Sub() tmcDock = ftnConvertToTMC(12, 75))     ' the charger of VectorWorld.xml
-            ftnApi("dock")
+            UiThread.Run(Sub() frmTorreRioTop.frmMain.mnuDock.PerformClick())     ' Tools → Dock
             Assert.True(UiThread.WaitFor(Function() avrVector.Status.IsOnCharger AndAlso boolDocked, 60000))
             UiThread.Run(Sub() ftnSendCommand("undock"))
             Assert.False(UiThread.Run(Function() avrVector.Status.IsOnCharger Or boolDocked))
@@ -211,8 +211,8 @@ Public Class VectorTests
                          tbpBotPose.OrientationUncertainty = 15
                          ftnVectorCaptureCameraImage()
                      End Sub)
-        Dim strReply = ftnApi("localize")
-        Assert.StartsWith("Pose = ", strReply)
+        UiThread.Run(Sub() frmTorreRioTop.frmMain.mnuLocalize.PerformClick())     ' Tools → Localize, on a thread
+        Assert.True(UiThread.WaitFor(Function() Math.Abs(tbpBotPose.Location.X - ftnMapPoseOfRobot().X) <= 3, 30000))
         subAssertMapFollowsRobot(3)
     End Sub
 
