@@ -10,23 +10,31 @@ Imports System.Text
 Public Class classAPI1Server
 
     Public Shared Sub subMain()
+        subListen("classAPI1Server", intAPI1Port, AddressOf subServeClient)
+    End Sub
+
+    ''' <summary>
+    ''' Listens on the loopback port and serves each client on a thread of its own until shutdown;
+    ''' both API servers run here.
+    ''' </summary>
+    Friend Shared Sub subListen(strServer As String, intPort As Integer, actServe As Action(Of typeSocketClass))
         Dim tcpListener As TcpListener
         Try
-            tcpListener = New TcpListener(IPAddress.Loopback, intAPI1Port)
+            tcpListener = New TcpListener(IPAddress.Loopback, intPort)
             tcpListener.Start()
-            frmDebug.subWriteLogs(ftnElapsedTimeS() & " classAPI1Server : listening on port " & intAPI1Port)
+            frmDebug.subWriteLogs(ftnElapsedTimeS() & " " & strServer & " : listening on port " & intPort)
         Catch ex As Exception
             ' e.g. the port is in use: the program goes on without this server
-            frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in classAPI1Server port " & intAPI1Port & " :  " & ex.ToString)
+            frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in " & strServer & " port " & intPort & " :  " & ex.ToString)
             Exit Sub
         End Try
         Do While Not boolShutDown
             Try
                 Dim tscClient As New typeSocketClass With {.workSocket = tcpListener.AcceptSocket()}
-                Dim thdClient As New Threading.Thread(Sub() subServeClient(tscClient)) With {.IsBackground = True}
+                Dim thdClient As New Threading.Thread(Sub() actServe(tscClient)) With {.IsBackground = True}
                 thdClient.Start()
             Catch ex As Exception
-                frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in classAPI1Server.subMain :  " & ex.ToString)
+                frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in " & strServer & ".subMain :  " & ex.ToString)
             End Try
         Loop
         tcpListener.Stop()

@@ -10,26 +10,7 @@ Imports System.Text
 Public Class classAPI2Server
 
     Public Shared Sub subMain()
-        Dim tcpListener As TcpListener
-        Try
-            tcpListener = New TcpListener(IPAddress.Loopback, intAPI2Port)
-            tcpListener.Start()
-            frmDebug.subWriteLogs(ftnElapsedTimeS() & " classAPI2Server : listening on port " & intAPI2Port)
-        Catch ex As Exception
-            ' e.g. the port is in use: the program goes on without this server
-            frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in classAPI2Server port " & intAPI2Port & " :  " & ex.ToString)
-            Exit Sub
-        End Try
-        Do While Not boolShutDown
-            Try
-                Dim tscClient As New typeSocketClass With {.workSocket = tcpListener.AcceptSocket()}
-                Dim thdClient As New Threading.Thread(Sub() subServeRequest(tscClient)) With {.IsBackground = True}
-                thdClient.Start()
-            Catch ex As Exception
-                frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in classAPI2Server.subMain :  " & ex.ToString)
-            End Try
-        Loop
-        tcpListener.Stop()
+        classAPI1Server.subListen("classAPI2Server", intAPI2Port, AddressOf subServeRequest)
     End Sub
 
     Private Shared Sub subServeRequest(tscClient As typeSocketClass)
