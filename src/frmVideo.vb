@@ -702,6 +702,9 @@ Partial Public Class frmVideo
             ' overlapping ticks and must be cleared on every exit path.
             If boolEnableVideo And boolVideoStarted And boolFrameGrabberIsBusy = False And boolSimulatedMovement = False And boolBotConnected Then
                 boolFrameGrabberIsBusy = True
+                ' Stopped while a frame is processed: Mono's DoEvents (in subWait_ms) fires a timer that is due
+                ' again and never returns while frames take longer than the interval.
+                timerFrameCapture.Stop()
 
                 subMenuConfig()
                 mnuTrainWebcam.Checked = intNumberOfImagesToRecord > 0
@@ -759,6 +762,7 @@ Partial Public Class frmVideo
                 subGuardMode()
 
                 boolFrameGrabberIsBusy = False
+                timerFrameCapture.Start()
 
             ElseIf boolEnableVideo = False Then
                 Me.Close()
