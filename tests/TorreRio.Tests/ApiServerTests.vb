@@ -1,7 +1,5 @@
 Imports System.Net
 Imports System.Net.Http
-Imports System.Net.Sockets
-Imports System.Text
 
 ''' <summary>
 ''' The API servers of the running program: plain lines over TCP (API #1) and HTTP POST (API #2) on
@@ -10,33 +8,6 @@ Imports System.Text
 Public Class ApiServerTests
 
     Private Shared ReadOnly strPw As String = UiThread.strTestPassword
-
-    ''' <summary>Sends lines to API #1 and returns what came back up to the last "OK >".</summary>
-    Private Shared Function ftnSendLines(intPort As Integer, ParamArray strLines() As String) As String
-        Dim dtEnd As DateTime = Now.AddSeconds(20)
-        Dim tcpClient As TcpClient = Nothing
-        Do Until tcpClient IsNot Nothing
-            Try
-                tcpClient = New TcpClient("127.0.0.1", intPort)
-            Catch ex As SocketException When Now < dtEnd
-                Threading.Thread.Sleep(200)
-            End Try
-        Loop
-        Using tcpClient
-            tcpClient.ReceiveTimeout = 20000
-            Dim stmClient = tcpClient.GetStream()
-            Dim byteLines = Encoding.ASCII.GetBytes(String.Join(vbCrLf, strLines) & vbCrLf)
-            stmClient.Write(byteLines, 0, byteLines.Length)
-            Dim sbReply As New StringBuilder
-            Dim byteBuffer(4095) As Byte
-            Do Until Text.RegularExpressions.Regex.Matches(sbReply.ToString, "OK >").Count = strLines.Length
-                Dim intBytes = stmClient.Read(byteBuffer, 0, byteBuffer.Length)
-                If intBytes = 0 Then Exit Do
-                sbReply.Append(Encoding.ASCII.GetString(byteBuffer, 0, intBytes))
-            Loop
-            Return sbReply.ToString
-        End Using
-    End Function
 
     Private Shared Function ftnSend(ParamArray strLines() As String) As String
         UiThread.EnsureStarted()
@@ -176,36 +147,16 @@ Public Class ApiServerTests
     ''' </summary>
     <Fact>
     Public Sub Shutdown_ClosesTheProgram()
-        Dim strBin As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim strWork As String = Path.Combine(Path.GetTempPath(), "TorreRio.Shutdown." & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(strWork)
-        For Each strFile In {"TorreRio_Map.bmp", "haarcascade_frontalface_alt2.xml"}
-            File.Copy(Path.Combine(strBin, strFile), Path.Combine(strWork, strFile))
-        Next
-        Dim intPorts() As Integer = {ftnFreePort(), ftnFreePort()}
-        Dim xdSettings = XDocument.Load(Path.Combine(strBin, "TorreRio_Settings.xml"))
-        xdSettings.Root.Element("xml_strApiPassword").Value = strPw
-        xdSettings.Root.Element("xml_intAPI1Port").Value = intPorts(0).ToString
-        xdSettings.Root.Element("xml_intAPI2Port").Value = intPorts(1).ToString
-        xdSettings.Save(Path.Combine(strWork, "TorreRio_Settings.xml"))
-        Dim psiProgram As New ProcessStartInfo("mono", """" & Path.Combine(strBin, "TorreRio.exe") & """") With {
-            .WorkingDirectory = strWork, .UseShellExecute = False}
-        psiProgram.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using prcProgram As Process = Process.Start(psiProgram)
+        Dim intPort As Integer
+        Dim strWork As String = ftnMakeFolder("Shutdown", Nothing, intPort)
+        Using prcProgram As Process = ftnStart(strWork, Nothing)
             Try
-                Assert.EndsWith("OK >" & vbCrLf, ftnSendLines(intPorts(0), strPw & " shutdown"))
+                Assert.EndsWith("OK >" & vbCrLf, ftnSendLines(intPort, strPw & " shutdown"))
                 Assert.True(prcProgram.WaitForExit(20000))
             Finally
                 If Not prcProgram.HasExited Then prcProgram.Kill()
             End Try
         End Using
     End Sub
-
-    Private Shared Function ftnFreePort() As Integer
-        Dim tcpListener As New TcpListener(IPAddress.Loopback, 0)
-        tcpListener.Start()
-        ftnFreePort = CType(tcpListener.LocalEndpoint, IPEndPoint).Port
-        tcpListener.Stop()
-    End Function
 
 End Class

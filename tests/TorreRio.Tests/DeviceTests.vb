@@ -41,14 +41,6 @@ Public Class DeviceTests
         End Sub
     End Class
 
-    Private Shared Function ftnStubFolder(strName As String) As String
-        Dim strDir As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(strDir, "stubs", strName))
-            strDir = Path.GetDirectoryName(strDir.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        Return Path.Combine(strDir, "stubs", strName)
-    End Function
-
     ''' <summary>
     ''' Puts the ticcmd stand-in on PATH, with fresh controllers (a state folder of their own).
     ''' </summary>
