@@ -340,7 +340,8 @@ Public Module modFaceRecognition
         '
 
         avgFaceArray = grayframe.DetectHaarCascade(Face, 1.3, 4, CvEnum.HAAR_DETECTION_TYPE.DO_CANNY_PRUNING, New Size(20, 20))(0)   ' 20, 20 are good constants here
-        Call subWait_ms(10)
+        ' A pause without DoEvents: this runs inside a frame, and an API command run here waited for that frame.
+        Threading.Thread.Sleep(10)
 
         Return avgFaceArray
 

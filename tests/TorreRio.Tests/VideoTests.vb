@@ -32,11 +32,13 @@ Public Class VideoTests
     End Sub
 
     <Fact>
-    Public Sub WhoAmI_NamesTheTrainedFaceInAnotherFrame_NoFaceNoName()
+    Public Sub WhoAmI_NamesTheTrainedFaceInAnotherFrame_NoFaceSeesNoOne()
         vp.subSetFrame(VideoProgram.bmpOtherFace())
         Assert.Equal("lionel", vp.ftnApi("who am i"))
+        ' No face: the program says it sees no one and answers the name it holds for no face.
         vp.subSetFrame(VideoProgram.bmpShapes())
-        Assert.Equal("", vp.ftnApi("who am i"))
+        Assert.Equal("unidentified", vp.ftnApi("who am i"))
+        Assert.Matches("ftnWhoAmI: I see no one unidentified, 0, 0", vp.ftnLog())
     End Sub
 
     ''' <summary>With Vector connected, the robot says the text (the program logs it).</summary>
@@ -77,7 +79,7 @@ Public Class VideoTests
     <Fact>
     Public Sub Find_PersonFoundWithWhere_BallNotFound()
         vp.subSetFrame(VideoProgram.bmpShapes())
-        Assert.Matches("^\d+, \d+, \d+, \d+$", vp.ftnApi("find person"))
+        Assert.Equal("100, 60, 80, 224", vp.ftnApi("find person"))
         Assert.Equal("ball not found", vp.ftnApi("find ball"))
     End Sub
 
@@ -145,7 +147,7 @@ Public Class VideoProgram
         Return True
     End Function
 
-    ''' <summary>Shows this frame alone in the camera folder (written aside, then renamed in).</summary>
+    ''' <summary>Shows this frame alone in the camera folder (written aside, then renamed in), and waits for it to be seen.</summary>
     Sub subSetFrame(bmpFrame As Bitmap)
         Dim strCamera As String = Path.Combine(strWork, "Camera")
         Directory.CreateDirectory(strCamera)
@@ -153,7 +155,8 @@ Public Class VideoProgram
         bmpFrame.Save(strTemp, Imaging.ImageFormat.Png)
         For Each strFile In Directory.GetFiles(strCamera, "*.png") : File.Delete(strFile) : Next
         File.Move(strTemp, Path.Combine(strCamera, "frame" & Guid.NewGuid().ToString("N") & ".png"))
-        Threading.Thread.Sleep(300)
+        ' A frame with face detection takes about a second here: the next two are of this picture.
+        Threading.Thread.Sleep(2000)
     End Sub
 
     ''' <summary>The photo: one face.</summary>
