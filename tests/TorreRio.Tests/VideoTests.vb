@@ -64,10 +64,12 @@ Public Class VideoTests
         Assert.Matches("0\.\d+ red object \d+ \d+ \d+ \d+", strReply)
     End Sub
 
+    ''' <summary>The objects seen are spoken (by Vector here), after the reply.</summary>
     <Fact>
-    Public Sub IdentifyObjects_Runs()
+    Public Sub IdentifyObjects_SpeaksTheObjectsSeen()
         vp.subSetFrame(VideoProgram.bmpShapes())
         Assert.Equal("", vp.ftnApi("identify objects"))
+        Assert.True(VideoProgram.ftnWaitFor(Function() vp.ftnLog().Contains("ftnVectorSpeak :   I see a red object")))
     End Sub
 
     <Fact>
