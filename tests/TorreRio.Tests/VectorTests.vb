@@ -124,12 +124,12 @@ Public Class VectorTests
 
     <Fact>
     Public Sub Disconnect_IsFoundAndReconnected()
-        UiThread.Run(Sub()
-                         avrVector.Disconnect().Wait()
-                         subCheckForDisconnect()
-                         Assert.True(boolBotConnected)
-                         Assert.True(avrVector.IsConnected And avrVector.Control.HasControl)
-                     End Sub)
+        UiThread.Run(Sub() avrVector.Disconnect().Wait())
+        ' as the watchdog checks (it may be checking at the same time: then the next check reconnects)
+        Assert.True(UiThread.WaitFor(Function()
+                                         subCheckForDisconnect()
+                                         Return boolBotConnected AndAlso avrVector.IsConnected AndAlso avrVector.Control.HasControl
+                                     End Function, 30000))
     End Sub
 
     <Fact>

@@ -23,6 +23,19 @@ Public Class VideoTests
         Assert.True(VideoProgram.ftnWaitFor(Function() vp.ftnFiles("Photos", "Photo_*.bmp").Length = intBefore + 1))
     End Sub
 
+    ''' <summary>Guard mode: a change of the picture's brightness takes a guard photo.</summary>
+    <Fact>
+    Public Sub GuardMode_BrightnessChangeTakesAGuardPhoto()
+        vp.subSetFrame(VideoProgram.bmpShapes())
+        vp.ftnApi("guard mode on")
+        Try
+            vp.subSetFrame(VideoProgram.bmpFace())
+            Assert.True(VideoProgram.ftnWaitFor(Function() vp.ftnFiles("Guard", "Photo_*.bmp").Length > 0))
+        Finally
+            vp.ftnApi("guard mode off")
+        End Try
+    End Sub
+
     ''' <summary>"my name is" and "remember me" (run by the fixture, which needs the training) record 10 faces.</summary>
     <Fact>
     Public Sub MyNameIsRememberMe_RecordTenFacesUnderTheName()
