@@ -94,7 +94,11 @@ Public Class VideoTests
     <Fact>
     Public Sub Find_PersonFoundWithWhere_BallNotFound()
         vp.subSetFrame(VideoProgram.bmpShapes())
-        Assert.Equal("100, 60, 80, 224", vp.ftnApi("find person"))
+        ' where: the box of the skin-coloured block drawn at 100, 60, 80 x 220 (the stand-in works on a 4-pixel grid of a JPEG)
+        Dim intBox() As Integer = vp.ftnApi("find person").Split(","c).Select(Function(s) CInt(s)).ToArray()
+        For i = 0 To 3
+            Assert.InRange(intBox(i), {100, 60, 80, 220}(i) - 8, {100, 60, 80, 220}(i) + 8)
+        Next
         Assert.Equal("ball not found", vp.ftnApi("find ball"))
     End Sub
 
