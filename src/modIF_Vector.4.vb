@@ -263,6 +263,8 @@ Partial Public Module modIF_Vector
                         strStatusDriving = "Final Initializations "
 
                         Await ftnSetHeadAngle(999).ConfigureAwait(False)
+                        ' ftnGetBattery reads only a connected robot (else 0 V, a disconnected battery)
+                        boolBotConnected = True
                         Await ftnGetBattery().ConfigureAwait(False)
 
                     End If
