@@ -87,17 +87,22 @@ Public Class frmDebug
     End Sub
 
     Private Sub timerDebug_Tick(sender As Object, e As EventArgs) Handles timerDebug.Tick
+        ' Stopped while it writes: under Mono a DoEvents wait elsewhere on this thread does not return
+        ' while a timer comes due again before its tick is done.
+        timerDebug.Stop()
         Dim sbLines As New System.Text.StringBuilder
         SyncLock queueLogEntries.SyncRoot
             Do While queueLogEntries.Count > 0
                 sbLines.AppendLine(CStr(queueLogEntries.Dequeue()))
             Loop
         End SyncLock
-        If sbLines.Length = 0 Then Exit Sub
-        If txtDebug.TextLength + sbLines.Length > constMaxDisplayChars Then
-            txtDebug.Text = txtDebug.Text.Substring(Math.Min(txtDebug.TextLength, sbLines.Length + constMaxDisplayChars \ 2))
+        If sbLines.Length > 0 Then
+            If txtDebug.TextLength + sbLines.Length > constMaxDisplayChars Then
+                txtDebug.Text = txtDebug.Text.Substring(Math.Min(txtDebug.TextLength, sbLines.Length + constMaxDisplayChars \ 2))
+            End If
+            txtDebug.AppendText(sbLines.ToString)
         End If
-        txtDebug.AppendText(sbLines.ToString)
+        timerDebug.Start()
     End Sub
 
     ''' <summary>

@@ -268,6 +268,9 @@ Public Class frmTorreRioTop
     ''' last scan and the landmark being edited, are drawn too.
     ''' </summary>
     Private Sub timerGUI_Tick(sender As Object, e As EventArgs) Handles timerGUI.Tick
+        ' Stopped while it draws: under Mono a DoEvents wait elsewhere on this thread does not return
+        ' while a timer comes due again before its tick is done.
+        timerGUI.Stop()
         Try
             StatusDriving.Text = "STATUS:  " & strStatusDriving & "   " & strStatusBotVoltage & "   " & strStatusAPIMessage
             If Not updnOrientation.Focused Then updnOrientation.Value = Math.Max(Math.Min(CDec(tbpBotPose.Orientation), updnOrientation.Maximum), updnOrientation.Minimum)
@@ -284,10 +287,10 @@ Public Class frmTorreRioTop
             End If
             Dim frmLandMarks As Form = Application.OpenForms("frmLandMarkEdit")
             If frmLandMarks IsNot Nothing AndAlso frmLandMarks.Visible Then subDrawLandMark()
-            If boolVideoStart Then frmVideo.subVideoStart()
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in timerGUI_Tick :  " & ex.ToString)
         End Try
+        If Not boolShutDown Then timerGUI.Start()
     End Sub
 
     ' The main window hands keys to manual control, as the video window does.
