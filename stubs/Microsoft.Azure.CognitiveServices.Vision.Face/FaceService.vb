@@ -23,7 +23,7 @@ Namespace Microsoft.Azure.CognitiveServices.Vision.Face
     Friend Module FaceService
         Const N As Integer = 100                   ' side of the normalised face copy
         Const Spread As Double = 40                ' grey levels per standard deviation in the normalised copy (unrelated faces: RMS about 57)
-        Const MatchRms As Double = 30              ' largest RMS grey distance between normalised faces that still identifies
+        Const MatchRms As Double = 40              ' largest RMS grey distance that still identifies (the same face at another scale: about 30-37)
         Const KeptFaces As Integer = 1000          ' detected faces remembered for Identify (the service keeps them 24 h)
         Private ReadOnly gate As New Object
         Private ReadOnly groups As New Dictionary(Of String, StoredGroup)
@@ -210,7 +210,7 @@ Namespace Microsoft.Azure.CognitiveServices.Vision.Face
             End Try
         End Function
 
-        ''' <summary>Haar faces, largest first (the service's order).</summary>
+        ''' <summary>Haar faces, largest first (the service's order); the program's own detection settings, which give few false faces.</summary>
         Private Function FindFaces(img As GreyImage) As List(Of Rectangle)
             SyncLock gate
                 If cascade Is Nothing Then
@@ -219,7 +219,7 @@ Namespace Microsoft.Azure.CognitiveServices.Vision.Face
                 End If
             End SyncLock
             Dim gray As New Emgu.CV.Image(Of Emgu.CV.Structure.Gray, Byte)(img.Bmp)
-            Dim found = gray.DetectHaarCascade(cascade, 1.1, 3, Emgu.CV.CvEnum.HAAR_DETECTION_TYPE.DO_CANNY_PRUNING, New Size(20, 20))(0)
+            Dim found = gray.DetectHaarCascade(cascade, 1.3, 4, Emgu.CV.CvEnum.HAAR_DETECTION_TYPE.DO_CANNY_PRUNING, New Size(20, 20))(0)
             Return found.Select(Function(f) f.rect).OrderByDescending(Function(r) r.Width * r.Height).ToList
         End Function
 

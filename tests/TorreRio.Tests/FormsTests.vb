@@ -16,9 +16,8 @@ Public Class FormsTests
                              frm.Show()
                              frm.Location = New Point(frmTorreRioTop.frmMain.Right + 10, 0)
                              frm.UpDnLandMark.Value = 120
-                             Application.DoEvents()
                              Dim ptOnScreen As Point = frmTorreRioTop.frmMain.myMap.PointToScreen(New Point(CInt(50 * sngZoom), CInt(60 * sngZoom)))
-                             Dim colBefore As Color = ftnScreenPixel(ptOnScreen)
+                             Dim colBefore As Color = ftnScreenPixelSettled(ptOnScreen)
                              frm.txtLandMarkName.Text = "kitchen door"
                              frm.UpDnLocX.Value = 50
                              frm.UpDnLocY.Value = 60
@@ -28,7 +27,7 @@ Public Class FormsTests
                              frm.UpDnValidWidth.Value = 70
                              frm.UpDnValidHeight.Value = 50
                              ' Drawn on the map where the editor places it, in the landmark's colour.
-                             Dim colAfter As Color = ftnScreenPixel(ptOnScreen)
+                             Dim colAfter As Color = ftnScreenPixelSettled(ptOnScreen, colBefore)
                              Assert.NotEqual(colBefore, colAfter)
                              Assert.True(colAfter.B > colAfter.R)
                              frmTorreRioTop.frmMain.mnuSaveSettings_Click(Nothing, Nothing)
@@ -98,6 +97,21 @@ Public Class FormsTests
             boolStop = boolStopSaved
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The pixel once the windows have been shown and painted (a window shown first is mapped and
+    ''' painted a little later); with colOther, once it differs from that colour or after 5 s.
+    ''' </summary>
+    Private Shared Function ftnScreenPixelSettled(ptOnScreen As Point, Optional colOther As Color? = Nothing) As Color
+        Dim dtEnd As DateTime = Now.AddSeconds(If(colOther.HasValue, 5, 1))
+        Dim colPixel As Color
+        Do
+            Application.DoEvents()
+            Thread.Sleep(50)
+            colPixel = ftnScreenPixel(ptOnScreen)
+        Loop Until Now > dtEnd OrElse (colOther.HasValue AndAlso colPixel <> colOther.Value)
+        Return colPixel
+    End Function
 
     Private Shared Function ftnScreenPixel(ptOnScreen As Point) As Color
         Using bmp As New Bitmap(1, 1)

@@ -104,6 +104,31 @@ Public Class VideoTests
 
 End Class
 
+''' <summary>
+''' Azure face (job 52): the video window opens with face recognition on (as shipped) and gives Azure the
+''' faces trained before (four a person); Azure then answers who am i. A program of its own.
+''' </summary>
+Public Class AzureFaceTests
+    Implements IClassFixture(Of VideoProgram)
+
+    Private ReadOnly vp As VideoProgram
+
+    Public Sub New(vpProgram As VideoProgram)
+        vp = vpProgram
+    End Sub
+
+    <Fact>
+    Public Sub AzureFace_TrainedAtVideoStartAnotherDay_ThenIdentifiesThePerson()
+        vp.subRestart()
+        vp.subSetFrame(VideoProgram.bmpOtherFace())
+        vp.ftnApi("who am i")              ' opens the video window
+        Assert.True(VideoProgram.ftnWaitFor(Function() vp.ftnLog().Contains("subAzureFaceLoad  : Loaded = 4"), 30000))
+        Assert.Equal("lionel", vp.ftnApi("who am i"))
+        Assert.Contains("Identified as  lionel", vp.ftnLog())
+    End Sub
+
+End Class
+
 ''' <summary>The program and the VisionServer stand-in, started once for VideoTests; trained on the face.</summary>
 Public Class VideoProgram
     Implements IDisposable
@@ -112,7 +137,8 @@ Public Class VideoProgram
     Public ReadOnly strWork As String
     Private ReadOnly intPort As Integer
     Private ReadOnly sbOut As New StringBuilder
-    Private ReadOnly prcProgram As Process, prcVision As Process
+    Private prcProgram As Process
+    Private ReadOnly prcVision As Process
 
     Public Sub New()
         Dim intVisionPort As Integer = ftnFreePort()
@@ -138,6 +164,14 @@ Public Class VideoProgram
         Threading.Thread.Sleep(3000)
         ftnApi("remember me")
         Assert.True(ftnWaitFor(Function() ftnFiles("TrainedFaces", "face_lionel_*.jpg").Length = 10, 30000))
+    End Sub
+
+    ''' <summary>Another day: the program ended and started again in its folder (one instance at a time).</summary>
+    Sub subRestart()
+        prcProgram.Kill()
+        prcProgram.WaitForExit()
+        For Each strLog In Directory.GetFiles(strWork, "TorreRio_Log_*.txt") : File.Delete(strLog) : Next
+        prcProgram = ftnStart(strWork, sbOut)
     End Sub
 
     ''' <summary>A command with the password; the reply without its "OK >" end.</summary>
