@@ -49,6 +49,8 @@ Partial Module modIF_Vector
 
             subSpeak("play phrase 'ERROR. Pick Up Failed'")
             Return 0
+        Finally
+            boolVectorPickUpInProgress = False      ' ends the "pickup" command's wait
         End Try
     End Function
 

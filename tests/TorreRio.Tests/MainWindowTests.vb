@@ -180,7 +180,8 @@ Public Class MainWindowTests
                                              End Sub)
                                 Assert.True(UiThread.WaitFor(Function() boolDrivingToDestination))
                                 Assert.True(UiThread.WaitFor(Function() frmMain.StatusDriving.Text.Contains(strStatusDriving) And strStatusDriving <> ""))
-                                Assert.True(UiThread.WaitFor(Function() ftnDistanceBetweenLocations_i(tbpBotPose.Location, ftnConvertToTMC(120, 100)) < 10, 30000))
+                                Assert.True(UiThread.WaitFor(Function() ftnDistanceBetweenLocations_i(tbpBotPose.Location, ftnConvertToTMC(120, 100)) < 10 And
+                                                                 strStatusDriving.EndsWith("Finished Driving "), 30000))
                             End Sub)
     End Sub
 
@@ -198,7 +199,8 @@ Public Class MainWindowTests
                                 Assert.False(UiThread.Run(Function() boolPause))
                                 UiThread.Run(Sub() subClick(frmMain.picStop))
                                 Assert.True(UiThread.Run(Function() boolStop And Not boolDrivingToDestination))
-                                Assert.True(UiThread.WaitFor(Function() strStatusDriving <> "" And tbpBotPose.Location.X < 170))
+                                ' The drive ends (stopped short); a drive left running would go on when stop is cleared.
+                                Assert.True(UiThread.WaitFor(Function() strStatusDriving.EndsWith("Finished Driving ") And tbpBotPose.Location.X < 170))
                             End Sub)
     End Sub
 

@@ -216,6 +216,46 @@ Public Class VectorTests
         subAssertMapFollowsRobot(3)
     End Sub
 
+    ''' <summary>
+    ''' Tools → Find: the window takes a name and looks in the video (the robot's camera; Azure vision at the
+    ''' VisionServer stand-in), and shows where the person is, or that the ball is not there after a turn round.
+    ''' </summary>
+    <Fact>
+    Public Sub Find_FromItsWindow_ShowsWhereThePersonIs_BallNotFound()
+        Dim intVisionPort As Integer = ftnFreePort()
+        Dim prcVision = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(ftnStubFolder("VisionServer"), "bin", "Debug", "net48", "VisionServer.exe") & """ " & intVisionPort) With {
+                                      .UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim boolAzureBefore, boolFaceBefore As Boolean
+        Directory.CreateDirectory("Camera")
+        VideoProgram.bmpShapes().Save(Path.Combine("Camera", "frame.png"), Imaging.ImageFormat.Png)
+        Try
+            UiThread.Run(Sub()
+                             boolAzureBefore = boolEnableAzure : boolFaceBefore = boolEnableFaceRecognition
+                             boolEnableAzure = True : boolEnableFaceRecognition = False
+                             strVisionEndPoint = "http://127.0.0.1:" & intVisionPort & "/" : strVisionSubscriptionKey = "key"
+                             frmTorreRioTop.frmMain.mnuFind.PerformClick()
+                             My.MyProject.Forms.frmFind.txtObjectName.Text = "person"
+                             My.MyProject.Forms.frmFind.butFind.PerformClick()
+                         End Sub)
+            Assert.True(UiThread.WaitFor(Function() My.MyProject.Forms.frmFind.butFind.Enabled, 60000))
+            Assert.Matches("^person found at \d+, \d+, \d+, \d+$", UiThread.Run(Function() My.MyProject.Forms.frmFind.lblResult.Text))
+            UiThread.Run(Sub()
+                             My.MyProject.Forms.frmFind.txtObjectName.Text = "ball"
+                             My.MyProject.Forms.frmFind.butFind.PerformClick()
+                         End Sub)
+            Assert.True(UiThread.WaitFor(Function() My.MyProject.Forms.frmFind.butFind.Enabled, 120000))
+            Assert.Equal("ball not found", UiThread.Run(Function() My.MyProject.Forms.frmFind.lblResult.Text))
+        Finally
+            UiThread.Run(Sub()
+                             My.MyProject.Forms.frmFind.Close()
+                             If My.MyProject.Forms.frmVideo.Created Then My.MyProject.Forms.frmVideo.Close()
+                             boolEnableAzure = boolAzureBefore : boolEnableFaceRecognition = boolFaceBefore
+                         End Sub)
+            Directory.Delete("Camera", True)
+            prcVision.Kill()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub PickUpAndPutDown_TheLightCube()
         Dim taoBefore = frmArm.taoObjectArray(1)
@@ -229,6 +269,12 @@ Public Class VectorTests
             Assert.True(UiThread.WaitFor(Function() avrVector.Status.IsCarryingBlock, 90000), UiThread.Run(Function() avrVector.Pose.Position.X & " " & avrVector.Pose.Position.Y & " " & avrVector.Pose.Rotation.AngleZ & " map " & tbpBotPose.Location.X & " " & tbpBotPose.Location.Y & " " & tbpBotPose.Orientation))
             ftnApi("put down 1")
             Assert.True(UiThread.WaitFor(Function() Not avrVector.Status.IsCarryingBlock, 20000))
+            ' The arm's pick-up command, at the cube: it returns when the robot carries it.
+            Dim dtStart As DateTime = Now
+            UiThread.Run(Sub() ftnSendCommand("pickup"))
+            Assert.True(avrVector.Status.IsCarryingBlock)
+            Assert.InRange(Now.Subtract(dtStart).TotalSeconds, 0, 60)
+            UiThread.Run(Sub() ftnSendCommand("putdown"))
         Finally
             UiThread.Run(Sub() frmArm.taoObjectArray(1) = taoBefore)
         End Try
