@@ -125,6 +125,9 @@ Public Class AzureFaceTests
         Assert.True(VideoProgram.ftnWaitFor(Function() vp.ftnLog().Contains("subAzureFaceLoad  : Loaded = 4"), 30000))
         Assert.Equal("lionel", vp.ftnApi("who am i"))
         Assert.Contains("Identified as  lionel", vp.ftnLog())
+        ' No face: Azure is asked about none, and the program answers its own "unidentified".
+        vp.subSetFrame(VideoProgram.bmpShapes())
+        Assert.Equal("unidentified", vp.ftnApi("who am i"))
     End Sub
 
 End Class
