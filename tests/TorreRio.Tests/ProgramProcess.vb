@@ -10,7 +10,7 @@ Friend Module ProgramProcess
 
     ''' <summary>Sends lines to API #1 and returns what came back up to the last "OK >".</summary>
     Function ftnSendLines(intPort As Integer, ParamArray strLines() As String) As String
-        Dim dtEnd As DateTime = Now.AddSeconds(20)
+        Dim dtEnd As DateTime = Now.AddSeconds(60)         ' a program just started may take a while on a busy machine
         Dim tcpClient As TcpClient = Nothing
         Do Until tcpClient IsNot Nothing
             Try
