@@ -51,6 +51,12 @@ Friend Module ProgramProcess
         Return Path.Combine(strDir, "stubs", strName)
     End Function
 
+    ''' <summary>Starts the VisionServer stand-in (Azure Computer Vision) on the port.</summary>
+    Function ftnStartVisionServer(intPort As Integer) As Process
+        Return Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(ftnStubFolder("VisionServer"), "bin", "Debug", "net48", "VisionServer.exe") & """ " & intPort) With {
+                             .UseShellExecute = False, .RedirectStandardOutput = True})
+    End Function
+
     ''' <summary>
     ''' A new temp folder with the program's files (and its shipped settings, the password and two
     ''' free API ports set, then changed by actSettings); returns the folder and the API #1 port.

@@ -223,8 +223,7 @@ Public Class VectorTests
     <Fact>
     Public Sub Find_FromItsWindow_ShowsWhereThePersonIs_BallNotFound()
         Dim intVisionPort As Integer = ftnFreePort()
-        Dim prcVision = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(ftnStubFolder("VisionServer"), "bin", "Debug", "net48", "VisionServer.exe") & """ " & intVisionPort) With {
-                                      .UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim prcVision As Process = ftnStartVisionServer(intVisionPort)
         Dim boolAzureBefore, boolFaceBefore As Boolean
         Directory.CreateDirectory("Camera")
         VideoProgram.bmpShapes().Save(Path.Combine("Camera", "frame.png"), Imaging.ImageFormat.Png)

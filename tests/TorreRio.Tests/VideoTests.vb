@@ -145,8 +145,7 @@ Public Class VideoProgram
 
     Public Sub New()
         Dim intVisionPort As Integer = ftnFreePort()
-        prcVision = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(ftnStubFolder("VisionServer"), "bin", "Debug", "net48", "VisionServer.exe") & """ " & intVisionPort) With {
-                                  .UseShellExecute = False, .RedirectStandardOutput = True})
+        prcVision = ftnStartVisionServer(intVisionPort)
         strWork = ftnMakeFolder("Video", Sub(xeSettings)
                                              xeSettings.Element("xml_boolVectorSelected").Value = "true"
                                              xeSettings.Element("xml_boolSimulatedMovement").Value = "false"
