@@ -15,11 +15,11 @@ Public Class classBackground
         frmDebug.subWriteLogs(ftnElapsedTimeS() & " subBackgroundMonitor : START")
         Do While Not boolShutDown
             Try
-                ' API "shutdown" / "quit": the program exits as File -> Exit does
+                ' API "shutdown" / "quit": the program exits as File -> Exit does; the flags stay set,
+                ' so that FormClosing closes without asking to save
                 If boolApiShutDown Or boolApiQuit Then
-                    boolApiShutDown = False
-                    boolApiQuit = False
                     frmTorreRioTop.frmMain.BeginInvoke(New MethodInvoker(AddressOf frmTorreRioTop.frmMain.Close))
+                    Exit Do
                 End If
 
                 ' Patrol, follow, face recognition and photos ask for the video window

@@ -1,4 +1,4 @@
-Imports System.IO
+﻿Imports System.IO
 
 ''' <summary>
 ''' The main window: the map, the bot on it, the menus and the status line.
@@ -63,6 +63,13 @@ Public Class frmTorreRioTop
             For Each frmOpen As Form In Application.OpenForms.Cast(Of Form).ToArray()
                 If frmOpen IsNot Me Then frmOpen.Close()
             Next
+            ' A close inside a wait (a drive, localizing) runs in its DoEvents, which under Mono takes the
+            ' quit message of this close: once those waits are left, the quit is posted again, to the
+            ' application, as the main window is gone by then.
+            AddHandler Application.Idle, Sub()
+                                             My.Application.ApplicationContext.MainForm = Nothing
+                                             Application.ExitThread()
+                                         End Sub
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in frmTorreRioTop_FormClosing :  " & ex.ToString)
         End Try

@@ -143,14 +143,18 @@ Public Class ApiServerTests
     End Sub
 
     ''' <summary>
-    ''' "shutdown" closes the program: run in a process of its own, started as a user would.
+    ''' "shutdown" closes the program: run in a process of its own, started as a user would, with the
+    ''' settings changed (a patrol ended) and a drive under way (the bot, not placed, is lost and its
+    ''' recovery waits), so the close runs inside the drive's wait and asks nothing.
     ''' </summary>
     <Fact>
     Public Sub Shutdown_ClosesTheProgram()
         Dim intPort As Integer
-        Dim strWork As String = ftnMakeFolder("Shutdown", Nothing, intPort)
+        Dim strWork As String = ftnMakeFolder("Shutdown", Sub(x) x.Element("xml_boolSimulatedMovement").Value = "true", intPort)
         Using prcProgram As Process = ftnStart(strWork, Nothing)
             Try
+                ftnSendLines(intPort, strPw & " patrol exit", strPw & " set destination 60 150")
+                Threading.Thread.Sleep(3000)
                 Assert.EndsWith("OK >" & vbCrLf, ftnSendLines(intPort, strPw & " shutdown"))
                 Assert.True(prcProgram.WaitForExit(20000))
             Finally
