@@ -440,7 +440,17 @@ Public Class frmSlam
         ' In other words we can watch the user to see when the mouse button is pressed or not.
         ' This is necessary otherwise to track when the mouse has already been clicked down, and since we are talking about
         ' holding the button down a normal event handler for a mouse down won't capture that state.
-        Public Declare Function GetAsyncKeyState Lib "user32" (ByVal vKey As Integer) As Short
+        ' There is no user32 under Mono: WinForms' own state answers, nonzero while down, for the keys
+        ' this program asks for (the left mouse button and left Shift).
+        Public Shared Function GetAsyncKeyState(ByVal vKey As Integer) As Short
+            Select Case vKey
+                Case Keys.LButton
+                    If (Control.MouseButtons And MouseButtons.Left) <> 0 Then Return &H8000S
+                Case Keys.LShiftKey
+                    If (Control.ModifierKeys And Keys.Shift) <> 0 Then Return &H8000S
+            End Select
+            Return 0
+        End Function
 
     End Class
 

@@ -328,6 +328,24 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub ArmHomeButton_BringsTheLoweredArmHome()
+        subWithSimulatedBot(Sub()
+                                Try
+                                    UiThread.Run(Sub()
+                                                     subClick(frmMain.mnuArmControl)
+                                                     frmArm.intXAPI = 50
+                                                     frmArm.boolArmDown = True      ' the API's "down 50"
+                                                 End Sub)
+                                    Assert.True(UiThread.WaitFor(Function() frmArm.taaArmAngles.sngElbow < -5 And Not frmArm.boolArmDown))
+                                    UiThread.Run(Sub() My.MyProject.Forms.frmArm.butHome.PerformClick())
+                                    Assert.True(UiThread.WaitFor(Function() frmArm.taaArmAngles.sngShoulder = 111 And frmArm.taaArmAngles.sngElbow = 0))
+                                Finally
+                                    UiThread.Run(Sub() My.MyProject.Forms.frmArm.Close())
+                                End Try
+                            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Video_OpensCheckedAndUnchecksOnClose()
         UiThread.EnsureStarted()
         UiThread.Run(Sub()
