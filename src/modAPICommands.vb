@@ -210,8 +210,8 @@ Module modAPICommands
                 ElseIf strWords(1) = "" Then
                     'NOP ---> To stop error message when processing "strAPIMessage.Split(vbCr)"
                 ElseIf strWords(1) = "speak" Then
-                    strCommand = "play phrase " & strCommand.Replace(strApiPassword, "")
-                    strCommand = strCommand.Replace("speak", "")
+                    ' Only the leading password and command word go: the phrase is spoken whole
+                    strCommand = "play phrase " & Mid(strCommand.TrimStart(), Len(strWords(0) & strWords(1)) + 2)
                     strCommand = strCommand.Replace("*", "")
                     subSpeak(strCommand)
                 Else

@@ -84,7 +84,8 @@ Module modAzureFace
                             End If
                             ' ADD PEOPLE TO PERSON GROUP
                             Dim di As New IO.DirectoryInfo(".\TrainedFaces")
-                            Dim fileArray As IO.FileInfo() = di.GetFiles("*.jpg")
+                            ' In name order, as Windows lists them, so that the faces of one name follow each other
+                            Dim fileArray As IO.FileInfo() = di.GetFiles("*.jpg").OrderBy(Function(f) f.Name, StringComparer.OrdinalIgnoreCase).ToArray()
                             For Each fileItem As IO.FileInfo In fileArray
                                 strVideoMessageBar = intPhotoCount & ":   Adding " & fileItem.Name
                                 frmDebug.subWriteLogs(ftnElapsedTimeS() & "  " & intPhotoCount & ": subAzureFaceLoad  : Adding file  " & fileItem.Name)

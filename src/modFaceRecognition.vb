@@ -328,7 +328,7 @@ Public Module modFaceRecognition
                 End If
             End While
 
-            imgCurrentFrame.ToBitmap().Save(Convert.ToString((Application.StartupPath & "\Unidentified\" & strFileName)), System.Drawing.Imaging.ImageFormat.Jpeg)
+            imgCurrentFrame.ToBitmap().Save(Convert.ToString((Application.StartupPath & "/Unidentified/" & strFileName)), System.Drawing.Imaging.ImageFormat.Jpeg)
         End If
     End Sub
     <Obsolete>

@@ -57,8 +57,8 @@ Public Class VideoTests
     ''' <summary>With Vector connected, the robot says the text (the program logs it).</summary>
     <Fact>
     Public Sub Speak_VectorSaysTheText()
-        Assert.Equal("", vp.ftnApi("speak hello there"))
-        Assert.Matches("ftnVectorSpeak :\s+hello there", vp.ftnLog())
+        Assert.Equal("", vp.ftnApi("speak the speaker knows my " & UiThread.strTestPassword & " plan"))
+        Assert.Matches("ftnVectorSpeak :\s+the speaker knows my " & UiThread.strTestPassword & " plan", vp.ftnLog())
     End Sub
 
     <Fact>
@@ -119,10 +119,17 @@ Public Class AzureFaceTests
 
     <Fact>
     Public Sub AzureFace_TrainedAtVideoStartAnotherDay_ThenIdentifiesThePerson()
+        ' A second person: the faces kept, mirrored, under another name (one person a name, four faces each).
+        For Each strFace In vp.ftnFiles("TrainedFaces", "face_lionel_*.jpg")
+            Using bmpFace As New Bitmap(strFace)
+                bmpFace.RotateFlip(RotateFlipType.RotateNoneFlipX)
+                bmpFace.Save(strFace.Replace("lionel", "bob"), Imaging.ImageFormat.Jpeg)
+            End Using
+        Next
         vp.subRestart()
         vp.subSetFrame(VideoProgram.bmpOtherFace())
         vp.ftnApi("who am i")              ' opens the video window
-        Assert.True(VideoProgram.ftnWaitFor(Function() vp.ftnLog().Contains("subAzureFaceLoad  : Loaded = 4"), 30000))
+        Assert.True(VideoProgram.ftnWaitFor(Function() vp.ftnLog().Contains("subAzureFaceLoad  : Loaded = 8"), 30000))
         Assert.Equal("lionel", vp.ftnApi("who am i"))
         Assert.Contains("Identified as  lionel", vp.ftnLog())
         ' No face: Azure is asked about none, and the program answers its own "unidentified".
@@ -149,8 +156,6 @@ Public Class VideoProgram
         strWork = ftnMakeFolder("Video", Sub(xeSettings)
                                              xeSettings.Element("xml_boolVectorSelected").Value = "true"
                                              xeSettings.Element("xml_boolSimulatedMovement").Value = "false"
-                                             xeSettings.Element("xml_ticCameraResolution").Element("X").Value = "640"
-                                             xeSettings.Element("xml_ticCameraResolution").Element("Y").Value = "360"
                                              xeSettings.Element("xml_sngDockTriggerBot").Value = "3.6"
                                              xeSettings.Element("xml_mnuboolEnableAzure").Value = "true"
                                              xeSettings.Element("xml_strVisionEndPoint").Value = "http://127.0.0.1:" & intVisionPort & "/"
