@@ -679,16 +679,16 @@ Public Class frmDock
 
                 ' BatteryLifePercent is a fraction from 0 to 1; Int floors it after scaling, so
                 ' 0.876 becomes 87.
-                intLaptopChargeStart = Int(SystemInformation.PowerStatus.BatteryLifePercent * 100)
+                intLaptopChargeStart = Int(ftnLaptopBatteryLifePercent() * 100)
 
 
                 sngStartTime = Now.AddSeconds(25) '   sngPresentTime + 25
 
                 Do While Now < sngStartTime And ftnDocked = False And Not boolShutDown And Not boolStop And Not boolPause And Not boolShutDown
 
-                    frmDebug.subWriteLogs("  ftnDocked : Int(SystemInformation.PowerStatus.BatteryLifePercent * 100) = " & Int(SystemInformation.PowerStatus.BatteryLifePercent * 100))
+                    frmDebug.subWriteLogs("  ftnDocked : Int(SystemInformation.PowerStatus.BatteryLifePercent * 100) = " & Int(ftnLaptopBatteryLifePercent() * 100))
                     frmDebug.subWriteLogs("  ftnDocked : intLaptopChargeStart = " & intLaptopChargeStart)
-                    frmDebug.subWriteLogs("  ftnDocked : SystemInformation.PowerStatus.BatteryChargeStatus = " & SystemInformation.PowerStatus.BatteryChargeStatus.ToString)
+                    frmDebug.subWriteLogs("  ftnDocked : SystemInformation.PowerStatus.BatteryChargeStatus = " & ftnLaptopBatteryChargeStatus().ToString)
 
 
                     'loop to see if battery power has increased
@@ -707,22 +707,22 @@ Public Class frmDock
                     ElseIf sngBotBatteryVoltage < sngBotBatteryPreDock Then
                         ftnDocked = False
 
-                    ElseIf InStr(SystemInformation.PowerStatus.BatteryChargeStatus.ToString, "Charging") <> 0 Then
+                    ElseIf InStr(ftnLaptopBatteryChargeStatus().ToString, "Charging") <> 0 Then
 
 
                         If boolDebugDock Then
 
-                            frmDebug.subWriteLogs(" ftnDocked - Laptop is charging BatteryLifePercent = " & Int(SystemInformation.PowerStatus.BatteryLifePercent * 100))
+                            frmDebug.subWriteLogs(" ftnDocked - Laptop is charging BatteryLifePercent = " & Int(ftnLaptopBatteryLifePercent() * 100))
                         End If
 
                         strStatusDriving = "Laptop is charging"
                         ftnDocked = True
 
-                    ElseIf Int(SystemInformation.PowerStatus.BatteryLifePercent * 100) >= intLaptopChargeStart + 1 Then
+                    ElseIf Int(ftnLaptopBatteryLifePercent() * 100) >= intLaptopChargeStart + 1 Then
 
                         If boolDebugDock Then
 
-                            frmDebug.subWriteLogs(" ftnDocked - Laptop is charging 2  BatteryLifePercent = " & Int(SystemInformation.PowerStatus.BatteryLifePercent * 100))
+                            frmDebug.subWriteLogs(" ftnDocked - Laptop is charging 2  BatteryLifePercent = " & Int(ftnLaptopBatteryLifePercent() * 100))
                         End If
 
                         strStatusDriving = "Laptop is charging"
@@ -749,7 +749,7 @@ Public Class frmDock
 
                         sngBotBatteryVoltage = ftnAvgBotVoltage()
 
-                        If Int(SystemInformation.PowerStatus.BatteryLifePercent * 100) >= intLaptopChargeStart And sngBotBatteryVoltage > sngBotBatteryPreDock * 1.005 Then
+                        If Int(ftnLaptopBatteryLifePercent() * 100) >= intLaptopChargeStart And sngBotBatteryVoltage > sngBotBatteryPreDock * 1.005 Then
                             ftnDocked = True
                         End If
 
@@ -764,7 +764,7 @@ Public Class frmDock
 
 
                         frmDebug.subWriteLogs(" ftnDocked - No charging detected sngBotBatteryVoltage = " &
-                                              sngBotBatteryVoltage & ", Pre = " & sngBotBatteryPreDock & ", LapTop = " & Int(SystemInformation.PowerStatus.BatteryLifePercent * 100))
+                                              sngBotBatteryVoltage & ", Pre = " & sngBotBatteryPreDock & ", LapTop = " & Int(ftnLaptopBatteryLifePercent() * 100))
 
 
                     End If

@@ -623,7 +623,7 @@ Public Class frmTorreRioTop
             If boolBotConnected And Not tmiMoveInfo.boolBotIsMoving And Not boolDockMode And Not boolDocked Then
                 If boolVectorSelected Then ftnSendCommand("battery")
                 If Not ftnBatteryDisconnected() AndAlso (sngBotBatteryVoltage < sngDockTriggerBot OrElse
-                        Int(SystemInformation.PowerStatus.BatteryLifePercent * 100) < intDockTriggerPC) Then
+                        Int(ftnLaptopBatteryLifePercent() * 100) < intDockTriggerPC) Then
                     frmDebug.subWriteLogs(ftnElapsedTimeS() & " timerWatchDog_Tick : battery low " & sngBotBatteryVoltage & " V, going to recharge")
                     subSpeak("play phrase 'battery is low'")
                     boolDockMode = True

@@ -21,7 +21,7 @@ Module modAPICommands
         Try
             ftnSendCommand("battery")
             If boolBotConnected And Not boolMute Then
-                Dim sngBotBatteryPercent As Single = Int(System.Windows.Forms.SystemInformation.PowerStatus.BatteryLifePercent * 100)
+                Dim sngBotBatteryPercent As Single = Int(ftnLaptopBatteryLifePercent() * 100)
                 If boolVectorSelected Then
                     If sngBotBatteryVoltage < 3.8 Or sngBotBatteryPercent < 40 Then
                         subSpeak("play phrase 'Battery level is low'")
@@ -77,7 +77,7 @@ Module modAPICommands
         Try
             strAPIMessage = ""
             ftnSendCommand("battery")
-            Dim sngBotBatteryPercent As Single = Int(System.Windows.Forms.SystemInformation.PowerStatus.BatteryLifePercent * 100)
+            Dim sngBotBatteryPercent As Single = Int(ftnLaptopBatteryLifePercent() * 100)
             strAPIMessage = "Pose = " & tbpBotPose.Location.X & ", " & tbpBotPose.Location.Y & " +/- " & tbpBotPose.LocationUncertainty.X & ", " & tbpBotPose.LocationUncertainty.Y & " at " &
                             CShort(tbpBotPose.Orientation) & " +/- " & CShort(tbpBotPose.OrientationUncertainty) & " degrees" & vbCrLf
             strAPIMessage = strAPIMessage & "Connected To Hardware = " & boolBotConnected & vbCrLf

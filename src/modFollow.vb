@@ -395,7 +395,7 @@ Module modFollow
                    Not boolDrivingToDestination And
                    Not tmiMoveInfo.boolBotIsMoving And
                    (sngBotBatteryVoltage > sngDockTriggerBot And
-                   Int(SystemInformation.PowerStatus.BatteryLifePercent * 100) > intDockTriggerPC Or
+                   Int(ftnLaptopBatteryLifePercent() * 100) > intDockTriggerPC Or
                     boolSimulatedMovement
                    )
                    ' Localize pose
@@ -559,7 +559,7 @@ EndOfLoop:
 
                frmDebug.subWriteLogs(ftnElapsedTimeS() & " ]]]]]]]]]]]]]]]] subFollow :  End " & ((Now - timeOfFollowObjectDetection).TotalSeconds < 120) &
                    ": " & boolStop & ": " & (sngBotBatteryVoltage > sngDockTriggerBot And
-                   Int(SystemInformation.PowerStatus.BatteryLifePercent * 100) > intDockTriggerPC))
+                   Int(ftnLaptopBatteryLifePercent() * 100) > intDockTriggerPC))
 
                subRestoreModesAndSpeeds()
 
@@ -574,7 +574,7 @@ EndOfLoop:
                    Call subSpeak("play phrase  'stop commanded'")
                ElseIf Not sngBotBatteryVoltage > sngDockTriggerBot Then
                    Call subSpeak("play phrase  'battery is low'")
-               ElseIf Not Int(SystemInformation.PowerStatus.BatteryLifePercent * 100) > intDockTriggerPC Then
+               ElseIf Not Int(ftnLaptopBatteryLifePercent() * 100) > intDockTriggerPC Then
                    Call subSpeak("play phrase  'laptop battery is low'")
                ElseIf (Now - timeOfFollowObjectDetection).TotalSeconds >= 120 Then
                    Call subSpeak("play phrase  'timeout'")

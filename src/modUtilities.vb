@@ -847,6 +847,30 @@ Module modUtilities
         End Try
     End Sub
     ''' <summary>
+    ''' The laptop's charge, 0 to 1, from SystemInformation.PowerStatus; where the platform has none (Mono),
+    ''' as Windows answers for a computer without a battery: full.
+    ''' </summary>
+    Public Function ftnLaptopBatteryLifePercent() As Single
+        Try
+            Return SystemInformation.PowerStatus.BatteryLifePercent
+        Catch ex As NotImplementedException
+            Return 1
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The laptop's charge status, from SystemInformation.PowerStatus; where the platform has none,
+    ''' no system battery (so not charging).
+    ''' </summary>
+    Public Function ftnLaptopBatteryChargeStatus() As BatteryChargeStatus
+        Try
+            Return SystemInformation.PowerStatus.BatteryChargeStatus
+        Catch ex As NotImplementedException
+            Return BatteryChargeStatus.NoSystemBattery
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Seconds since the last move command was sent, used as a log prefix. It reads 0 while a
     ''' command is in progress, and also if the clock has gone backwards.
     ''' </summary>

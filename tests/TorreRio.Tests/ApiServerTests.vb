@@ -56,6 +56,14 @@ Public Class ApiServerTests
                                End Sub)
     End Sub
 
+    ''' <summary>The full status holds the laptop's charge: full where the platform reports no battery.</summary>
+    <Fact>
+    Public Sub StatusFull_HoldsTheLaptopsCharge()
+        Dim strReply As String = ftnSend(strPw & " get status full")
+        Assert.StartsWith("Pose = ", strReply)
+        Assert.Contains("Battery Percentage = 100" & vbCrLf, strReply)
+    End Sub
+
     <Fact>
     Public Sub HttpPost_GetPose()
         subWithPose(120, 70, 90, Sub()
