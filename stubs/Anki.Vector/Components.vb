@@ -137,7 +137,7 @@ Namespace Anki.Vector
             Return New ActionResult(ok)
         End Function
 
-        ''' <summary>Picks up the light cube when it is within 40 cm and 60 degrees of the heading: lift down, drive up, lift.</summary>
+        ''' <summary>Picks up the light cube when it is within CubeRange: lift down, turn and drive up to it, lift.</summary>
         Public Async Function PickupObject(lightCube As LightCube, Optional usePreDockPose As Boolean = True, Optional numRetries As Integer = 0) As Task(Of ActionResult)
             r.EnsureConnected()
             Dim ok As Boolean
@@ -149,7 +149,7 @@ Namespace Anki.Vector
             If Not ok Then Return New ActionResult(False)
             Try
                 ok = Await Act(Function(s) Single1(Sim.LIFT, s, Sim.LiftMin, (s.Value(Sim.LIFT) - Sim.LiftMin) / 57.3)).ConfigureAwait(False) AndAlso
-                     Await Act(Function(s) s.CubePath(0, Sim.PickupRange + 1)).ConfigureAwait(False)
+                     Await Act(Function(s) s.CubePath(0, Sim.CubeRange)).ConfigureAwait(False)
                 If ok Then
                     SyncLock Sim.Lock
                         r.S.Carrying = True

@@ -81,7 +81,7 @@ Namespace Anki.Vector.StandIn
         Private Const WheelBase = 48.0, BodyRadius = 40.0, FrontMm = 30.0
         Private Const LightSize = 44.0, LightMarker = 31.1
         Private Const VoltsFull = 4.2, VoltsEmpty = 3.4, DrainIdle = 0.0002, DrainMoving = 0.0003, ChargeRate = 0.01  ' V, V/s
-        Friend Const DockRange = 4000.0, CubeRange = 1500.0, PickupRange = 400.0
+        Friend Const DockRange = 4000.0, CubeRange = 1500.0
 
         ' the world (VectorWorld.xml)
         Friend RobotName As String, RobotSerial As String
@@ -304,11 +304,11 @@ Namespace Anki.Vector.StandIn
             Return StartMotion(DRIVE, b.Vals, b.Durs)
         End Function
 
-        ''' <summary>True when the light cube is within pick-up reach, less than 60 degrees off the heading.</summary>
+        ''' <summary>True when the light cube is within the range at which the robot sees cubes, so it can drive to it.</summary>
         Friend Function CanPickUp() As Boolean
             If Light Is Nothing OrElse Carrying Then Return False
-            Dim p = DrivePose(), d = Math.Sqrt((lightX - p(0)) ^ 2 + (lightY - p(1)) ^ 2)
-            Return d <= PickupRange AndAlso Math.Abs(Wrap(Math.Atan2(lightY - p(1), lightX - p(0)) - p(2))) <= Math.PI / 3
+            Dim p = DrivePose()
+            Return Math.Sqrt((lightX - p(0)) ^ 2 + (lightY - p(1)) ^ 2) <= CubeRange
         End Function
 
         ''' <summary>With the lift down while carrying, the cube is left on the floor in front of the robot.</summary>
