@@ -1,4 +1,4 @@
-﻿Imports System.IO
+Imports System.IO
 
 ''' <summary>
 ''' The main window: the map, the bot on it, the menus and the status line.
