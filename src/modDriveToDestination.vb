@@ -155,6 +155,10 @@ Module modDriveToDestination
             tbpDestinationLocal.Location = ftnCheckMapArrayLimits(tbpDestinationLocal.Location)
             tbpDestination = tbpDestinationLocal
 
+            ' Without a scanner the RCC localizes. Docking closes it (subCloseRcc) and the undock
+            ' below would start it again, so it is started here, before the check, as subUnDock does.
+            If Not ftnScannerConnected() Then ftnStartRcc()
+
             ' No localizing sensor and nothing else driving: warn, try to start the URG scanner,
             ' and return False without driving.
             If ftnScannerConnected() = False And booRccConnected = False And boolSimulatedMovement = False And boolVectorSelected = False And

@@ -7,11 +7,17 @@
 ' Anything else is answered "Error: unknown command". While recognition and reporting are on, every
 ' 300 ms one write carries a record per object in view, one line each:
 '   object "<NAME>" <features matched> <confidence> <pixel x> <pixel y> <distance cm> Rotation <deg>
-' The protocol carries no robot pose, so what is in view is computed from the world file (default
-' world.txt next to the launcher, or the first argument), re-read for every batch: the camera, the
-' robot's pose and the objects' places. Pixel x/y come from the direction of the object seen from the
-' camera, the distance is the straight-line distance camera-object, and Rotation is the angle at which
-' the camera sees the object's face (0 = head on; only for objects with a facing).
+' The protocol carries no robot pose, so what is in view is computed from the world file (the first
+' argument, else world.txt in the working folder, else the one next to the launcher), re-read for
+' every batch: the camera, the robot's pose and the objects' places. Pixel x/y come from the
+' direction of the object seen from the camera, the distance is the straight-line distance
+' camera-object, and Rotation is the angle at which the camera sees the object's face (0 = head on;
+' only for objects with a facing).
+' A world line "wheels <ticcmd state file> <left serial> <right serial> <microsteps per inch> <wheel
+' separation in>" makes the robot move with the ticcmd stand-in's two wheels (a GBot 825): from the
+' "pose" line (again whenever that line is changed) the pose follows the wheels' travel, read every
+' 100 ms, and is written back to the "pose" line; the left wheel counts up and the right wheel down
+' when driving forward.
 Imports System.Globalization
 Imports System.Net
 Imports System.Net.Sockets
@@ -21,6 +27,9 @@ Imports System.Threading
 Module RccServer
     Private ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
     Private WorldFile As String
+    Private ReadOnly PoseGate As New Object()
+    Private TrackedPose As Double()            ' x, y, heading while a "wheels" line is in the world file
+    Private TrackedFrom As String, LastTravel As Double()
 
     Private Class Camera
         Public Fov As Double = 64, Width As Integer = 640, Height As Integer = 480
@@ -32,11 +41,13 @@ Module RccServer
     End Class
 
     Sub Main(args As String())
-        WorldFile = If(args.Length > 0, args(0),
-                       Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)), "world.txt"))
+        WorldFile = If(args.Length > 0, args(0), If(File.Exists("world.txt"), Path.GetFullPath("world.txt"),
+                       Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)), "world.txt")))
         Dim listener As New TcpListener(IPAddress.Loopback, 9000)
         listener.Start()
         Console.WriteLine("er1 (RCC stand-in): listening on 127.0.0.1:9000, world " & WorldFile)
+        Dim tracker As New Thread(AddressOf Track) With {.IsBackground = True}
+        tracker.Start()
         Do
             Dim client = listener.AcceptTcpClient()
             Dim t As New Thread(Sub() Serve(client)) With {.IsBackground = True}
@@ -105,6 +116,57 @@ Module RccServer
         End Try
     End Sub
 
+    ''' <summary>Every 100 ms, with a "wheels" line: moves TrackedPose by the wheels' travel since the last look.</summary>
+    Private Sub Track()
+        Do
+            Try
+                Dim raw = File.ReadAllLines(WorldFile)
+                Dim lines = raw.Select(Function(l) l.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)).ToList()
+                Dim pose = lines.FirstOrDefault(Function(w) w.Length >= 4 AndAlso w(0) = "pose")
+                Dim wheels = lines.FirstOrDefault(Function(w) w.Length >= 6 AndAlso w(0) = "wheels")
+                If wheels Is Nothing OrElse pose Is Nothing Then
+                    SyncLock PoseGate
+                        TrackedPose = Nothing
+                    End SyncLock
+                Else
+                    Dim travel(1) As Double
+                    For Each device In File.ReadAllLines(wheels(1))
+                        Dim w = device.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                        Dim k = Array.IndexOf(w, "travel")
+                        If w.Length > 2 AndAlso w(0) = "device" AndAlso k > 0 Then
+                            If w(1) = wheels(2) Then travel(0) = Double.Parse(w(k + 1), Inv)
+                            If w(1) = wheels(3) Then travel(1) = -Double.Parse(w(k + 1), Inv)
+                        End If
+                    Next
+                    SyncLock PoseGate
+                        If TrackedPose Is Nothing OrElse String.Join(" ", pose) <> TrackedFrom Then
+                            TrackedFrom = String.Join(" ", pose)
+                            TrackedPose = {Double.Parse(pose(1), Inv), Double.Parse(pose(2), Inv), Double.Parse(pose(3), Inv)}
+                        Else
+                            Dim perInch = Double.Parse(wheels(4), Inv)
+                            Dim dl = (travel(0) - LastTravel(0)) / perInch, dr = (travel(1) - LastTravel(1)) / perInch
+                            Dim turn = (dr - dl) / Double.Parse(wheels(5), Inv) * 180 / Math.PI
+                            Dim mid = (TrackedPose(2) + turn / 2) * Math.PI / 180
+                            TrackedPose = {TrackedPose(0) + (dl + dr) / 2 * Math.Cos(mid), TrackedPose(1) - (dl + dr) / 2 * Math.Sin(mid),
+                                           (TrackedPose(2) + turn + 360) Mod 360}
+                        End If
+                        LastTravel = travel
+                        ' Written back, so that the next start of the stand-in begins where the robot stands.
+                        Dim line = String.Format(Inv, "pose {0:0.0} {1:0.0} {2:0.0}", TrackedPose(0), TrackedPose(1), TrackedPose(2))
+                        If line <> TrackedFrom Then
+                            raw(lines.IndexOf(pose)) = line
+                            File.WriteAllLines(WorldFile & ".tmp", raw)
+                            File.Replace(WorldFile & ".tmp", WorldFile, Nothing)
+                            TrackedFrom = line
+                        End If
+                    End SyncLock
+                End If
+            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is FormatException OrElse TypeOf ex Is IndexOutOfRangeException
+            End Try
+            Thread.Sleep(100)
+        Loop
+    End Sub
+
     ''' <summary>The records of the objects in view from the world file's pose, or "" if none.</summary>
     Private Function Records() As String
         Dim cam As New Camera()
@@ -141,6 +203,9 @@ Module RccServer
             Return ""
         End Try
 
+        SyncLock PoseGate
+            If TrackedPose IsNot Nothing Then px = TrackedPose(0) : py = TrackedPose(1) : heading = TrackedPose(2)
+        End SyncLock
         Const Rad As Double = Math.PI / 180
         ' Camera place and axis on the map (Y down, angles counter-clockwise).
         Dim cx = px + cam.Offset * Math.Cos(heading * Rad)

@@ -24,6 +24,7 @@ Module TicCmd
     Private Class Tic
         Public Serial As String
         Public Position As Double          ' microsteps
+        Public Travel As Double            ' microsteps moved since the state was made (--halt-and-set-position leaves it)
         Public Velocity As Double          ' microsteps per second
         Public Mode As String = "none"     ' none | position | velocity
         Public Target As Long              ' microsteps, or microsteps per 10000 s
@@ -213,7 +214,9 @@ Module TicCmd
         Dim now = DateTime.UtcNow
         Dim dt = Math.Max(0, (now - time).TotalSeconds)
         For Each t In tics
+            Dim before = t.Position
             t.Advance(dt)
+            t.Travel += t.Position - before
         Next
 
         Dim output As New StringBuilder()
@@ -308,7 +311,8 @@ Module TicCmd
     End Function
 
     ' State file: a "time" line (UTC ticks of the last update) and one "device" line per controller
-    ' of "key value" pairs. Serial numbers and "vin" (supply millivolts) may be edited.
+    ' of "key value" pairs. Serial numbers and "vin" (supply millivolts) may be edited; the RCC
+    ' stand-in (stubs/RccServer) reads "travel" to move its robot with the wheels.
     Private Function Load(file As String, ByRef time As DateTime) As List(Of Tic)
         Dim tics As New List(Of Tic)
         time = DateTime.UtcNow
@@ -324,6 +328,7 @@ Module TicCmd
                         Select Case w(k)
                             Case "position" : t.Position = Double.Parse(v, Inv)
                             Case "velocity" : t.Velocity = Double.Parse(v, Inv)
+                            Case "travel" : t.Travel = Double.Parse(v, Inv)
                             Case "mode" : t.Mode = v
                             Case "target" : t.Target = Long.Parse(v, Inv)
                             Case "maxspeed" : t.MaxSpeed = Long.Parse(v, Inv)
@@ -356,7 +361,7 @@ Module TicCmd
         sb.AppendLine("time " & time.Ticks.ToString(Inv))
         For Each t In tics
             sb.AppendLine(String.Join(" ", "device", t.Serial,
-                "position", t.Position.ToString("R", Inv), "velocity", t.Velocity.ToString("R", Inv),
+                "position", t.Position.ToString("R", Inv), "velocity", t.Velocity.ToString("R", Inv), "travel", t.Travel.ToString("R", Inv),
                 "mode", t.Mode, "target", t.Target.ToString(Inv), "maxspeed", t.MaxSpeed.ToString(Inv),
                 "maxaccel", t.MaxAccel.ToString(Inv), "maxdecel", t.MaxDecel.ToString(Inv),
                 "current", t.CurrentLimit.ToString(Inv), "stepmode", t.StepMode.ToString(Inv), "decay", t.Decay,

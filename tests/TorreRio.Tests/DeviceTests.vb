@@ -92,8 +92,9 @@ Public Class DeviceTests
                                  boolGBotSelected = True
                                  boolBotConnected = modIF_GBot825.ftnGBotComsConfig()
                                  subRecalculateVariables()
+                                 ' As the settings enable it; the drive itself starts the RCC.
                                  boolEnableRcc = True
-                                 ftnStartRcc()
+                                 booRccConnected = False
                                  sngLocalizationTime = 2
                                  tbpBotPose = New typeBotPose With {.Location = New typeMapCoordinate With {.X = 60, .Y = 90}, .Orientation = 0}
                                  tbpBotPose.LocationUncertainty.X = 3 : tbpBotPose.LocationUncertainty.Y = 3 : tbpBotPose.OrientationUncertainty = 3
