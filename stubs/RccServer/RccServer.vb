@@ -27,9 +27,6 @@ Imports System.Threading
 Module RccServer
     Private ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
     Private WorldFile As String
-    Private ReadOnly PoseGate As New Object()
-    Private TrackedPose As Double()            ' x, y, heading while a "wheels" line is in the world file
-    Private TrackedFrom As String, LastTravel As Double()
 
     Private Class Camera
         Public Fov As Double = 64, Width As Integer = 640, Height As Integer = 480
@@ -116,8 +113,10 @@ Module RccServer
         End Try
     End Sub
 
-    ''' <summary>Every 100 ms, with a "wheels" line: moves TrackedPose by the wheels' travel since the last look.</summary>
+    ''' <summary>Every 100 ms, with a "wheels" line: moves the "pose" line by the wheels' travel since the last look.</summary>
     Private Sub Track()
+        Dim trackedPose As Double() = Nothing       ' x, y, heading, unrounded
+        Dim trackedFrom As String = Nothing, lastTravel As Double() = Nothing
         Do
             Try
                 Dim raw = File.ReadAllLines(WorldFile)
@@ -125,9 +124,7 @@ Module RccServer
                 Dim pose = lines.FirstOrDefault(Function(w) w.Length >= 4 AndAlso w(0) = "pose")
                 Dim wheels = lines.FirstOrDefault(Function(w) w.Length >= 6 AndAlso w(0) = "wheels")
                 If wheels Is Nothing OrElse pose Is Nothing Then
-                    SyncLock PoseGate
-                        TrackedPose = Nothing
-                    End SyncLock
+                    trackedPose = Nothing
                 Else
                     Dim travel(1) As Double
                     For Each device In File.ReadAllLines(wheels(1))
@@ -138,28 +135,26 @@ Module RccServer
                             If w(1) = wheels(3) Then travel(1) = -Double.Parse(w(k + 1), Inv)
                         End If
                     Next
-                    SyncLock PoseGate
-                        If TrackedPose Is Nothing OrElse String.Join(" ", pose) <> TrackedFrom Then
-                            TrackedFrom = String.Join(" ", pose)
-                            TrackedPose = {Double.Parse(pose(1), Inv), Double.Parse(pose(2), Inv), Double.Parse(pose(3), Inv)}
-                        Else
-                            Dim perInch = Double.Parse(wheels(4), Inv)
-                            Dim dl = (travel(0) - LastTravel(0)) / perInch, dr = (travel(1) - LastTravel(1)) / perInch
-                            Dim turn = (dr - dl) / Double.Parse(wheels(5), Inv) * 180 / Math.PI
-                            Dim mid = (TrackedPose(2) + turn / 2) * Math.PI / 180
-                            TrackedPose = {TrackedPose(0) + (dl + dr) / 2 * Math.Cos(mid), TrackedPose(1) - (dl + dr) / 2 * Math.Sin(mid),
-                                           (TrackedPose(2) + turn + 360) Mod 360}
-                        End If
-                        LastTravel = travel
-                        ' Written back, so that the next start of the stand-in begins where the robot stands.
-                        Dim line = String.Format(Inv, "pose {0:0.0} {1:0.0} {2:0.0}", TrackedPose(0), TrackedPose(1), TrackedPose(2))
-                        If line <> TrackedFrom Then
-                            raw(lines.IndexOf(pose)) = line
-                            File.WriteAllLines(WorldFile & ".tmp", raw)
-                            File.Replace(WorldFile & ".tmp", WorldFile, Nothing)
-                            TrackedFrom = line
-                        End If
-                    End SyncLock
+                    If trackedPose Is Nothing OrElse String.Join(" ", pose) <> trackedFrom Then
+                        trackedFrom = String.Join(" ", pose)
+                        trackedPose = {Double.Parse(pose(1), Inv), Double.Parse(pose(2), Inv), Double.Parse(pose(3), Inv)}
+                    Else
+                        Dim perInch = Double.Parse(wheels(4), Inv)
+                        Dim dl = (travel(0) - lastTravel(0)) / perInch, dr = (travel(1) - lastTravel(1)) / perInch
+                        Dim turn = (dr - dl) / Double.Parse(wheels(5), Inv) * 180 / Math.PI
+                        Dim mid = (trackedPose(2) + turn / 2) * Math.PI / 180
+                        trackedPose = {trackedPose(0) + (dl + dr) / 2 * Math.Cos(mid), trackedPose(1) - (dl + dr) / 2 * Math.Sin(mid),
+                                       (trackedPose(2) + turn + 360) Mod 360}
+                    End If
+                    lastTravel = travel
+                    ' Written back: Records reads the pose there, and the next start of the stand-in begins there.
+                    Dim line = String.Format(Inv, "pose {0:0.0} {1:0.0} {2:0.0}", trackedPose(0), trackedPose(1), trackedPose(2))
+                    If line <> trackedFrom Then
+                        raw(lines.IndexOf(pose)) = line
+                        File.WriteAllLines(WorldFile & ".tmp", raw)
+                        File.Replace(WorldFile & ".tmp", WorldFile, Nothing)
+                        trackedFrom = line
+                    End If
                 End If
             Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is FormatException OrElse TypeOf ex Is IndexOutOfRangeException
             End Try
@@ -203,9 +198,6 @@ Module RccServer
             Return ""
         End Try
 
-        SyncLock PoseGate
-            If TrackedPose IsNot Nothing Then px = TrackedPose(0) : py = TrackedPose(1) : heading = TrackedPose(2)
-        End SyncLock
         Const Rad As Double = Math.PI / 180
         ' Camera place and axis on the map (Y down, angles counter-clockwise).
         Dim cx = px + cam.Offset * Math.Cos(heading * Rad)
