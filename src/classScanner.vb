@@ -155,7 +155,7 @@ Public Class classScanner
                 ' An entry of 40 is stored and sent as 27.
                 If intDefaultElevation < -27 Then intDefaultElevation = -27
                 If intDefaultElevation > 27 Then intDefaultElevation = 27
-                K_Sensor.ElevationAngle = intDefaultElevation
+                If K_Sensor IsNot Nothing Then K_Sensor.ElevationAngle = intDefaultElevation
                 boolSettingsChanged = True
             End If
             Refresh()
