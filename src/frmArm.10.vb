@@ -224,7 +224,7 @@ Partial Public Class frmArm
 
                 ' Calculate Camera location - Y then Z will work easier and not require error correction
                 .tpcCamera = ftnPointFromPoint(.tpcWristRotate, intCameraY_mm, taaArmAnglesLocal.sngElbow, 0)
-                .tpcCamera = ftnPointFromPoint(.tpcWristRotate, intCameraZ_mm, taaArmAnglesLocal.sngElbow + 90, 0)
+                .tpcCamera = ftnPointFromPoint(.tpcCamera, intCameraZ_mm, taaArmAnglesLocal.sngElbow + 90, 0)
 
             End With
 
@@ -390,12 +390,11 @@ Partial Public Class frmArm
                 ' A target behind the base on Y is moved into the rear half. For example, 100 mm
                 ' up and 100 mm behind gives 45, which becomes 135.
                 If tjcJointCoordCurrent.tpcShoulderBase.Y > tpcTarget.Y And sngShoulder >= 0 Then
-                    sngShoulder = sngShoulder + 90
+                    sngShoulder = 180 - sngShoulder
                 ElseIf tjcJointCoordCurrent.tpcShoulderBase.Y > tpcTarget.Y Then
-                    sngShoulder = sngShoulder - 90
+                    sngShoulder = -180 - sngShoulder
                 End If
-                ' Same quadrant handling as the shoulder, applied to the forearm's direction in
-                ' the zero pose.
+                ' Quadrant handling applied to the forearm's direction in the zero pose.
                 sngElbow = Math.Atan((tjcJointCoordCurrent.tpcElbow.Z - tjcJointCoordCurrent.tpcGripperEnd.Z) / Math.Max(Math.Abs(tjcJointCoordCurrent.tpcElbow.Y - tjcJointCoordCurrent.tpcGripperEnd.Y), 0.001)) * 57.29578
                 If tjcJointCoordCurrent.tpcElbow.Y > tjcJointCoordCurrent.tpcGripperEnd.Y And sngElbow >= 0 Then
                     sngElbow = sngElbow + 90
@@ -455,7 +454,7 @@ Partial Public Class frmArm
             If Me.InvokeRequired Then
                 ' Move call to ftnAimCameraAtPoint to the thread that runs the main GUI (Form).
                 dcDelegate = New DelegateAimCamera(AddressOf ftnAimCameraAtPoint)
-                Me.Invoke(dcDelegate, tpcAimPoint, sngDistanceFromPoint_mm)
+                ftnAimCameraAtPoint = CBool(Me.Invoke(dcDelegate, tpcAimPoint, sngDistanceFromPoint_mm))
             Else
                 strStatusDriving = "Aim Camera at " & tpcAimPoint.Y & ", " & tpcAimPoint.Z
                 ftnAimCameraAtPoint = False
