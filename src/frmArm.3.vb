@@ -417,7 +417,11 @@ Partial Public Class frmArm
                 ' Make sure servos are connected
                 If Not boolArmConnected And Not boolSimulatedMovement Then
                     If boolDebugArm Then frmDebug.subWriteLogs(" timerWatchDog_Tick :  boolArmConnected " & boolArmConnected)
-                    subArmLoad(True)
+                    If Me.Visible Then
+                        subInitializeDynamixels(True)
+                    Else
+                        subArmLoad(True)
+                    End If
                 ElseIf boolArmConnected Then
                     ' The tick holds arm access through the ping, the reinitialisation and the
                     ' overload check. ftnServosConnected and subInitializeDynamixels get False so
