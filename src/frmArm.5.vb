@@ -134,7 +134,9 @@ Partial Public Class frmArm
                 If boolShutDown Or Not boolEnableArm Or Not Me.Visible Then Exit Sub
 
                 ' erase screen
-                pbxArm.CreateGraphics.Clear(Color.LightGray)
+                Using g As Graphics = pbxArm.CreateGraphics
+                    g.Clear(Color.LightGray)
+                End Using
 
                 ' Start and end are the same point, so only the shoulder joint circle appears.
                 subDrawArmVector(tjcJointCoordinates.tpcShoulder, tjcJointCoordinates.tpcShoulder, 2, False)
@@ -196,22 +198,26 @@ Partial Public Class frmArm
                 tpcEndCoordinate.Z = pbxArm.Height - tpcEndCoordinate.Z
                 ' A segment with an error is always crimson. Otherwise the segment numbered
                 ' intArmSegmentSelect is green and the rest are black.
-                If boolError Then
-                    Dim pen As New Pen(Brushes.Crimson)
-                    pen.Width = 8
-                    pbxArm.CreateGraphics.DrawLine(pen, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
-                ElseIf intArmSegment = intArmSegmentSelect Then
-                    Dim pen As New Pen(Brushes.Green)
-                    pen.Width = 8
-                    pbxArm.CreateGraphics.DrawLine(pen, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
-                Else
-                    Dim pen As New Pen(Brushes.Black)
-                    pen.Width = 8
-                    pbxArm.CreateGraphics.DrawLine(pen, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
-                End If
+                Using g As Graphics = pbxArm.CreateGraphics
+                    If boolError Then
+                        Using pen As New Pen(Brushes.Crimson)
+                            pen.Width = 8
+                            g.DrawLine(pen, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
+                        End Using
+                    ElseIf intArmSegment = intArmSegmentSelect Then
+                        Using pen As New Pen(Brushes.Green)
+                            pen.Width = 8
+                            g.DrawLine(pen, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
+                        End Using
+                    Else
+                        Using pen As New Pen(Brushes.Black)
+                            pen.Width = 8
+                            g.DrawLine(pen, tpcStartCoordinate.Y, tpcStartCoordinate.Z, tpcEndCoordinate.Y, tpcEndCoordinate.Z)
+                        End Using
+                    End If
 
-                pbxArm.CreateGraphics.Flush()
-                pbxArm.CreateGraphics.Dispose()
+                    g.Flush()
+                End Using
             End If
         Catch excError As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION In subDrawArmVector :  " & excError.ToString)
@@ -235,18 +241,19 @@ Partial Public Class frmArm
                 If tpcCoordinate.Y = tjcJointCoordinates.tpcShoulderBase.Y And tpcCoordinate.Z = tjcJointCoordinates.tpcShoulderBase.Z Then
                 Else
 
-                    If boolBlue Then
-                        ' constTorqueEnable (24) is used here as the circle's size in pixels.
-                        ' Subtracting 12 centres the circle on the point.
-                        pbxArm.CreateGraphics.DrawArc(Pens.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable, 0, 360)
-                        pbxArm.CreateGraphics.FillEllipse(Brushes.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable)
-                    Else
-                        pbxArm.CreateGraphics.DrawArc(Pens.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable, 0, 360)
-                        pbxArm.CreateGraphics.FillEllipse(Brushes.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable)
-                    End If
+                    Using g As Graphics = pbxArm.CreateGraphics
+                        If boolBlue Then
+                            ' constTorqueEnable (24) is used here as the circle's size in pixels.
+                            ' Subtracting 12 centres the circle on the point.
+                            g.DrawArc(Pens.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable, 0, 360)
+                            g.FillEllipse(Brushes.Blue, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable)
+                        Else
+                            g.DrawArc(Pens.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable, 0, 360)
+                            g.FillEllipse(Brushes.Green, tpcCoordinate.Y - 12, tpcCoordinate.Z - 12, constTorqueEnable, constTorqueEnable)
+                        End If
 
-                    pbxArm.CreateGraphics.Flush()
-                    pbxArm.CreateGraphics.Dispose()
+                        g.Flush()
+                    End Using
                 End If
             End If
         Catch excError As Exception
@@ -286,7 +293,7 @@ Partial Public Class frmArm
                 Call subSetTorqueLimit(10)
                 ' In simulated movement the scanner and RCC are not started, and driving proceeds
                 ' anyway.
-                If boolSimulatedMovement Or ftnStartScannerAndRcc() Then
+                If boolSimulatedMovement OrElse ftnStartScannerAndRcc() Then
                     Me.Refresh()
                     ftnDriveToAndGetObject = ftnDriveToObject(intObjectNumber)
                 End If
