@@ -19,7 +19,7 @@ Partial Public Class frmArm
             ' until it finishes.
             If Me.InvokeRequired Then
                 Dim d As New DelegatePullObject(AddressOf ftnLocateAndPull)
-                Me.Invoke(d, New Object() {intObjectNumber})
+                ftnLocateAndPull = CBool(Me.Invoke(d, New Object() {intObjectNumber}))
             Else
 
                 If boolStop = False And boolShutDown = False Then
