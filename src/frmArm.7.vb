@@ -142,8 +142,8 @@ Partial Public Class frmArm
                 intCounter = 0
                 If boolDebugArm Then frmDebug.subWriteLogs(vbCrLf & ftnElapsedTimeS() & " ===============================  Visually locate object  ")
 
-                ' boolLocated is reset only here, so a sighting in the first pass keeps it true
-                ' through the second.
+                ' boolLocated is reset here and when a sighting is rejected, so an accepted sighting
+                ' in the first pass keeps it true through the second unless that pass is rejected.
                 boolLocated = False
                 Do
                     ' Determine exact position of object being seen.
@@ -180,7 +180,8 @@ Partial Public Class frmArm
                         If boolDebugArm Then frmDebug.subWriteLogs(vbCrLf & ftnElapsedTimeS() & " ========================================= " & imrImageRecognized.Name & "  localization rejected (xyz)  " & ftnVisuallyLocateObjectCoordinate.X & ", " & ftnVisuallyLocateObjectCoordinate.Y & ", " & ftnVisuallyLocateObjectCoordinate.Z)
                         If boolDebugArm Then frmDebug.subWriteLogs(vbCrLf & ftnElapsedTimeS() & " ========================================= " & imrImageRecognized.Name & "  expected at (xyz)  " & tpcObject.X & ", " & tpcObject.Y & ", " & tpcObject.Z)
                         If boolDebugArm Then frmDebug.subWriteLogs(vbCrLf & ftnElapsedTimeS() & " ========================================= sngCameraToObjectAngleYZ, sngCameraToObjectAngleYX " & sngCameraToObjectAngleYZ & ", " & sngCameraToObjectAngleYX)
-                        strStatusDriving = imrImageRecognized.Name & " located"
+                        strStatusDriving = imrImageRecognized.Name & " localization rejected"
+                        boolLocated = False
                     Else
                         If boolDebugArm Then frmDebug.subWriteLogs(vbCrLf & ftnElapsedTimeS() & " =========================================  " & imrImageRecognized.Name & " not seen ")
                         strStatusDriving = imrImageRecognized.Name & " not seen "
@@ -195,6 +196,8 @@ Partial Public Class frmArm
                     intCounter += 1
                     frmDebug.subWriteLogs(vbCrLf & ftnElapsedTimeS() & " =================== ftnVisuallyLocateObjectCoordinate:  " & imrImageRecognized.Name & " located at (xyz)  " & ftnVisuallyLocateObjectCoordinate.X & ", " & ftnVisuallyLocateObjectCoordinate.Y & ", " & ftnVisuallyLocateObjectCoordinate.Z)
                 Loop Until intCounter > 1 Or (Math.Abs(tpcObject.Y - ftnVisuallyLocateObjectCoordinate.Y) < 50 And Math.Abs(tpcObject.Z - ftnVisuallyLocateObjectCoordinate.Z) < 50)
+                ' A rejected sighting returns the expected point, not the rejected one.
+                If Not boolLocated Then ftnVisuallyLocateObjectCoordinate = tpcObject
             End If
 
         Catch excError As Exception
