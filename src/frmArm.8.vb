@@ -83,8 +83,8 @@ Partial Public Class frmArm
         Try
             If Me.InvokeRequired Then
                 frmDebug.subWriteLogs(" ftnCloseGripper:  INVOKE ")
-                Dim delCloseGripper As New DelegateCloseGripper(AddressOf ftnCloseGripper)
-                Me.Invoke(delCloseGripper, boolGetAccess)
+                Dim delCloseGripper As New Func(Of Boolean, Boolean)(AddressOf ftnCloseGripper)
+                boolSuccessGripperGrasp = CBool(Me.Invoke(delCloseGripper, boolGetAccess))
             Else
                 ' When stopped, exits before anything moves and returns False.
                 If modPublicDeclarations.boolStop Then Exit Function
@@ -248,7 +248,6 @@ Partial Public Class frmArm
                     subInitializeDynamixels(True)
                     subGetArmAccess("ftnGripperGraspingObject")
                     ftnGripperAngle = ftnPositionToDegree(UnSafeNativeMethods.dxl_read_word(7, constPresentPosition))
-                    If boolGetAccess Then subReleaseArmAccess()
                 Loop
                 If boolGetAccess Then subReleaseArmAccess()
             End If
@@ -466,6 +465,7 @@ Partial Public Class frmArm
     Public Sub subDeliverObjectToDestination(ByVal intObjectToOpen As Integer, ByVal intObjectToGet As Integer, ByVal tbpDestination As typeBotPose)
         ' Description:  open the fridge door, find cup, get the cup, close the fridge, deliver the cup to the given destination.
         Dim boolTiltDetectSaveState As Boolean = boolTiltDetectEnable
+        Dim boolEnableSaveState As Boolean = boolEnableFaceRecognition
         Try
             ' Called By  ftnMapObject, ftnMapObject, DeliverCoffeeToTargetInOpenField, ftnDeliverObjectToDestination, DeliverObjectFromFridgeToDesk,
             ' Calls  ftnDriveToAndGetObject, subDeliver, subCloseFridge, subArmLoad, ftnDriveToAndOpenFridge, ftnGeneratePathToDestination
@@ -476,7 +476,7 @@ Partial Public Class frmArm
                 Dim delDeliverToDestination As New DelegateDeliverToDestination(AddressOf subDeliverObjectToDestination)
                 Me.Invoke(delDeliverToDestination, intObjectToOpen, intObjectToGet, tbpDestination)
             Else
-                Dim boolEnableSaveState As Boolean = boolEnableFaceRecognition
+                boolEnableSaveState = boolEnableFaceRecognition
                 ' Face recognition is off for the whole delivery and is restored before the end.
                 boolEnableFaceRecognition = False
                 ' 999 means there is nothing to open, so the object is fetched from where it lies.
@@ -541,6 +541,7 @@ Partial Public Class frmArm
         Catch exError As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION In subDeliverObjectToDestination :  " & exError.ToString)
             boolTiltDetectEnable = boolTiltDetectSaveState
+            boolEnableFaceRecognition = boolEnableSaveState
         End Try
     End Sub
 #End Region
