@@ -192,6 +192,7 @@ Partial Public Class frmArm
             If ftnGetItemFromFridge Then ftnCloseGripper(True)
             sngBotLinearVelocity_cmps = sngBotLinearVelocityMax_cmps
             subRecalculateBotSpeeds()
+            boolTiltDetectEnable = boolTiltDetectEnableSave
             ' After the pick-up the pose is reset to 20 by 20 location and 45 heading uncertainty
             ' before localizing, not left at its previous values.
             tbpBotPose.LocationUncertainty.X = 20
@@ -201,6 +202,7 @@ Partial Public Class frmArm
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION In ftnGetItemFromFridge :  " & ex.ToString)
             ftnGetItemFromFridge = False
+            boolTiltDetectEnable = boolTiltDetectEnableSave
         End Try
     End Function
 
