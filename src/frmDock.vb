@@ -14,7 +14,7 @@ Public Class frmDock
         UpDnLocY.Value = tmcDock.Y
         updnOrientation.Value = intDockOrientation
         UpDownPCTrigger.Value = intDockTriggerPC
-        txtBotBatteryTrigger.Text = sngDockTriggerBot.ToString
+        txtBotBatteryTrigger.Text = sngDockTriggerBot.ToString(System.Globalization.CultureInfo.InvariantCulture)
         chkBackIn.Checked = boolDockBackIn
 
     End Sub
@@ -158,16 +158,16 @@ Public Class frmDock
 
                         subCheckForPause()
 
+                        sngBotVoltageBeforeUnDock = sngBotVoltageLeavingDock
+
                         boolDocked = ftnDockMakeContact() 'This DOCKS the Bot
 
                         If Not boolDocked Then
 
                             ' subUnDock overwrites sngBotVoltageLeavingDock with the present
-                            ' voltage, so it is saved here and put back after the back-out. A
-                            ' failed attempt then keeps the voltage recorded when the bot last
-                            ' left the dock.
-                            sngBotVoltageBeforeUnDock = sngBotVoltageLeavingDock
-
+                            ' voltage, so it is saved before the contact attempt and put back after
+                            ' the back-out. A failed attempt then keeps the voltage recorded when
+                            ' the bot last left the dock.
                             subUnDock(tbpBotPose)
 
                             sngBotVoltageLeavingDock = sngBotVoltageBeforeUnDock
@@ -221,6 +221,7 @@ Public Class frmDock
                         strStatusDriving = "DOCKED"
 
                     ElseIf ftnIAmLost(tbpBotPose) Then
+                        boolDockMode = False
                         ftnBotStop(tbpBotPose, intPowerStopped / 3)
                         tbpBotPose = ftnLocalizeTop(tbpBotPose, intBestParticle, boolLocalizationOK)
 
