@@ -159,7 +159,7 @@ Public Class frmManualControl
 
             ' With Hero selected, releasing the key sends no stop.
             If boolManualControl And Not boolHeroSelected Then
-                If boolBotConnected And tmiMoveInfo.tomTypeOfMove = TypeOfMove.CURVE Or tmiMoveInfo.tomTypeOfMove = TypeOfMove.TURN Or tmiMoveInfo.tomTypeOfMove = TypeOfMove.FWD Then
+                If (boolBotConnected Or boolSimulatedMovement) And (tmiMoveInfo.tomTypeOfMove = TypeOfMove.CURVE Or tmiMoveInfo.tomTypeOfMove = TypeOfMove.TURN Or tmiMoveInfo.tomTypeOfMove = TypeOfMove.FWD) Then
                     If boolVectorSelected Then tmiMoveInfo.tbpTargetPose = tbpBotPose
                     tbpBotPose = ftnBotStop(tbpBotPose, intPowerStopped)
                 End If
