@@ -51,6 +51,8 @@ Public Class frmPong
         ' With no robot or in simulated movement nothing starts, and the form stays at Opacity 0.
         If boolPongLoadBusy = False And boolBotConnected = True And boolSimulatedMovement = False Then
             boolPongLoadBusy = True
+            tmrBreak.Stop()
+            breakCount = 0
             Me.Visible = True
             strStatusDriving = "Let's play Pong!"
 
@@ -328,16 +330,18 @@ Public Class frmPong
         End If
         lblBall.Visible = False
         ' Scores rise by one each point, so equality with intWinningScore is reached exactly.
-        ' reset stops the paddle timer too, so play stays halted until the next touch.
+        ' reset stops the paddle timer too; it is started again so the next touch can begin a new game.
         If intScoreLeft = intWinningScore Then
             Call subSpeak("play phrase tada")
             reset()
+            tmrPaddle.Start()
             strStatusDriving = "Sorry, better luck next time!"
 
             resetScores()
         ElseIf intScoreRight = intWinningScore Then
             Call subSpeak("play phrase tada")
             reset()
+            tmrPaddle.Start()
             strStatusDriving = "Congratulations!"
             resetScores()
         Else
@@ -401,10 +405,12 @@ Public Class frmPong
                 Dim cloneRect As New Rectangle(8, 31, 184, 96)
 
                 Dim bmCrop As Bitmap = bmp.Clone(cloneRect, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
+                bmp.Dispose()
                 If boolSimulatedMovement = False And boolBotConnected = True Then
 
                     Await avrVector.Screen.DisplayImageRgb24(ftnConvertBitMapToRGB(bmCrop), 0, False)
                 End If
+                bmCrop.Dispose()
 
                 boolUpdateVectorScreenBusy = False
             End If
