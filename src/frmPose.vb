@@ -10,7 +10,7 @@ Public Class frmPose
             updnLocationY.Value = tbpBotPose.Location.Y
             updnUncertaintyX.Value = tbpBotPose.LocationUncertainty.X
             updnUncertaintyY.Value = tbpBotPose.LocationUncertainty.Y
-            updnOrientation.Value = tbpBotPose.Orientation
+            updnOrientation.Value = ftnConvertTo360(tbpBotPose.Orientation)
             updnOrientationUncertainty.Value = tbpBotPose.OrientationUncertainty
             timerPoseUpdate.Enabled = Me.Visible
             Refresh()

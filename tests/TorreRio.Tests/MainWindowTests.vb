@@ -306,6 +306,22 @@ Public Class MainWindowTests
                              Assert.True(kvWindow.Value.Invoke().Visible, kvWindow.Key.Text)
                              kvWindow.Value.Invoke().Hide()
                          Next
+                         ' A negative heading shows as its 0-360 value; a comma culture keeps the dock's decimal trigger.
+                         Dim tbpSaved = tbpBotPose, sngTriggerSaved = sngDockTriggerBot, culSaved = Threading.Thread.CurrentThread.CurrentCulture
+                         Try
+                             tbpBotPose.Orientation = -90
+                             subClick(frmMain.mnuBotPose)
+                             Assert.Equal(270D, My.MyProject.Forms.frmPose.updnOrientation.Value)
+                             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                             sngDockTriggerBot = 3.6F
+                             GetType(Form).GetMethod("OnLoad", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(My.MyProject.Forms.frmDock, {EventArgs.Empty})
+                             Assert.Equal(3.6F, sngDockTriggerBot)
+                         Finally
+                             Threading.Thread.CurrentThread.CurrentCulture = culSaved
+                             tbpBotPose = tbpSaved
+                             sngDockTriggerBot = sngTriggerSaved
+                             My.MyProject.Forms.frmPose.Hide()
+                         End Try
                      End Sub)
     End Sub
 
