@@ -330,7 +330,9 @@ Public Class frmSlam
                         End If
                         ' Drawn through CreateGraphics, so the line is not repainted. The next
                         ' Refresh erases it.
-                        picManualDrive.CreateGraphics.DrawLine(New Pen(Color.DarkRed, 5), tmcCenter.X, tmcCenter.Y, tmcMouse.X, tmcMouse.Y)
+                        Using grfDrive As Graphics = picManualDrive.CreateGraphics, penDrive As New Pen(Color.DarkRed, 5)
+                            grfDrive.DrawLine(penDrive, tmcCenter.X, tmcCenter.Y, tmcMouse.X, tmcMouse.Y)
+                        End Using
                         tbpTarget = tbpBotPose
                         ' The cursor angle from the center is shifted by 90 and kept within 0 to
                         ' 360. Below 70 or above 290 means forward or curve, 70 to 110 means a
