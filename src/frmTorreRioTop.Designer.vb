@@ -513,7 +513,7 @@ Partial Class frmTorreRioTop
         'mnuSLAM
         '
         Me.mnuSLAM.Name = "mnuSLAM"
-        Me.mnuSLAM.ShortcutKeys = CType((System.Windows.Forms.Keys.S Or System.Windows.Forms.Keys.Control), System.Windows.Forms.Keys)
+        Me.mnuSLAM.ShortcutKeys = CType((System.Windows.Forms.Keys.M Or System.Windows.Forms.Keys.Control), System.Windows.Forms.Keys)
         Me.mnuSLAM.Size = New System.Drawing.Size(171, 22)
         Me.mnuSLAM.Text = "SLAM"
         '
