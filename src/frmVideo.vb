@@ -148,7 +148,7 @@ Partial Public Class frmVideo
     End Sub
 
     ''' <summary>
-    ''' Stopping capture comes before the file cleanup. If .\TrainedFaces is missing, GetFiles
+    ''' Stopping capture comes before the file cleanup. If TrainedFaces is missing, GetFiles
     ''' throws, and only the status text below is skipped.
     ''' </summary>
     Public Sub subVideoExit() Handles Me.FormClosing
@@ -166,7 +166,7 @@ Partial Public Class frmVideo
             subStopCapture()
 
             'Erase Unknown Files if any exist
-            For Each fileName As String In My.Computer.FileSystem.GetFiles(".\TrainedFaces\", Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*unidentified*.*")
+            For Each fileName As String In My.Computer.FileSystem.GetFiles(Application.StartupPath & "\TrainedFaces\", Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*unidentified*.*")
                 My.Computer.FileSystem.DeleteFile(fileName)
             Next
 
@@ -567,7 +567,7 @@ Partial Public Class frmVideo
 
     Private Sub mnuIdentify_Click(sender As Object, e As EventArgs) Handles mnuIdentifyTrainingPhotos.Click
         Try
-            System.Diagnostics.Process.Start("explorer.exe", ".\TrainedFaces")
+            System.Diagnostics.Process.Start("explorer.exe", Application.StartupPath & "\TrainedFaces")
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in mnuIdentify_Click :  " & ex.ToString)
         End Try

@@ -77,13 +77,16 @@ Module modAzureFace
                         faceClient.Endpoint = strFaceEndPoint
                         ' CREATE EMPTY PERSON GROUP
                         personGroupId = Guid.NewGuid.ToString
+                        strCurrentName = ""
+                        intCurrentFacesAlreadyAdded = 0
+                        perCurrentPerson = Nothing
                         If Await modAzureFace.ftnCreateEmptyPersonGroup() Then
                             ' CHECK DIRECTORY EXISTS
                             If Not IO.Directory.Exists(Application.StartupPath & "\TrainedFaces") Then
                                 IO.Directory.CreateDirectory(Application.StartupPath & "\TrainedFaces")
                             End If
                             ' ADD PEOPLE TO PERSON GROUP
-                            Dim di As New IO.DirectoryInfo(".\TrainedFaces")
+                            Dim di As New IO.DirectoryInfo(Application.StartupPath & "\TrainedFaces")
                             ' In name order, as Windows lists them, so that the faces of one name follow each other
                             Dim fileArray As IO.FileInfo() = di.GetFiles("*.jpg").OrderBy(Function(f) f.Name, StringComparer.OrdinalIgnoreCase).ToArray()
                             For Each fileItem As IO.FileInfo In fileArray
@@ -96,7 +99,7 @@ Module modAzureFace
                                 strName = Mid(strName, InStr(strName, "_") + 1)
                                 ' Only photos that ftnAddFace accepts are counted, so photos
                                 ' skipped by its per-person limit do not add to intPhotoCount.
-                                If Await modAzureFace.ftnAddFace(Left(strName, Math.Max(InStr(strName, "_") - 1, 0)), ".\TrainedFaces\" & fileItem.Name) = True Then intPhotoCount += 1
+                                If Await modAzureFace.ftnAddFace(Left(strName, Math.Max(InStr(strName, "_") - 1, 0)), fileItem.FullName) = True Then intPhotoCount += 1
                             Next fileItem
                             ' TRAIN PERSON GROUP
                             If intPhotoCount > 1 Then
@@ -245,6 +248,7 @@ Module modAzureFace
             If boolEnableAzure Then
                 frmVideo.subTakePhoto()
                 strAttributes = Await modAzureFace.ftnAttributes("./WebCamCapture.jpg")
+                If strAttributes = "EXCEPTION in ftnAttributes" Then Return strAttributes
                 ' OUTPUT
                 Dim words() As String = strAttributes.Split(" ")
                 Select Case True
@@ -258,8 +262,8 @@ Module modAzureFace
                         subSpeak("play phrase I see a man who is about " & words(1) & "years old")
                     Case words(0) = "Female"
                         subSpeak("play phrase I see a woman who is about " & words(1) & "years old")
-                    ' Reached only when the gender is neither Male nor Female. For example,
-                    ' "EXCEPTION in ftnAttributes" splits so that words(0) is "EXCEPTION".
+                    ' Reached only when the gender is neither Male nor Female. The error text
+                    ' from ftnAttributes returns early above and never reaches this case.
                     Case boolTrained_Azure
                         subSpeak("play phrase I see a " & words(0) & " who is about " & words(1) & "years old")
                 End Select
