@@ -139,7 +139,7 @@ Module modBotMovementControl
             End If
 
             ' Reversing is allowed while tilted; forward moves are blocked.
-            If Not boolStop And (sngDistance >= 0 Or Not classBackground.boolTilt) Then
+            If Not boolStop And (sngDistance < 0 Or Not classBackground.boolTilt) Then
 
                 tbpTargetPose = tbpEstimatedPose
 
@@ -244,6 +244,8 @@ Module modBotMovementControl
     End Function
 
     Public Function ftnBotCurve(ByRef tbpEstimatedPose As typeBotPose, tbpTargetPose As typeBotPose) As typeBotPose
+
+        ftnBotCurve = tbpEstimatedPose
 
         Try
 
@@ -404,7 +406,7 @@ Module modBotMovementControl
                 Dim boolLeftSideBlocked = False
                 Dim boolRightSideBlocked = False
 
-                Dim tmcCritter As typeMapCoordinate = ftnLocationFromLocation(Nothing, ftnConvertTo360(tbpEstimatedPose.Orientation - 180), sngBotRadius_i)
+                Dim tmcCritter As typeMapCoordinate = ftnLocationFromLocation(tbpEstimatedPose.Location, ftnConvertTo360(tbpEstimatedPose.Orientation - 180), sngBotRadius_i)
 
                 ' The side probes run only when this first cell is free. Otherwise the angle comes
                 ' back unchanged, as it also does in SLAM mode.
@@ -485,7 +487,10 @@ Module modBotMovementControl
 
                     ' The battery check runs only from rest. On a disconnect it calls ftnBotStop
                     ' with power 0.
-                    If Not tmiMoveInfo.boolBotIsMoving Then ftnBatteryDisconnected()
+                    If Not tmiMoveInfo.boolBotIsMoving AndAlso ftnBatteryDisconnected() Then
+                        boolExecuteMoveBusy = False
+                        Exit Function
+                    End If
 
                     intDrivingSequenceNumber += 1
 
