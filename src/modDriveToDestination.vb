@@ -167,7 +167,7 @@ Module modDriveToDestination
                 frmDebug.subWriteLogs(Now & " ftnDriveToDestination: WARNING.  No localizing sensor connected.")
                 ftnURGInitializeTop()
             Else
-                If boolShutDown = False And boolShutDown = False Then
+                If boolShutDown = False And boolStop = False Then
                     subCheckForPause()
                     strStatusDriving = "Drive to " & tbpDestinationLocal.Location.X & ", " & tbpDestinationLocal.Location.Y
                     tbpBotPose = tbpEstimatedPose
@@ -200,7 +200,7 @@ Module modDriveToDestination
                         boolUpdateLocation = (ftnDistanceBetweenLocations_i(tbpBotPose.Location, tbpDestinationLocal.Location) <= sngCloseEnoughDistance_i)
                     Else
                         frmDebug.subWriteLogs(vbCrLf & ftnElapsedTimeS() & " ===========================  ftnDriveToDestination:    already there  ")
-                        boolUpdateLocation = False
+                        boolUpdateLocation = (ftnDistanceBetweenLocations_i(tbpBotPose.Location, tbpDestinationLocal.Location) <= sngCloseEnoughDistance_i)
                     End If
 
                     If boolUpdateLocation = True And boolTurnToOrientation = True And boolShutDown = False Then
