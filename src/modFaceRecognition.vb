@@ -102,7 +102,7 @@ Public Module modFaceRecognition
 
             ' We will store the name of each image as a name.
             ' This is used when we recognize a face.
-            Dim Dir As DirectoryInfo = New DirectoryInfo(".\TrainedFaces")    ' Specify Camera Path
+            Dim Dir As DirectoryInfo = New DirectoryInfo(Application.StartupPath & "\TrainedFaces")    ' Specify Camera Path
             ' Only look for *.jpg files
             Dim Files As FileInfo() = Dir.GetFiles("*.jpg")         ' GetFiles Method--
 
@@ -194,9 +194,6 @@ Public Module modFaceRecognition
             ' PROCESS WHAT WE FOUND
             '
             If avgFaceArray IsNot Nothing Then                                                   ' If you have faces, see who you found
-                If intNumberOfImagesToRecord > 0 Then
-                    subRecordFaces(avgFaceArray)
-                End If
 
                 For Each faceFound As MCvAvgComp In avgFaceArray
                     '
@@ -242,7 +239,6 @@ Public Module modFaceRecognition
             End If ' did we find a face
 
         Catch ex As Exception
-            boolFaceRecognitionBusy = False
             frmDebug.subWriteLogs((ftnElapsedTimeS() & " EXCEPTION in ftnFaceRecognitionOpenCV :  " & ex.ToString))
         End Try
 
@@ -364,6 +360,7 @@ Public Module modFaceRecognition
             ' At most one crop is saved every 500 ms. Example: asking for 10 images takes at least
             ' 5 s of visible faces.
             If faces.Length > 0 And Now.Subtract(timePreviousRecord).TotalMilliseconds > 500 Then
+                resultImages.Clear()
                 resultImages.Add(imageResult)
                 timePreviousRecord = Now
                 If faces.Length > 1 Then
@@ -454,12 +451,16 @@ Public Module modFaceRecognition
 
                 Dim boolXmlLoaded As Boolean = True
 
-                ' Loading is retried every 10 ms with a new document, with no limit, until it
-                ' succeeds or shutdown begins. The caller is held here until then.
+                ' Loading is retried every 10 ms with a new document until it succeeds or
+                ' shutdown begins. A malformed file is not retried and the call returns False.
                 While boolXmlLoaded = True And Not boolShutDown
                     Try
                         xmlDocumnt.Load(Application.StartupPath & "/TrainedFaces/TrainedLabels.xml")
                         boolXmlLoaded = False
+                    Catch ex As XmlException
+                        xmlDocumnt = New XmlDocument
+                        frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnSaveTrainingXml :  " & ex.ToString)
+                        Return False
                     Catch ex As Exception
                         xmlDocumnt = Nothing
                         xmlDocumnt = New XmlDocument
@@ -631,7 +632,7 @@ Public Module modFaceRecognition
                     ' face touching the top row counts as none.
                     If tvcFirstFace.strName <> "" And tvcFirstFace.rect.Width <> 0 And tvcFirstFace.rect.Y <> 0 Then
                         '   center on face
-                        Dim sngDegreesToCenterY As Single = -(tvcFirstFace.rect.Y * ticCameraResolution.Y / 480 - ticCameraResolution.Y / 2) * sngCameraFOV / ticCameraResolution.X
+                        Dim sngDegreesToCenterY As Single = -((tvcFirstFace.rect.Y + tvcFirstFace.rect.Height / 2) * ticCameraResolution.Y / 480 - ticCameraResolution.Y / 2) * sngCameraFOV / ticCameraResolution.X
                         frmDebug.subWriteLogs((" subLookAtMe :  sngDegreesToCenterY = " & sngDegreesToCenterY))
                         ' Example with 640 px width and a 60 degree FOV: X = 400 and Width = 80
                         ' put the face centre at 440, so (320 - 440) * 60 / 640 = -11.25 degrees.
@@ -689,6 +690,13 @@ Public Module modFaceRecognition
             End If
         Catch ex As Exception
             frmDebug.subWriteLogs((ftnElapsedTimeS() & " EXCEPTION in subLookAtMe :  " & ex.ToString))
+            boolEnableFaceRecognition = boolEnableFaceRecognitionSav
+            boolDetectObjectMode = boolDetectObjectModeSav
+            boolEnableVideo = boolEnableVideoSav
+            If Not boolEnableVideo Then
+                frmVideo.exitToolStripMenuItem_Click()
+            End If
+            tbpBotPose = ftnBotStop(tbpBotPose, intPowerStopped)
             boolLookAtMeBusy = False
             Exit Sub
         End Try
@@ -814,7 +822,7 @@ Public Module modFaceRecognition
                 Else
                     '
                     If tvcFaceRecognized.rect.Height > 36 And Now.Subtract(timeAzureRecognition).TotalSeconds > 3 Then ' then we need to see if Azure can identify it.
-                        imgCurrentFrame.ToBitmap().Save(Convert.ToString((Application.StartupPath & "/WebCamCapture.jpg")), System.Drawing.Imaging.ImageFormat.Jpeg)
+                        imgCurrentFrame.ToBitmap().Save("./WebCamCapture.jpg", System.Drawing.Imaging.ImageFormat.Jpeg)
                         tvcFaceRecognized = Await ftnAzureIdentify("./WebCamCapture.jpg")
                         Call subFaceRecognitionPostProcess(imgCurrentFrame, tvcFaceRecognized)
                         timeAzureRecognition = Now
@@ -888,6 +896,12 @@ Public Module modFaceRecognition
 
         Catch ex As Exception
             frmDebug.subWriteLogs((ftnElapsedTimeS() & " EXCEPTION in ftnWhoAmI :  " & ex.ToString))
+            boolEnableFaceRecognition = boolEnableFaceRecognitionSav
+            boolEnableVideo = boolEnableVideoSav
+            If Not boolEnableVideo Then
+                frmVideo.exitToolStripMenuItem_Click()
+            End If
+            Return ""
         End Try
     End Function
 End Module
