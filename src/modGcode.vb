@@ -111,6 +111,7 @@ Module modGcode
 
             'Load gcode file into the gcode array strGcodeLines()
             strGcodeFile = Replace(strGcodeFile, vbCrLf, vbCr)
+            strGcodeFile = Replace(strGcodeFile, vbLf, vbCr)
             ' The EOF sentinel stops the loop when the file has no M2, M02 or M30 line. Without it
             ' the index would run past the last line.
             strGcodeFile = strGcodeFile & vbCr & "EOF"
@@ -168,6 +169,7 @@ Module modGcode
             ' Reaching here returns False, and boolPauseCommands is still released.
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnGCode_Top" & ex.ToString)
             boolPauseCommands = False
+            boolDrawingMode = False
             Beep()
             Beep()
             Beep()
@@ -244,6 +246,14 @@ Module modGcode
             Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG0" & ex.ToString)
+            'Restore Default Drive Speeds and stop the drawing, since the pose is no longer known
+            sngBotLinearVelocity_cmps = 10.0
+            sngBotLinearVelocityMax_cmps = 10.0
+            sngBotLinearAcceleration_cmps2 = 10.0
+            sngBotAngularVelocity_dps = 50.0
+            sngBotAngularAcceleration_dps2 = 10.0
+            subRecalculateBotSpeeds()
+            boolStop = True
         End Try
     End Function 'ftnG0()
     Public Async Function ftnG1(tgvGcodeVariables As typeGcodeVariables) As Task(Of Boolean)
@@ -305,6 +315,14 @@ Module modGcode
             Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG1" & ex.ToString)
+            'Restore Default Drive Speeds and stop the drawing, since the pose is no longer known
+            sngBotLinearVelocity_cmps = 10.0
+            sngBotLinearVelocityMax_cmps = 10.0
+            sngBotLinearAcceleration_cmps2 = 10.0
+            sngBotAngularVelocity_dps = 50.0
+            sngBotAngularAcceleration_dps2 = 10.0
+            subRecalculateBotSpeeds()
+            boolStop = True
         End Try
     End Function 'ftnG1()
     Public Async Function ftnG2(tgvGcodeVariables As typeGcodeVariables) As Task(Of Boolean)
@@ -367,6 +385,14 @@ Module modGcode
             Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG2" & ex.ToString)
+            'Restore Default Drive Speeds and stop the drawing, since the pose is no longer known
+            sngBotLinearVelocity_cmps = 10.0
+            sngBotLinearVelocityMax_cmps = 10.0
+            sngBotLinearAcceleration_cmps2 = 10.0
+            sngBotAngularVelocity_dps = 50.0
+            sngBotAngularAcceleration_dps2 = 10.0
+            subRecalculateBotSpeeds()
+            boolStop = True
         End Try
     End Function 'ftnG2() 
     Public Async Function ftnG3(tgvGcodeVariables As typeGcodeVariables) As Task(Of Boolean)
@@ -423,6 +449,14 @@ Module modGcode
             Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG3" & ex.ToString)
+            'Restore Default Drive Speeds and stop the drawing, since the pose is no longer known
+            sngBotLinearVelocity_cmps = 10.0
+            sngBotLinearVelocityMax_cmps = 10.0
+            sngBotLinearAcceleration_cmps2 = 10.0
+            sngBotAngularVelocity_dps = 50.0
+            sngBotAngularAcceleration_dps2 = 10.0
+            subRecalculateBotSpeeds()
+            boolStop = True
         End Try
     End Function 'ftnG3()
 End Module

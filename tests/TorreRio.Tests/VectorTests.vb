@@ -180,6 +180,10 @@ Public Class VectorTests
         Assert.True(UiThread.Run(Function() modGcode.ftnGCode_Top(strGcode.Substring(strGcode.IndexOf("G2")))).Result)
         Dim pt2 = UiThread.Run(fncPen)
         Assert.True(Math.Sqrt((pt2.X - pt1.X) ^ 2 + (pt2.Y - pt1.Y) ^ 2) > 20)
+        ' bare line feeds end lines too: the first line moves the pen 50 mm, M2 stops before the last
+        Assert.True(UiThread.Run(Function() modGcode.ftnGCode_Top("G1 X50 Y0" & vbLf & "M2" & vbLf & "G1 X0 Y0")).Result)
+        Dim pt3 = UiThread.Run(fncPen)
+        Assert.InRange(Math.Sqrt((pt3.X - pt2.X) ^ 2 + (pt3.Y - pt2.Y) ^ 2), 40, 60)
     End Sub
 
     <Fact>
