@@ -5,6 +5,29 @@ Module modIF_ER1
     Friend WithEvents comBot As New SerialPort
     Private queueMessageThread As New Queue
 
+    Private Function ftnQueueHead() As Object
+        SyncLock queueMessageThread
+            If queueMessageThread.Count = 0 Then Return Nothing
+            Return queueMessageThread.Peek
+        End SyncLock
+    End Function
+
+    Private Sub subQueueRemove(ByVal objName As Object)
+        'Removes the first entry of this thread from the queue, keeping the order of the others.
+        SyncLock queueMessageThread
+            Dim arrItems As Object() = queueMessageThread.ToArray()
+            Dim boolRemoved As Boolean = False
+            queueMessageThread.Clear()
+            For Each objItem As Object In arrItems
+                If Not boolRemoved AndAlso objItem Is objName Then
+                    boolRemoved = True
+                Else
+                    queueMessageThread.Enqueue(objItem)
+                End If
+            Next
+        End SyncLock
+    End Sub
+
     Public Function ftnER1_ComsConfig() As Boolean
         'This function scans the comPorts to detect if the bot is attached.
         Try
@@ -193,14 +216,16 @@ Module modIF_ER1
         Try
             If Not comBot Is Nothing And Not boolShutDown And Not boolSimulatedMovement Then
                 If boolBotConnected Then
-                    queueMessageThread.Enqueue(Thread.CurrentThread.Name) 'Adds name of this thread message to the queue
+                    SyncLock queueMessageThread
+                        queueMessageThread.Enqueue(Thread.CurrentThread.Name) 'Adds name of this thread message to the queue
+                    End SyncLock
                     ' After 2.5 s the command is sent anyway, even if another thread is still at
                     ' the head of the queue.
                     t1 = DateAndTime.Now().AddMilliseconds(2500)  'If the command is not executed within 2.5s, then something is wrong.
                     ' Threads are matched by the identity of their Name object, not by string
                     ' value. Unnamed threads, or threads sharing one name instance, are not told
                     ' apart.
-                    While queueMessageThread.Peek IsNot Thread.CurrentThread.Name And DateAndTime.Now() < t1 And Not boolShutDown
+                    While ftnQueueHead() IsNot Thread.CurrentThread.Name And DateAndTime.Now() < t1 And Not boolShutDown
                         Thread.Sleep(15)
                     End While
                     If DateAndTime.Now() > t1 And boolDebugER1IF Then frmDebug.subWriteLogs(ftnElapsedTimeS() & "  " & "#####################  " & " " & " ftnSendER1_CommandTop: ERROR   Thread Name timeOut")
@@ -214,7 +239,7 @@ Module modIF_ER1
                         ftnSendER1_CommandTop = ftnSendER1_Command(intBytesToSend, byteAddress, byteOpCode, byte3, byte4, byte5, byte6, byte7, byte8, intBytesToReceive)
                         If boolBotConnected Or boolShutDown Then Exit For
                     Next
-                    queueMessageThread.Dequeue()
+                    subQueueRemove(Thread.CurrentThread.Name)
 
                 Else
                     If boolShutDown Then
@@ -276,6 +301,7 @@ Module modIF_ER1
 
         Catch exError As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " " & "EXCEPTION in ftnSendER1_Command :  " & exError.ToString)
+            boolBotConnected = False
         End Try
     End Function
     ''' <summary>
