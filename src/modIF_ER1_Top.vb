@@ -128,7 +128,7 @@ Module modIF_ER1_Top
 			sngAngleDelta = constER1TurnHysterises + sngDegrees / sngTurnFudgeFactor
 			sngDegrees += sngAngleDelta
 		Else
-			sngAngleDelta = constER1TurnHysterises + sngDegrees / sngTurnFudgeFactor
+			sngAngleDelta = constER1TurnHysterises - sngDegrees / sngTurnFudgeFactor
 			sngDegrees -= sngAngleDelta
 		End If
 
@@ -209,9 +209,9 @@ Module modIF_ER1_Top
 		Dim intLVelocitySteps As Integer = CInt(lngTotalIntegralSpeed / lngSpeedDifferentialRatio)				'Hyperbolic spiral - use differential 
 		Dim intRVelocitySteps As Integer = CInt(lngTotalIntegralSpeed * lngSpeedDifferentialRatio)
 		intLVelocitySteps = CInt(intLVelocitySteps * Math.Min(intRVelocitySteps, 1.3 * lngTotalIntegralSpeed) / intRVelocitySteps)		'Trim speeds to motion WWidth
-		' The right speed is capped at 1.5 times the base speed. The line above scales the left
-		' speed by the factor that would hold the right speed to 1.3 times the base.
-		intRVelocitySteps = CInt(Math.Min(intRVelocitySteps, 1.5 * lngTotalIntegralSpeed))									'Trim speeds to motion WWidth
+		' The right speed is capped at 1.3 times the base speed. The line above scales the left
+		' speed by the factor that holds the right speed to 1.3 times the base.
+		intRVelocitySteps = CInt(Math.Min(intRVelocitySteps, 1.3 * lngTotalIntegralSpeed))									'Trim speeds to motion WWidth
 
 		Dim intLAccel As Integer
 		Dim intRAccel As Integer
@@ -464,7 +464,7 @@ Module modIF_ER1_Top
 			' 92/60, about 89.97. The result is clamped so it never changes sign.
 			Return Math.Max(0, sngAngleTraveled - constER1TurnHysterises - sngAngleTraveled / sngTurnFudgeFactor)
 		Else
-			Return Math.Min(0, sngAngleTraveled + constER1TurnHysterises + sngAngleTraveled / sngTurnFudgeFactor)
+			Return Math.Min(0, sngAngleTraveled + constER1TurnHysterises - sngAngleTraveled / sngTurnFudgeFactor)
 		End If
 	End Function
 
