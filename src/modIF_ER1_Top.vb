@@ -549,7 +549,7 @@ Module modIF_ER1_Top
 			If sngBotBatteryVoltage = 0 Or boolBotConnected = False Then
 				strStatusBotVoltage = "   ??   "
 				sngBotBatteryVoltage = 0
-				If boolBotConnected Then ftnER1_Command("play phrase 'No power'")
+				If boolBotConnected Then subSpeak("play phrase 'No power'")
 			Else
 				strStatusBotVoltage = "Bot: " & sngBotBatteryVoltage.ToString("N1") & "V"
 			End If

@@ -219,13 +219,20 @@ Module modIF_GBot825
         System.Threading.Thread.CurrentThread.Priority = Threading.ThreadPriority.Highest
 
 
-        If tomTypeOfMovePlanned = TypeOfMove.TURN Then
-            Call ftnMoveTurn(strParsedText)
-        ElseIf tomTypeOfMovePlanned = TypeOfMove.FWD Then
-            Call ftnMoveFwd(strParsedText)
-        ElseIf tomTypeOfMovePlanned = TypeOfMove.CURVE Then
-            Call ftnMoveCurved()
-        End If
+        Try
+            If tomTypeOfMovePlanned = TypeOfMove.TURN Then
+                Call ftnMoveTurn(strParsedText)
+            ElseIf tomTypeOfMovePlanned = TypeOfMove.FWD Then
+                Call ftnMoveFwd(strParsedText)
+            ElseIf tomTypeOfMovePlanned = TypeOfMove.CURVE Then
+                Call ftnMoveCurved()
+            Else
+                boolMoveCommandBusy = False
+            End If
+        Catch ex As Exception
+            boolMoveCommandBusy = False
+            Throw
+        End Try
 
         System.Threading.Thread.CurrentThread.Priority = ThreadTemp
     End Function
@@ -240,7 +247,7 @@ Module modIF_GBot825
         If sngAngle > 0 Then
             sngAngle = sngAngle + (0.5F + sngAngle / constTurnFudgeFactor)
         Else
-            sngAngle = sngAngle - (0.5F + sngAngle / constTurnFudgeFactor)
+            sngAngle = sngAngle - (0.5F - sngAngle / constTurnFudgeFactor)
         End If
 
         Dim intVelocity_uStepsPer10000s As Integer
@@ -285,9 +292,10 @@ Module modIF_GBot825
         ' The distance goes through ftnInchesToCm before conversion to steps.
         intSteps = ftnCmsToSteps(ftnInchesToCm(sngCms))
         intVelocity_uStepsPer10000s = ftnCmsToSteps(sngBotLinearVelocity_cmps * 10000)
+        If intSteps < 0 Then intVelocity_uStepsPer10000s = -intVelocity_uStepsPer10000s
         intAccelL = intVelocity_uStepsPer10000s / 100 * Math.Pow(sngBotLinearAcceleration_cmps2 / sngBotLinearVelocity_cmps, 2)
         ' The right wheel gets the negated count, so both wheels drive the same way.
-        Call subMoveCommand(-intSteps, intSteps, intVelocity_uStepsPer10000s, intVelocity_uStepsPer10000s, intAccelL, intAccelL, intPowerMoving)
+        Call subMoveCommand(-intSteps, intSteps, intVelocity_uStepsPer10000s, -intVelocity_uStepsPer10000s, intAccelL, intAccelL, intPowerMoving)
 
     End Function
 
@@ -549,6 +557,7 @@ Module modIF_GBot825
                 ' Started without waiting; the result stays " " and the busy flag is cleared as
                 ' soon as the process is launched.
                 procTic.Start()
+                procTic.Close()
             End If
 
             boolTicCmdBusy = False
@@ -697,18 +706,21 @@ Module modIF_GBot825
             ' Fewer than 11 tokens counts as an invalid status: it is read once more, and a second
             ' short status returns "FAILED". boolRetried carries this across the recursive call.
             If strPararameterValues.Length > 10 Then
+                Dim boolWasRetried As Boolean = boolRetried
                 boolRetried = False
                 i = 0
-                ' Stops at the second-to-last token so that i + 1 stays in range.
-                Do While i < strPararameterValues.Length - 2 And InStr(strPararameterValues(i), strParameterName) = 0
+                ' Stops at the last token; a match there has no value and counts as not found.
+                Do While i < strPararameterValues.Length - 1 And InStr(strPararameterValues(i), strParameterName) = 0
                     i += 1
                 Loop
                 If i < strPararameterValues.Length - 1 Then
                     ftnReadParameter = strPararameterValues(i + 1)
-                Else
+                ElseIf Not boolWasRetried Then
                     frmDebug.subWriteLogs(ftnElapsedTimeS() & "  ============================ ftnReadParameter:  WARNING - incomplete status for strParameterName = " & strParameterName & vbCrLf & strStatus)
                     boolRetried = True
                     ftnReadParameter = ftnReadParameter(strParameterName, boolLeftWheel)
+                Else
+                    ftnReadParameter = "FAILED"
                 End If
                 If boolDebugGBotIF Then
                     Do While i < strPararameterValues.Length - 3 And InStr(strPararameterValues(i), "themotor") = 0
@@ -928,7 +940,7 @@ Module modIF_GBot825
         If sngAngleTraveled > 0 Then
             Return (Math.Max(0, sngAngleTraveled - constER1TurnHysterises - sngAngleTraveled / constTurnFudgeFactor))
         Else
-            Return (Math.Min(0, sngAngleTraveled + constER1TurnHysterises + sngAngleTraveled / constTurnFudgeFactor))
+            Return (Math.Min(0, sngAngleTraveled + constER1TurnHysterises - sngAngleTraveled / constTurnFudgeFactor))
         End If
     End Function
 
@@ -955,7 +967,7 @@ Module modIF_GBot825
                 sngBotBatteryVoltage = 0
                 If boolBotConnected Then
                     strCommand2 = "play phrase 'No power'"
-                    Call ftnGBot_Command(strCommand2)
+                    Call subSpeak(strCommand2)
 
                 End If
             Else

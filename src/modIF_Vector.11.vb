@@ -46,7 +46,7 @@ Partial Public Module modIF_Vector
                     'play sound that battery is missing
                     If boolBotConnected Then
                         Dim strCommand As String = "play phrase 'No power'"
-                        ftnGBot_Command(strCommand)
+                        subSpeak(strCommand)
                     End If
                 Else
                     strStatusBotVoltage = "Bot: " & sngBotBatteryVoltage.ToString("N1") & "V"

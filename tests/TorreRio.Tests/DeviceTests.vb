@@ -117,6 +117,19 @@ Public Class DeviceTests
                                  Assert.Equal("12.0", ftnSendCommand("battery").Trim())
                                  Assert.InRange(tbpBotPose.Location.X, 78, 90)
                              End Sub)
+
+                ' A right and a left turn of the same angle turn the wheels by the same steps, the opposite way.
+                Dim lstSteps As New List(Of Double)
+                For Each strDegrees In {"90", "-90"}
+                    UiThread.Run(Sub()
+                                     tomTypeOfMovePlanned = TypeOfMove.TURN
+                                     ftnSendCommand("move " & strDegrees)
+                                 End Sub)
+                    Thread.Sleep(1000)
+                    Assert.True(UiThread.WaitFor(Function() Not modIF_GBot825.ftnMoving(True), 20000))
+                    lstSteps.Add(UiThread.Run(Function() Val(modIF_GBot825.ftnReadParameter("Currentposition", True))))
+                Next
+                Assert.InRange(lstSteps(0) + lstSteps(1), -0.01 * Math.Abs(lstSteps(0)), 0.01 * Math.Abs(lstSteps(0)))
             Finally
                 subStopEr1(procEr1)
             End Try
