@@ -487,6 +487,7 @@ Module modIF_Hero_Top
             End If
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in " & "subHeroS19Download" & " :  " & ex.ToString)
+            If srgS19File IsNot Nothing Then srgS19File.Close()
 
         End Try
 
