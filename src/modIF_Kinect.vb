@@ -8,6 +8,15 @@ Module modIF_Kinect
     ''' the work instead of starting the sensor a second time.
     ''' </summary>
     Private boolKinectInitializationInProgress As Boolean = False
+    Private ReadOnly objKinectInitializationLock As New Object
+
+    Private Function ftnClaimKinectInitialization() As Boolean
+        SyncLock objKinectInitializationLock
+            If boolKinectInitializationInProgress Or boolShutDown Then Return False
+            boolKinectInitializationInProgress = True
+            Return True
+        End SyncLock
+    End Function
 
     ''' <summary>
     ''' Scans every property of every signed PnP driver for the text "Kinect" and returns True on
@@ -17,9 +26,11 @@ Module modIF_Kinect
     Public Function ftnKinectAvailable() As Boolean
         Try
             ftnKinectAvailable = False
-            Dim searcher As ManagementObjectSearcher =
+            Using searcher As ManagementObjectSearcher =
             New ManagementObjectSearcher("SELECT * FROM Win32_PnPSignedDriver")
-            For Each device In searcher.Get()
+            Using results As ManagementObjectCollection = searcher.Get()
+            For Each device As ManagementBaseObject In results
+                Using device
                 For Each prop In device.Properties
                     If InStr(prop.Value, "Kinect") Then
                         ftnKinectAvailable = True
@@ -27,7 +38,10 @@ Module modIF_Kinect
                         Exit Function
                     End If
                 Next
+                End Using
             Next
+            End Using
+            End Using
         Catch ex As Exception
             ftnKinectAvailable = False
             frmDebug.subWriteLogs(ftnElapsedTimeS & " EXCEPTION in ftnKinectAvailable :  " & ex.ToString)
@@ -40,8 +54,7 @@ Module modIF_Kinect
             ftnKinectInitializeTop = False
             ' When another initialization is running or shutdown is set, nothing is done and the
             ' current boolKinectConnected is returned.
-            If ftnKinectAvailable() AndAlso (Not boolKinectInitializationInProgress And Not boolShutDown) Then
-                boolKinectInitializationInProgress = True
+            If ftnKinectAvailable() AndAlso ftnClaimKinectInitialization() Then
                 ' Order matters: connect picks a Connected sensor, run starts it, and the depth
                 ' stream and scan settings are applied only after the start succeeded.
                 subConnectKinect()
