@@ -4,8 +4,8 @@ Module modIF_URG
 
     ''' <summary>
     ''' WithEvents lets subURGDataReceived handle DataReceived. SerialPort raises that event on a
-    ''' secondary thread, while ftnUrgXmit reads and clears the same buffer on the caller's thread
-    ''' without a lock.
+    ''' secondary thread, while ftnUrgXmit reads and clears the same buffer on the caller's thread.
+    ''' The append and the clear are both done under objUrgDataLock.
     ''' </summary>
     Friend WithEvents comURG As New System.IO.Ports.SerialPort ' declare System.IO.Ports.SerialPort - a serial communciation class that will include functions USB, bluetooth, or RS-232 to the URG Laser Scanner
     ''' <summary>
@@ -13,6 +13,7 @@ Module modIF_URG
     ''' Nothing there.
     ''' </summary>
     Private strUrgDataReceived As String                ' used to collect data returned from URG
+    Private ReadOnly objUrgDataLock As New Object       ' guards the append and clear of strUrgDataReceived
 
 #End Region
 
@@ -73,8 +74,8 @@ Module modIF_URG
                 ElseIf boolShutDown = True Then
                     ftnUrgClose()
                 Else  ' was connected (probably from standby) just verify settings are still OK
-                    ' ftnUrgXmit returns "ERROR" on a timeout or short reply and "" on an
-                    ' exception, and both count as not connected here.
+                    ' ftnUrgXmit returns "ERROR" on a timeout, a short reply or an
+                    ' exception, and "ERROR" or "" count as not connected here.
                     comURG.BaudRate = 115200
                     Dim strBMReply As String = ftnUrgXmit("BM", 8, 1000)
                     boolURGConnected = strBMReply <> "" And strBMReply <> "ERROR"
@@ -151,8 +152,8 @@ Module modIF_URG
                         ' three, plus the 250 ms settle and 5 s after a failure.
                         While boolReturn = False And intctr <= 3                                   ' 4 attempts
                             intctr += 1
-                            ' Only "ERROR" counts as failure. The "" that ftnUrgXmit returns after
-                            ' an exception passes this test.
+                            ' Only "ERROR" counts as failure, which ftnUrgXmit also returns after
+                            ' an exception.
                             boolReturn = ftnUrgXmit("SCIP2.0", 13, 500) <> "ERROR" ' set up SCIP 2.0 protocol but permit Echoback to be off or on
                             subWait_ms(50)                                          ' Wait 50ms
                         End While
@@ -242,7 +243,9 @@ Module modIF_URG
             ' Text is only appended here. Bytes from an earlier reply that arrive after ftnUrgXmit
             ' clears the buffer end up at its start, so the StartsWith test fails and that call
             ' times out.
-            strUrgDataReceived &= comURG.ReadExisting()    ' Read the data that has been received so far.
+            SyncLock objUrgDataLock
+                strUrgDataReceived &= comURG.ReadExisting()    ' Read the data that has been received so far.
+            End SyncLock
             If boolDebugURG Then frmDebug.subWriteLogs(ftnElapsedTimeS() & " subURGDataReceived:  strUrgDataReceived =  " & strUrgDataReceived)
         Catch exError As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in subURGDataReceived :  " & exError.ToString)
@@ -251,7 +254,7 @@ Module modIF_URG
 
     ''' <summary>
     ''' Returns the raw reply, which begins with the command echo. It returns "ERROR" on a timeout,
-    ''' a short reply, a closed port or shutdown, and "" on an exception. strCommand is passed ByRef
+    ''' a short reply, a closed port, shutdown or an exception. strCommand is passed ByRef
     ''' but never changed.
     ''' </summary>
     Public Function ftnUrgXmit(ByRef strCommand As String, intLength As Integer, intTimeOut_ms As Integer) As String
@@ -277,7 +280,9 @@ Module modIF_URG
 
                 boolftnUrgXmitBusy = True                                        ' prevent two or more processes from interleaving communications with the bot
                 ftnUrgXmit = ""                                                 ' clear return string
-                strUrgDataReceived = ""
+                SyncLock objUrgDataLock
+                    strUrgDataReceived = ""
+                End SyncLock
                 comURG.Write(strCommand & vbCrLf)    ' Send the command to the bot.
                 timeTimeOut = Now.AddMilliseconds(intTimeOut_ms)                                ' wait for reply if timeout occurs
                 ' Success needs a reply that starts with the command and is at least intLength
@@ -316,7 +321,7 @@ Module modIF_URG
         Catch exError As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnUrgXmit :  " & exError.ToString)
             boolftnUrgXmitBusy = False
-            ftnUrgXmit = ""
+            ftnUrgXmit = "ERROR"
         End Try        ' try..catch..end try 
     End Function
 
@@ -360,14 +365,15 @@ Module modIF_URG
         Try
             ftnUrgClose = False
             If boolDebugURG Then frmDebug.subWriteLogs(" ftnUrgClose : START ")
-            boolURGConnected = False
             If comURG IsNot Nothing Then
                 If comURG.IsOpen Then
                     subUrgLaserOff()         ' turn off URG laser before closing serial port
+                    boolURGConnected = False
                     comURG.Close()           ' close the com port
                     Return True
                 End If
             End If
+            boolURGConnected = False
         Catch exError As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnUrgClose :  " & exError.ToString)
             Return False
