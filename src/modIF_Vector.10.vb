@@ -214,9 +214,11 @@ Partial Public Module modIF_Vector
 
             End If
 
-            ' Every path that gets here without an exception takes boolDocked from the SDK charger
-            ' status, including the simulated branch and the case where nothing was attempted.
-            boolDocked = avrVector.Status.IsOnCharger
+            ' Every non-simulated path that gets here without an exception takes boolDocked from the
+            ' SDK charger status, including the case where nothing was attempted.
+            If Not boolSimulatedMovement Then
+                boolDocked = avrVector.Status.IsOnCharger
+            End If
 
             Exit Sub
 
