@@ -719,8 +719,11 @@ Partial Public Class frmVideo
                         ' The webcam frame is scaled to 184x136, then rows 20 to 115 are cut out
                         ' to give the 184x96 image sent to Vector's screen.
                         ' New Bitmap gives the 32 bpp that ftnConvertBitMapToRGB needs (Mono's Clone keeps 24 bpp).
-                        bmpTemp = New System.Drawing.Bitmap(grabber.QueryFrame.Resize(184, 136, CvEnum.INTER.CV_INTER_CUBIC).GetSubRect(New Rectangle(0, 20, 184, 96)).ToBitmap)
+                        Using bmpFrame As System.Drawing.Bitmap = grabber.QueryFrame.Resize(184, 136, CvEnum.INTER.CV_INTER_CUBIC).GetSubRect(New Rectangle(0, 20, 184, 96)).ToBitmap
+                            bmpTemp = New System.Drawing.Bitmap(bmpFrame)
+                        End Using
                         Await avrVector.Screen.DisplayImageRgb24(ftnConvertBitMapToRGB(bmpTemp), 0, False)
+                        bmpTemp.Dispose()
                     End If
                 Else
                     'Capture Webcam

@@ -88,6 +88,7 @@ Partial Public Module modIF_Vector
 
             'convert to rgb
             Dim Frame() As Byte = ftnConvertBitMapToRGB(bmpFrame)
+            bmpFrame.Dispose()
 
             'send to bot 
             Await avrVector.Screen.DisplayImageRgb24(Frame, intDuration, True)
@@ -118,9 +119,10 @@ Partial Public Module modIF_Vector
             Dim Frame() As Byte = ftnConvertBitMapToRGB(bmpFrame)
 
             'send to bot 
-            avrVector.Screen.DisplayImageRgb24(Frame, intDuration, True)
+            Await avrVector.Screen.DisplayImageRgb24(Frame, intDuration, True)
 
             boolCopyWindowToVectorScreenBusy = False
+            Return True
 
         Catch ex As Exception
 
