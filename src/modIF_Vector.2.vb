@@ -153,8 +153,8 @@ Partial Module modIF_Vector
                     ' reverse, so the straight-line distance is made negative.
                     If Math.Abs(ftnTurnAngle(tmiMoveInfo.tbpStartingPose, tmiMoveInfo.tbpTargetPose.Location)) > 120 Then sngDistanceTravelled = -sngDistanceTravelled
 
-                    tbpBotPose = ftnTurnDR(tbpBotPose, ftnGetAngleTravelled(), True)
-                    tbpBotPose = ftnFwdDR(tmiMoveInfo.tbpStartingPose, sngDistanceTravelled, True)
+                    tbpBotPose = ftnTurnDR(tmiMoveInfo.tbpStartingPose, ftnGetAngleTravelled(), True)
+                    tbpBotPose = ftnFwdDR(tbpBotPose, sngDistanceTravelled, True)
 
                     If boolManualControl Or boolDebugVectorIF Then
                         frmDebug.subWriteLogs(ftnElapsedTimeS() & " =============== ftnVectorInertialPoseAfterMove:  FWD x, y / Distance  " & sngX & ", " & sngY & " / " & sngDistanceTravelled)
@@ -180,8 +180,8 @@ Partial Module modIF_Vector
                     Dim sngDistanceTravelled As Single = CSng(Math.Sqrt(sngX ^ 2 + sngY ^ 2))
 
                     If Math.Abs(ftnTurnAngle(tmiMoveInfo.tbpStartingPose, tmiMoveInfo.tbpTargetPose.Location)) > 120 Then sngDistanceTravelled = -sngDistanceTravelled
-                    tbpBotPose = ftnTurnDR(tbpBotPose, ftnGetAngleTravelled(), True)
-                    tbpBotPose = ftnFwdDR(tmiMoveInfo.tbpStartingPose, sngDistanceTravelled, True)
+                    tbpBotPose = ftnTurnDR(tmiMoveInfo.tbpStartingPose, ftnGetAngleTravelled(), True)
+                    tbpBotPose = ftnFwdDR(tbpBotPose, sngDistanceTravelled, True)
 
                     If boolDebugVectorIF Then
                         frmDebug.subWritePose(ftnElapsedTimeS() & " =============== ftnVectorInertialPoseAfterMove:   tbpBotPose " & tmiMoveInfo.tomTypeOfMove.ToString, tbpBotPose)
@@ -259,7 +259,9 @@ Partial Module modIF_Vector
                 ' ImageData is decoded as an image file into a Bitmap, then converted to a BGR
                 ' Emgu image.
                 strm = New System.IO.MemoryStream(avrVector.Camera.ImageData)
-                imgCurrentFrame = New Emgu.CV.Image(Of Emgu.CV.Structure.Bgr, Byte)(New System.Drawing.Bitmap(strm))
+                Using bmpFrame As New System.Drawing.Bitmap(strm)
+                    imgCurrentFrame = New Emgu.CV.Image(Of Emgu.CV.Structure.Bgr, Byte)(bmpFrame)
+                End Using
                 subTextAndGraphics()
                 boolCameraImageGood = True
             Else
