@@ -226,6 +226,7 @@ Partial Public Module modIF_Vector
 
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnLocalizeUsingVectorObjects :  " & ex.ToString)
+            boolLocalizationInProgress = False
             Return tbpBotPose
         End Try
     End Function
@@ -246,9 +247,9 @@ Partial Public Module modIF_Vector
             If Not boolShutDown And boolBotConnected And Not boolSimulatedMovement Then
 
                 trvVector.intPixelX = objRecognizedObjects(intObjectNumber).LastImageRect.X + objRecognizedObjects(intObjectNumber).LastImageRect.Width / 2
-                ' The point here is half a box above the top edge, while localization uses the box
-                ' centre. Only this point feeds the angles that divide the distance below.
-                trvVector.intPixelY = objRecognizedObjects(intObjectNumber).LastImageRect.Y - objRecognizedObjects(intObjectNumber).LastImageRect.Height / 2
+                ' The point here is the box centre, the same point localization uses. Only this
+                ' point feeds the angles that divide the distance below.
+                trvVector.intPixelY = objRecognizedObjects(intObjectNumber).LastImageRect.Y + objRecognizedObjects(intObjectNumber).LastImageRect.Height / 2
                 trvVector.Name = objRecognizedObjects(intObjectNumber).ObjectTypeName
                 trvVector.Name = trvVector.Name.Replace("Custom Cube ", "")
                 sngAngle = ftnCameraAngleX_degrees(trvVector)

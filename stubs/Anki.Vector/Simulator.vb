@@ -345,7 +345,7 @@ Namespace Anki.Vector.StandIn
         ''' Where a marker of markerSize (mm) at the centre (x, y, z) of a cube of size (mm) shows in the image, or Nothing.
         ''' Pixels are linear in angle (CamW / fov per degree) from the image centre; the marker is f·s/depth pixels tall
         ''' (f = CamW/2 / tan(fov/2), depth = face distance · cos of the horizontal and vertical angles), the vertical angle
-        ''' being taken, as TorreRio's ftnObjectDistanceFromCamera_cm takes it, half a box above the box's top edge.
+        ''' being taken, as TorreRio's ftnObjectDistanceFromCamera_cm takes it, at the box's centre.
         ''' </summary>
         Private Function Project(x As Double, y As Double, z As Double, size As Double, markerSize As Double) As ImageRect
             Dim p = DrivePose(), tilt = Value(HEAD)
@@ -360,7 +360,7 @@ Namespace Anki.Vector.StandIn
             Dim px = CamW / 2 - ax * perDeg, py = CamH / 2 - ay * perDeg, h = 0.0, ayProg = ay
             For i = 1 To 5
                 h = f * markerSize / (face * Math.Cos(ax * Math.PI / 180) * Math.Cos(ayProg * Math.PI / 180))
-                ayProg = (CamH \ 2 - (py - h)) / CamW * fovDeg
+                ayProg = (CamH \ 2 - py) / CamW * fovDeg
             Next
             Dim r As New ImageRect(CSng(px - h / 2), CSng(py - h / 2), CSng(h), CSng(h))
             If r.X < 0 OrElse r.Y < 0 OrElse r.X + r.Width > CamW OrElse r.Y + r.Height > CamH Then Return Nothing
