@@ -61,7 +61,7 @@ Partial Public Module modIF_Vector
                 ftnPoseWithinLMValidRegion(tbpReferencePose, tlmLmDetail) And _
                  ftnBotToLMAngleCheck(tlmLmDetail, sngBearing)) Or boolStop Or boolShutDown
 
-            tlmLandMarkArray(tirVectorObject.intNumber).LandMarkRecognized += 1
+            If tlmLmDetail.LandMarkName = tirVectorObject.Name And tirVectorObject.Name <> "" Then tlmLandMarkArray(tirVectorObject.intNumber).LandMarkRecognized += 1
             ' The loop can also end on the last index, or on stop, without a match, so the name is
             ' tested again. An empty name never counts as a match.
             If tlmLmDetail.LandMarkName = tirVectorObject.Name And tirVectorObject.Name <> "" Then
@@ -213,7 +213,6 @@ Partial Public Module modIF_Vector
         Dim boolResult As Boolean
 
         Try
-            Dim timeNotBusy As DateTime
             Dim timeNow As DateTime = Now()
             Dim timeDif As TimeSpan = timeNow.Subtract(timeNotBusy)
 
@@ -221,6 +220,7 @@ Partial Public Module modIF_Vector
 
             If Not boolVectorConnectBusy And Not boolShutDown Then
                 boolVectorConnectBusy = True
+                timeNotBusy = Now()
 
                 ' Completion flags are set True both before and after connecting, so nothing from
                 ' an earlier session is left looking in progress.
