@@ -90,6 +90,7 @@ Partial Public Module modIF_Vector
 
                         ' Unsupported moves record the current pose as both start and end, so
                         ' the estimate does not change.
+                        tbpPostMoveBotPose = tbpBotPose
                         Call ftnSetMoveInfo(tomTypeOfMovePlanned, tbpBotPose, tbpBotPose, True)
                         tmiMoveInfo.boolMoveCommandInProgress = False
                         frmDebug.subWriteLogs(ftnElapsedTimeS() & " subMoveCommand : ==========================  UNSUPPORTED MOVE " & tomTypeOfMovePlanned.ToString)
@@ -150,6 +151,7 @@ Partial Public Module modIF_Vector
                             Await ftnVectorMoveCurved(ftnConvertTotbpp(tbpBotPose.Location.X, tbpBotPose.Location.Y, tbpBotPose.Orientation), ftnConvertTotbpp(tbpPostMoveBotPose.Location.X, tbpPostMoveBotPose.Location.Y, tbpPostMoveBotPose.Orientation), ftnConvertTotmcp(0, 0)).ConfigureAwait(False)
 
                         Else
+                            tbpPostMoveBotPose = tbpBotPose
                             Call ftnSetMoveInfo(tomTypeOfMovePlanned, tbpBotPose, tbpBotPose, True)
                             tmiMoveInfo.boolMoveCommandInProgress = False
                             frmDebug.subWriteLogs(ftnElapsedTimeS() & " subMoveCommand : ==========================  UNSUPPORTED MOVE " & tomTypeOfMovePlanned.ToString)
