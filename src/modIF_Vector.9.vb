@@ -239,12 +239,13 @@ Partial Public Module modIF_Vector
         'Note :  need to tell BotMoveCUrved NOT to do the final bit as a lateral move IF a move to the TRUE target location is required
         subVectorInertialPoseBeforeMove()
         'Don't allow large jumps in vector odometry resulting from other threads
-        Thread.CurrentThread.Priority = System.Threading.ThreadPriority.Highest
+        Dim thrCaller As Thread = Thread.CurrentThread
+        thrCaller.Priority = System.Threading.ThreadPriority.Highest
         ' Need to consider whether to use timestamps from Vector for this measurement
         Await avrVector.Motors.SetWheelMotors(sngVelocityL, sngVelocityR, 0, 0).ConfigureAwait(False)
         ' Motion is open loop: the wheels run for the computed time with no feedback. Any error in
         ' the timing lands directly in the distance driven.
-        Await Task.Delay(CInt(sngTravelTime_ms))
+        Await Task.Delay(CInt(Math.Max(sngTravelTime_ms, 0)))
         Await avrVector.Motors.SetWheelMotors(0, 0, 0, 0)
         ' This waits one acceleration time for the robot to settle before the pose is overwritten.
         ' Max keeps the delay non-negative, since Task.Delay rejects values below -1.
@@ -263,7 +264,7 @@ Partial Public Module modIF_Vector
         ' This line logs on every call, unlike the debug block above.
         frmDebug.subWriteLogs(" ftnVectorMoveCurved :  tbppBotPose.Orientation = " & tbppBotPose.Orientation)
         ' Restores the priority raised before the motors were started.
-        Thread.CurrentThread.Priority = System.Threading.ThreadPriority.Normal
+        thrCaller.Priority = System.Threading.ThreadPriority.Normal
 
         ' The shown code returns "OK" on every normal exit. Failures reach the caller as
         ' exceptions.
