@@ -1,6 +1,6 @@
 Module modImageRecognition
 
-    Public RecognizedImagesQueue As New Queue(24)
+    Public RecognizedImagesQueue As Queue = Queue.Synchronized(New Queue(24))
  
     Sub subStartImageRecognition()
 
