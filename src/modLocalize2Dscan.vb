@@ -290,7 +290,7 @@ Module modLocalize2Dscan
             If sngRange(0) = 0 Then sngRange(0) = sngRange(intBeamStep)
             sngScanAngle(intBeamStep) = sngRange(intBeamStep) - sngRange(0)
             Dim intProcessedBeams As Integer = 0
-            For i As Integer = intRightBeamIndex To intBeamTotal - 1 Step intBeamStep
+            For i As Integer = intBeamStep To intBeamTotal - 1 Step intBeamStep
                 intLeftBeamIndex = i - intBeamStep
                 If sngRange(i) = 0 Then sngRange(i) = sngRange(intLeftBeamIndex)
                 sngScanAngle(i) = sngRange(i) - sngRange(intLeftBeamIndex)
