@@ -24,7 +24,7 @@ Module modLocalizeChecks
             'this test prevents constraining the localization test to have walls on the left and rear (arbitrary) of the bot
             'test to see if the location is occupied
             If intDistanceFromWallSquaredArray_i2(intParticleNumber, .Location.X, .Location.Y) < intBotRadiusSquared_i2 _
-                Or boolOccupiedCell(intBestParticle, tbpBotPose.Location.X, tbpBotPose.Location.Y) Then
+                Or boolOccupiedCell(intBestParticle, .Location.X, .Location.Y) Then
                 boolValidPose = False
                 Exit Function
             End If
