@@ -4,6 +4,7 @@ Module modLocalizeLost
     ''' in the exception handler.
     ''' </summary>
     Private boolLostRecoveryBusy As Boolean = False
+    Private ReadOnly objLostRecoveryLock As New Object
 
     Function ftnLostRecoveryTop(ByVal tbpEstimatedPose As typeBotPose) As typeBotPose
 
@@ -22,10 +23,15 @@ Module modLocalizeLost
             ' Recovery proceeds only when the bot is lost, not stopped or shutting down, no other
             ' recovery is busy, and vector mode is not selected. Otherwise the input pose comes
             ' back unchanged.
-            If ftnIAmLost(tbpEstimatedPose:=tbpEstimatedPose) AndAlso boolStop = False AndAlso boolShutDown = False AndAlso
-                boolLostRecoveryBusy = False AndAlso boolVectorSelected = False Then
-                boolLostRecoveryBusy = True
-                boolDrivingToDestination = False
+            Dim boolClaimed As Boolean = False
+            SyncLock objLostRecoveryLock
+                If ftnIAmLost(tbpEstimatedPose:=tbpEstimatedPose) AndAlso boolStop = False AndAlso boolShutDown = False AndAlso
+                    boolLostRecoveryBusy = False AndAlso boolVectorSelected = False Then
+                    boolLostRecoveryBusy = True
+                    boolClaimed = True
+                End If
+            End SyncLock
+            If boolClaimed Then
 
                 If boolHeroSelected Then
                     'in case of kidnaping attempt a full 360 scan rather than use the cliffs, lift, charge contact and kinect
@@ -74,6 +80,7 @@ Module modLocalizeLost
                     End If
                 End If
 
+                boolDrivingToDestination = False
                 ' Not reached when an exception is thrown; the handler clears the flag instead.
                 boolLostRecoveryBusy = False
             End If
