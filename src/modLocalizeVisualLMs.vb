@@ -146,7 +146,7 @@ Module modLocalizeVisualLMs
             sngRelativeLandMarkBearing = ftnRelativeLandMarkBearing(tirLandMark)
             ' ######################################
 
-            tlmLandMarkArray(tirLandMark.intNumber).LandMarkRecognized += 1
+            If tlmLandMark.LandMarkName = tirLandMark.Name And tirLandMark.Name <> "" Then tlmLandMarkArray(tirLandMark.intNumber).LandMarkRecognized += 1
             boolValidLocation = False
             If boolDebugLM Then
                 frmDebug.subWriteLogs("  Localizing: " & strImageRecognized & ":  " & strImageRecognized)
@@ -179,7 +179,7 @@ Module modLocalizeVisualLMs
                         ' The landmark is counted valid only when a pose was produced.
                         tlmLandMarkArray(tirLandMark.intNumber).LandMarkValid += 1
                         If boolDebugLM Then frmDebug.subWritePose("- - - - - - - - Pose From LM: ", tbpBotPoseFromLMString)
-                    ElseIf Math.Abs(ftnDistanceBetweenLocations_i(tbpReferencePose.Location, tlmLandMark.LandMarkLocation) - tirLandMark.sngDistanceFromBotCenter_i) > (Math.Sqrt(tbpReferencePose.LocationUncertainty.X ^ 2 + tbpReferencePose.LocationUncertainty.Y ^ 2)) ^ 2 Then
+                    ElseIf Math.Abs(ftnDistanceBetweenLocations_i(tbpReferencePose.Location, tlmLandMark.LandMarkLocation) - tirLandMark.sngDistanceFromBotCenter_i) > Math.Sqrt(tbpReferencePose.LocationUncertainty.X ^ 2 + tbpReferencePose.LocationUncertainty.Y ^ 2) Then
                         ' Ensures that the distance from the landmark is equal to the distance estimated by the RCC.
                         intDistanceOutOfRange = intDistanceOutOfRange + 1
                         If boolDebugLM Then
