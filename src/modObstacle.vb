@@ -69,6 +69,7 @@ Public Module modObstacle
                     ' Example: if the converted value is 3.15, the safe distance is 10 + 3 * 3.15
                     ' = 19.45.
                     Dim sngSafeDistance As Single = sngInflationDistance + (sngSafetyDistanceInches * ftnCmToInches(sngDistanceTraveledInDetectionTimeCM))
+                    Dim bytBumperCode As Byte = 0
                     If boolDebugObstacle And tmiMoveInfo.boolBotIsMoving Then
                         frmDebug.subWriteVector("     subCollisionPredictAndDetect : trvObstacleVector = ", trvObstacleVector)
                         frmDebug.subWriteLogs("     subCollisionPredictAndDetect:  - sngDistanceToObstacle_i " & sngDistanceToObstacle_i)
@@ -98,9 +99,9 @@ Public Module modObstacle
                             tbpBotPose = ftnCollisionRecovery(tbpBotPose, CByte(6))
                         End If
 
-                    ElseIf boolER1Selected And boolEnableBumperSwitches_ER1 Then
+                    ElseIf boolER1Selected And boolEnableBumperSwitches_ER1 AndAlso ftnBumperHit(bytBumperCode) Then
                         'We have collided so handle the collision and return
-                        tbpBotPose = ftnCollisionRecovery(tbpBotPose, CByte(Val(ftnSendCommand("bumper"))))
+                        tbpBotPose = ftnCollisionRecovery(tbpBotPose, bytBumperCode)
 
                     ElseIf tmiMoveInfo.tomTypeOfMove = typeOfMove.FWD Or tmiMoveInfo.tomTypeOfMove = typeOfMove.CURVE Then
                         ' Stops only for an obstacle at least 2 short of the end of the segment
@@ -125,6 +126,11 @@ Public Module modObstacle
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in subCollisionPredictAndDetect :  " & ex.ToString)
         End Try
     End Sub
+    '    ##########################################################################################################################
+    Private Function ftnBumperHit(ByRef bytBumperCode As Byte) As Boolean
+        bytBumperCode = CByte(Val(ftnSendCommand("bumper")))
+        Return bytBumperCode <> 7 AndAlso bytBumperCode <> 0
+    End Function
     '    ##########################################################################################################################
     Public Sub subCollisionPrevent()
         '       08/12/2016          Revised
@@ -459,7 +465,7 @@ Public Module modObstacle
                     For intBeamIndex As Integer = 0 To 639 Step intBeamStep
                         trvObstacleVector = ftnScannerToBotCenterVector(ftnAddObstacleToMap, trvScanVectors(intBeamIndex))
                         sngObstacleForwardDistance = ftnObstacleForwardDistance_i(trvObstacleVector)
-                        If sngObstacleForwardDistance <= sngPlannedDistance And Math.Abs(trvObstacleVector.sngAngle) < 90 Then
+                        If sngObstacleForwardDistance <= sngPlannedDistance And Math.Abs(trvObstacleVector.sngAngle) < 90 And trvScanVectors(intBeamIndex).sngRange_i > 2 Then
                             ' Moves each marked point 1 unit toward the bot from the beam end.
                             trvObstacleVector.sngRange_i -= 1
                             tmcLocation = ftnLocationFromEstimatedPose(ftnAddObstacleToMap, trvObstacleVector)
