@@ -236,7 +236,7 @@ Module modPath
                     tbpBotPose.LocationUncertainty.Y += 16
                     tbpBotPose.OrientationUncertainty += 45
                     tbpBotPose = ftnLostRecoveryTop(tbpBotPose)
-                    ftnStuckInWall = intDistanceFromWallSquaredArray_i2(intBestParticle, tbpBotPose.Location.X, tbpBotPose.Location.Y) >= intBotRadiusSquared_i2
+                    ftnStuckInWall = intDistanceFromWallSquaredArray_i2(intBestParticle, tbpBotPose.Location.X, tbpBotPose.Location.Y) < intBotRadiusSquared_i2
 
                 End If
 
@@ -467,6 +467,7 @@ Module modPath
             tbpEstimatedPose.Orientation = tbpTargetPose.Orientation
 
         Loop Until boolStop Or DateTime.Compare(Now, dteTimeOut) > 0 Or Not ftnFwdSafePath(tbpEstimatedPose, tbpTargetPose.Location) Or (tbpTargetPose.Location.X = tmcDestination.X And tbpTargetPose.Location.Y = tmcDestination.Y)
+        If tbpTargetPose.Location.X = tmcDestination.X And tbpTargetPose.Location.Y = tmcDestination.Y AndAlso ftnFwdSafePath(tbpEstimatedPose, tbpTargetPose.Location) Then tbpTargetPosePreviousLoop = tbpTargetPose
 
 
         If DateTime.Compare(Now, dteTimeOut) > 0 Then
@@ -475,7 +476,7 @@ Module modPath
             subWait_ms(15)
         End If
 
-        ' The pose from the pass before the exit is returned, so a target that failed
+        ' The pose from the pass before the exit is returned unless the destination passed, so a target that failed
         ' ftnFwdSafePath is never returned. On timeout the start pose is returned, which means no
         ' move.
         Return tbpTargetPosePreviousLoop

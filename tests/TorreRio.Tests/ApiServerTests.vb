@@ -92,8 +92,10 @@ Public Class ApiServerTests
         subWithPose(100, 90, 0, Sub()
                                     Dim strReply = ftnSend(strPw & " get path 130 90")
                                     Assert.Matches("^PATH = \r\n( \d+  \d+\r\n)+\r\nOK >", strReply)
-                                    Assert.Contains(" 129  90" & vbCrLf, strReply)
+                                    Assert.Contains(" 130  90" & vbCrLf, strReply)
                                     Assert.Equal(100, UiThread.Run(Function() tbpBotPose.Location.X))
+                                    ' A destination within the close-enough distance is reached at once.
+                                    Assert.True(UiThread.Run(Function() ftnDriveToDestination(tbpBotPose, ftnConvertToPose(ftnConvertToTMC(102, 90), 0), False, 4, False)))
                                 End Sub)
     End Sub
 
@@ -103,6 +105,8 @@ Public Class ApiServerTests
                                     Assert.Equal(vbCrLf & "OK >" & vbCrLf, ftnSend(strPw & " stop"))
                                     Assert.True(UiThread.Run(Function() boolStop))
                                     Assert.Equal("STOP mode", UiThread.Run(Function() strStatusDriving))
+                                    ' In stop mode a curve leaves the pose where it is.
+                                    Assert.Equal(100, UiThread.Run(Function() ftnBotCurve(tbpBotPose, ftnConvertToPose(ftnConvertToTMC(120, 100), 0)).Location.X))
                                 End Sub)
     End Sub
 
