@@ -347,11 +347,11 @@ Module modScanVectors
 
             If boolDebugURG Then frmDebug.subWriteLogs(ftnElapsedTimeS() & " ftnDecodeStr: START " & strUrgDataReceivedLine.Length)
 
-            ' Short data yields 222 zero ranges instead of decoded ones.
+            ' Short data yields 664 zero ranges instead of decoded ones.
             If strUrgDataReceivedLine.Length < 1980 Then
                 frmDebug.subWriteLogs(" ftnDecodeStr: ERROR ERROR ERROR Incomplete URG data received " & strUrgDataReceivedLine.Length)
                 frmDebug.subWriteLogs(" ftnDecodeStr:                strUrgDataReceivedLine =  " & strUrgDataReceivedLine)
-                For intIndex = 0 To 663 Step 3
+                For intIndex = 0 To 663
                     lstScanVectorLengths.Add(0)
                 Next
 

@@ -229,6 +229,8 @@ Public Class DeviceTests
                              Assert.False(boolKinectConnected)
                              Assert.False(boolURGConnected)
                              Assert.True(boolStop)
+                             ' A short URG reply decodes to every range that the URG reader indexes (up to 661).
+                             Assert.True(classGetScanVectors.ftnDecodeStr("").Count > 661)
                          End Sub)
             SyncLock queueLogEntries.SyncRoot
                 Assert.DoesNotContain(queueLogEntries.Cast(Of Object)(), Function(o) CStr(o).Contains("EXCEPTION in subGetKinectScanVectors"))
