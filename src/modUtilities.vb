@@ -1026,10 +1026,11 @@ Module modUtilities
                     strCommand = strCommand.Replace(Chr(39), "")
                     synth000.SpeakAsync(strCommand)
                 Else
-                    Dim synth As New SpeechSynthesizer
-                    strCommand = strCommand.Replace("play phrase", "")
-                    strCommand = strCommand.Replace(Chr(39), "")
-                    synth.Speak(strCommand)
+                    Using synth As New SpeechSynthesizer
+                        strCommand = strCommand.Replace("play phrase", "")
+                        strCommand = strCommand.Replace(Chr(39), "")
+                        synth.Speak(strCommand)
+                    End Using
                 End If
 
             End If
@@ -1305,7 +1306,9 @@ Module modUtilities
                 ' If bmpMap is Nothing this throws; the error is only logged and the previous map
                 ' settings stay.
                 bmpMap.Dispose()
-                bmpMap = New Bitmap(Image.FromFile(strFileName))
+                Using imgFromFile As Image = Image.FromFile(strFileName)
+                    bmpMap = New Bitmap(imgFromFile)
+                End Using
                 ' The dimensions are set before the resize and recalculation steps below run.
                 intMapHeight = bmpMap.Height
                 intMapWidth = bmpMap.Width

@@ -7,6 +7,7 @@ Imports System.Threading
 Namespace System.Speech.Synthesis
 
     Public Class SpeechSynthesizer
+        Implements IDisposable
         Private Const MillisecondsPerWord As Integer = 50
 
         ''' <summary>Speaks the text and returns when it has been spoken.</summary>
@@ -28,6 +29,10 @@ Namespace System.Speech.Synthesis
             Console.Out.Flush()
             Return MillisecondsPerWord * text.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries).Length
         End Function
+
+        ''' <summary>Standard output needs no release.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     ''' <summary>What SpeakAsync hands back: the queued utterance (nothing of it is used).</summary>
