@@ -186,20 +186,20 @@ Module modIF_ER1_Top
 
 	Public Function ftnMoveCurved() As String
 
-		Dim sngCurvedAngle As Single
+		Dim sngRadius_i As Single
 		Dim boolBackingUp As Boolean
-		Dim tcpStartOfCurve As typeMapCoordinate
+		Dim tmcCenterOfRotation As typeMapCoordinate
 		Dim sngTotalCurveDistanceInches As Single
-		Dim sngCurveParallelRadius As Single
+		Dim sngCentralAngle As Single
 
 		ftnMoveCurved = "OK"
 
 		'Get all of our move information from the move condition info
-		subDeriveCurveVariables(tbpStartingPosePlanned, tbpTargetPosePlanned, sngCurvedAngle, boolBackingUp, tcpStartOfCurve, sngCurveParallelRadius, sngTotalCurveDistanceInches)
+		subDeriveCurveVariables(tbpStartingPosePlanned, tbpTargetPosePlanned, sngRadius_i, boolBackingUp, tmcCenterOfRotation, sngCentralAngle, sngTotalCurveDistanceInches)
 
 		'Translate intervals into integer velocity steps
-		Dim sngLCurveLength As Single = CSng(0.01745329 * (sngCurvedAngle + sngBotHalfWheelSeparation_i) * sngCurveParallelRadius)
-		Dim sngRCurveLength As Single = CSng(0.01745329 * (sngCurvedAngle - sngBotHalfWheelSeparation_i) * sngCurveParallelRadius)
+		Dim sngLCurveLength As Single = CSng(0.01745329 * (sngRadius_i + sngBotHalfWheelSeparation_i) * sngCentralAngle)
+		Dim sngRCurveLength As Single = CSng(0.01745329 * (sngRadius_i - sngBotHalfWheelSeparation_i) * sngCentralAngle)
 		Dim intLCurveLengthSteps As Integer = ftnCmsToSteps(ftnInchesToCm(sngLCurveLength))
 		Dim intRCurveLengthSteps As Integer = ftnCmsToSteps(ftnInchesToCm(sngRCurveLength))
 
