@@ -104,7 +104,7 @@ Public Class DeviceTests
                 Assert.Equal("00330001", strGBot825SNL.Trim())
                 Assert.Equal("00330002", strGBot825SNR.Trim())
 
-                ' A move from rest ends when the background monitor sees the robot stopped (HOSTS §2.7).
+                ' A move from rest ends when the background monitor sees the robot stopped.
                 UiThread.Run(Function() ftnDriveToUserChosenDestination())
 
                 UiThread.Run(Sub()
