@@ -246,14 +246,7 @@ Module modGcode
             Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG0" & ex.ToString)
-            'Restore Default Drive Speeds and stop the drawing, since the pose is no longer known
-            sngBotLinearVelocity_cmps = 10.0
-            sngBotLinearVelocityMax_cmps = 10.0
-            sngBotLinearAcceleration_cmps2 = 10.0
-            sngBotAngularVelocity_dps = 50.0
-            sngBotAngularAcceleration_dps2 = 10.0
-            subRecalculateBotSpeeds()
-            boolStop = True
+            subStopDrawingAfterError()
         End Try
     End Function 'ftnG0()
     Public Async Function ftnG1(tgvGcodeVariables As typeGcodeVariables) As Task(Of Boolean)
@@ -315,14 +308,7 @@ Module modGcode
             Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG1" & ex.ToString)
-            'Restore Default Drive Speeds and stop the drawing, since the pose is no longer known
-            sngBotLinearVelocity_cmps = 10.0
-            sngBotLinearVelocityMax_cmps = 10.0
-            sngBotLinearAcceleration_cmps2 = 10.0
-            sngBotAngularVelocity_dps = 50.0
-            sngBotAngularAcceleration_dps2 = 10.0
-            subRecalculateBotSpeeds()
-            boolStop = True
+            subStopDrawingAfterError()
         End Try
     End Function 'ftnG1()
     Public Async Function ftnG2(tgvGcodeVariables As typeGcodeVariables) As Task(Of Boolean)
@@ -385,14 +371,7 @@ Module modGcode
             Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG2" & ex.ToString)
-            'Restore Default Drive Speeds and stop the drawing, since the pose is no longer known
-            sngBotLinearVelocity_cmps = 10.0
-            sngBotLinearVelocityMax_cmps = 10.0
-            sngBotLinearAcceleration_cmps2 = 10.0
-            sngBotAngularVelocity_dps = 50.0
-            sngBotAngularAcceleration_dps2 = 10.0
-            subRecalculateBotSpeeds()
-            boolStop = True
+            subStopDrawingAfterError()
         End Try
     End Function 'ftnG2() 
     Public Async Function ftnG3(tgvGcodeVariables As typeGcodeVariables) As Task(Of Boolean)
@@ -449,14 +428,20 @@ Module modGcode
             Return True
         Catch ex As Exception
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in ftnG3" & ex.ToString)
-            'Restore Default Drive Speeds and stop the drawing, since the pose is no longer known
-            sngBotLinearVelocity_cmps = 10.0
-            sngBotLinearVelocityMax_cmps = 10.0
-            sngBotLinearAcceleration_cmps2 = 10.0
-            sngBotAngularVelocity_dps = 50.0
-            sngBotAngularAcceleration_dps2 = 10.0
-            subRecalculateBotSpeeds()
-            boolStop = True
+            subStopDrawingAfterError()
         End Try
     End Function 'ftnG3()
+    ''' <summary>
+    ''' After a failed drawing move the pose is no longer known: the default drive speeds are restored
+    ''' and the drawing stops.
+    ''' </summary>
+    Private Sub subStopDrawingAfterError()
+        sngBotLinearVelocity_cmps = 10.0
+        sngBotLinearVelocityMax_cmps = 10.0
+        sngBotLinearAcceleration_cmps2 = 10.0
+        sngBotAngularVelocity_dps = 50.0
+        sngBotAngularAcceleration_dps2 = 10.0
+        subRecalculateBotSpeeds()
+        boolStop = True
+    End Sub
 End Module
