@@ -229,10 +229,10 @@ Partial Public Class frmVideo
                 intVideoSource = 0
             End If
 
-            ' The combo index is shifted down by one and clamped at 0 to get the DirectShow device
-            ' index. With Vector listed, entry 0 is Vector and entry 1 is device 0. vidDevices
+            ' With Vector listed, entry 0 is Vector and entry 1 is device 0, so the combo index is
+            ' shifted down by one (clamped at 0) to get the DirectShow device index. vidDevices
             ' must not be empty here, or the indexing throws and is logged.
-            strCamReso = ftnGetAllAvailableResolution(vidDevices(Math.Max(intVideoSource - 1, 0)))
+            strCamReso = ftnGetAllAvailableResolution(vidDevices(Math.Max(intVideoSource - If(boolVectorSelected, 1, 0), 0)))
             mnuResolutionSelectComboBox.Items.Clear()
             For Each strTemp In strCamReso
                 mnuResolutionSelectComboBox.Items.Add(strTemp)
@@ -254,9 +254,9 @@ Partial Public Class frmVideo
                 AddHandler timerFrameCapture.Tick, AddressOf subFrameGrabber
                 timerFrameCapture.Enabled = True
             ElseIf boolEnableFaceRecognition Or boolEnableVideo And mnuVidSelectComboBox.Items(intVideoSource) IsNot Nothing Then
-                ' Uses the same index shift as subPopulateCameraList: combo entry n opens capture
-                ' device n - 1, never below 0.
-                grabber = New Capture(Math.Max(intVideoSource - 1, 0))
+                ' Uses the same index shift as subPopulateCameraList: with Vector listed, combo entry
+                ' n opens capture device n - 1, never below 0.
+                grabber = New Capture(Math.Max(intVideoSource - If(boolVectorSelected, 1, 0), 0))
                 subWait_ms(25)
                 grabber.QueryFrame()
                 subWait_ms(25)
@@ -672,7 +672,7 @@ Partial Public Class frmVideo
                 ticCameraResolution.X = 640
                 ticCameraResolution.Y = 480
                 Dim vidDevices() As DirectShowLib.DsDevice = DirectShowLib.DsDevice.GetDevicesOfCat(DirectShowLib.FilterCategory.VideoInputDevice)
-                Dim strCamReso = ftnGetAllAvailableResolution(vidDevices(Math.Max(intVideoSource - 1, 0)))
+                Dim strCamReso = ftnGetAllAvailableResolution(vidDevices(Math.Max(intVideoSource - If(boolVectorSelected, 1, 0), 0)))
                 mnuResolutionSelectComboBox.Items.Clear()
                 For Each strTemp In strCamReso
                     mnuResolutionSelectComboBox.Items.Add(strTemp)
