@@ -537,26 +537,26 @@ Module modAPICommands
                         End If
                     ElseIf strWords(1) = "get" And strWords(2) = "path" Then
                         frmDebug.subWriteLogs("API Command Received: get path")
-                        Dim tbpBotPoseOld As typeBotPose = tbpBotPose
-                        Dim tmcDestinationOld As typeMapCoordinate = tbpDestination.Location
+                        ' The path is walked with a pose and destination of its own: the robot's are read by running threads
+                        Dim tbpPathPose As typeBotPose = tbpBotPose
+                        Dim tmcPathDestination As typeMapCoordinate
                         Dim strMessage As String = "PATH = " & vbCrLf
-                        tbpDestination.Location.X = Int(ftnStringToNumber(strWords(3)))
-                        tbpDestination.Location.Y = Int(ftnStringToNumber(strWords(4)))
-                        tbpDestination.Location = ftnCheckMapArrayLimits(tbpDestination.Location)
-                        ftnGeneratePathToDestination(tbpDestination.Location, tbpBotPose.Location)
-                        Do Until ftnCoordinatesEqual(tbpDestination.Location, tbpBotPose.Location) Or boolStop Or boolShutDown
-                            Dim tmcLast As typeMapCoordinate = tbpBotPose.Location
-                            tbpBotPose = ftnFindTargetPose(tbpBotPose, tbpDestination.Location)
+                        tmcPathDestination.X = Int(ftnStringToNumber(strWords(3)))
+                        tmcPathDestination.Y = Int(ftnStringToNumber(strWords(4)))
+                        tmcPathDestination = ftnCheckMapArrayLimits(tmcPathDestination)
+                        ftnGeneratePathToDestination(tmcPathDestination, tbpPathPose.Location)
+                        Do Until ftnCoordinatesEqual(tmcPathDestination, tbpPathPose.Location) Or boolStop Or boolShutDown
+                            Dim tmcLast As typeMapCoordinate = tbpPathPose.Location
+                            tbpPathPose = ftnFindTargetPose(tbpPathPose, tmcPathDestination)
                             ' The target finder may stop a cell short of the destination: no progress ends the path
-                            If ftnCoordinatesEqual(tmcLast, tbpBotPose.Location) Then Exit Do
-                            strMessage &= " " & tbpBotPose.Location.X & "  " & tbpBotPose.Location.Y & vbCrLf
+                            If ftnCoordinatesEqual(tmcLast, tbpPathPose.Location) Then Exit Do
+                            strMessage &= " " & tbpPathPose.Location.X & "  " & tbpPathPose.Location.Y & vbCrLf
                         Loop
-                        tbpBotPose = tbpBotPoseOld
-                        tbpDestination.Location = tmcDestinationOld
                         result = strMessage
                     ElseIf strWords(1) = "transmit" Then
                         frmDebug.subWriteLogs("API Command Received: transmit")
-                        If InStr(strAPIMessage, "transmit") <> 0 Then strAPIMessage = strAPIMessage.Replace("transmit ", "")
+                        ' Only the leading password and command word and their spaces go (strCommand holds the words of either form)
+                        strAPIMessage = Mid(strCommand.TrimStart(), Len(strWords(0) & strWords(1)) + 3)
                         If InStr(strAPIMessage, "*") <> 0 Then strAPIMessage = strAPIMessage.Replace("*", "")     ' ---> for VOICE
                         ftnSendCommand(strAPIMessage)
                     ElseIf strWords(1) = "Receive" Then

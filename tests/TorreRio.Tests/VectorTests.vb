@@ -122,6 +122,15 @@ Public Class VectorTests
         Assert.True(Now.Subtract(dtStart).TotalMilliseconds > 300)   ' SayText takes 60 ms a character
     End Sub
 
+    ''' <summary>transmit hands the robot the words after it, as a plain line and in the POST form.</summary>
+    <Fact>
+    Public Sub Transmit_PlainAndPost_ReachTheRobot()
+        ftnApi("transmit headangle 30")
+        Assert.InRange(UiThread.Run(Function() avrVector.HeadAngleRad) * 57.3, 28, 32)
+        UiThread.Run(Function() ftnAPICommands("POST /?p=" & UiThread.strTestPassword & "&c=transmit&d=headangle&e=10& HTTP/1.1")).Wait()
+        Assert.InRange(UiThread.Run(Function() avrVector.HeadAngleRad) * 57.3, 8, 12)
+    End Sub
+
     <Fact>
     Public Sub Disconnect_IsFoundAndReconnected()
         UiThread.Run(Sub() avrVector.Disconnect().Wait())
