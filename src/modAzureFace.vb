@@ -248,7 +248,7 @@ Module modAzureFace
             If boolEnableAzure Then
                 frmVideo.subTakePhoto()
                 strAttributes = Await modAzureFace.ftnAttributes("./WebCamCapture.jpg")
-                If strAttributes = "EXCEPTION in ftnAttributes" Then Return strAttributes
+                If strAttributes = "EXCEPTION in ftnAttributes" Or strAttributes = "" Then Return strAttributes
                 ' OUTPUT
                 Dim words() As String = strAttributes.Split(" ")
                 Select Case True

@@ -89,6 +89,10 @@ Public Class VideoTests
     Public Sub DescribeMe_DescribesTheFace()
         vp.subSetFrame(VideoProgram.bmpFace())
         Assert.Matches("^(Male|Female) \d+ ", vp.ftnApi("describe me"))
+        ' No face: nothing to describe, and no failure.
+        vp.subSetFrame(VideoProgram.bmpShapes())
+        Assert.Equal("", vp.ftnApi("describe me"))
+        Assert.DoesNotContain("EXCEPTION in ftnDescribeMe", vp.ftnLog())
     End Sub
 
     <Fact>
