@@ -385,6 +385,9 @@ Module modFollow
                ' or search.
                timeOfFollowObjectDetection = Now
                Dim intSearchLeftCounter As Integer = 0
+               ' A new session starts with no earlier detection and its full four search turns.
+               boolObjectDetectedViaScanPrevious = False
+               intSearchCounter = 0
 
                ' And binds tighter than Or, so the battery part reads (bot voltage ok And laptop
                ' percent ok) Or simulated; simulation skips both battery checks. The loop also

@@ -99,6 +99,22 @@ Public Class ApiServerTests
                                 End Sub)
     End Sub
 
+    ''' <summary>Follow me with no one in sight turns to search; a session started again searches again.</summary>
+    <Fact>
+    Public Sub FollowMe_NoOneInSight_EachSessionTurnsToSearch()
+        subWithPose(100, 90, 0, Sub()
+                                    For intSession As Integer = 1 To 2
+                                        Dim sngStart As Single = UiThread.Run(Function() tbpBotPose.Orientation)
+                                        ftnSend(strPw & " follow me")
+                                        Assert.True(UiThread.WaitFor(Function() Math.Abs(ftnConvertTo180(tbpBotPose.Orientation - sngStart)) > 45, 10000), "session " & intSession)
+                                        Threading.Thread.Sleep(8000)        ' the session's other search turns
+                                        ftnSend(strPw & " stop")
+                                        Assert.True(UiThread.WaitFor(Function() Not boolFollowMode, 10000))
+                                        Threading.Thread.Sleep(3000)        ' its exit announcements
+                                    Next
+                                End Sub)
+    End Sub
+
     <Fact>
     Public Sub Stop_SetsStopMode()
         subWithPose(100, 90, 0, Sub()
