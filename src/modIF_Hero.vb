@@ -124,10 +124,11 @@ Module modIF_Hero
             ' If another exchange still holds the port after the 7000 ms wait, this call sends
             ' nothing and returns "".
             If Not boolShutDown And Not boolHeroComInProgress Then
-                boolHeroComInProgress = True
+                ' The port is set up before the flag is taken: the config's own exchanges wait for it.
                 If comBot Is Nothing Or Not comBot.IsOpen Then
                     Call ftnHeroComsConfig()
                 End If
+                boolHeroComInProgress = True
 
                 If comBot IsNot Nothing AndAlso comBot.IsOpen Then
 
