@@ -219,9 +219,8 @@ Module modRccClient
                             sock.sbReceivedData.Append(System.Text.Encoding.ASCII.GetString(sock.byteReceiveBuffer, 0, intReceivedLength) & " ")
                             sock.sbReceivedData.Append(" ")
                             If strRccReceiveMessage.Length + intReceivedLength < UBound(sock.byteReceiveBuffer) Then
-                                ' sbReceivedData is cleared only after a reply is handed over, so
-                                ' this copies all text held since then, not just this chunk.
-                                strRccReceiveMessage &= sock.sbReceivedData.ToString
+                                ' Only this chunk: the text held before it is in the reply already.
+                                strRccReceiveMessage &= System.Text.Encoding.ASCII.GetString(sock.byteReceiveBuffer, 0, intReceivedLength) & "  "
                             End If
                         End If
                         ' Text is handed over only while a reader waits in ftnGetTextRcc, and only
@@ -296,6 +295,8 @@ Module modRccClient
             Try
                 If Connected And Not (boolErrorDetected) And Not (boolShutDown) And Not (ar Is Nothing) Then
                     client = ar.AsyncState
+                    ' A failed send throws here and is caught below as an error.
+                    client.EndSend(ar)
                     evntRccDataSent.Set()
                 End If
             Catch ex As Exception
@@ -384,7 +385,9 @@ Module modRccClient
 
         Try
             If classRccClient.Connected And Not (boolShutDown) Then
-                ' Only while this flag is True does the receive callback hand text over.
+                ' Only while this flag is True does the receive callback hand text over. A taken
+                ' mark left by an earlier wait that timed out is cleared first.
+                evntRccClientDataPassed.Reset()
                 boolWaitingForData = True
                 ' A timeout of 0 or less takes whatever text is already there without waiting.
                 If intTimeOut > 0 Then evntRccDataReceived.WaitOne(intTimeOut)

@@ -173,6 +173,45 @@ Public Class DeviceTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' RCC replies reach the reader whole: one sent after the reader's first wait has run out, and one
+    ''' sent in two pieces (here the service is the test's own listener on the RCC port).
+    ''' </summary>
+    <Fact>
+    Public Sub Rcc_LateAndSplitRepliesReachTheReaderWhole()
+        Dim tlsService As New TcpListener(Net.IPAddress.Loopback, 9000)
+        tlsService.Start()
+        Using stsSaved As New SavedState()
+            Try
+                UiThread.Run(Sub() boolEnableRcc = True)
+                Dim tskAccept = tlsService.AcceptTcpClientAsync()
+                Assert.True(tskAccept.Wait(20000), "RCC link")
+                Using tcpLink As TcpClient = tskAccept.Result
+                    Dim nsLink As NetworkStream = tcpLink.GetStream()
+                    Dim subWrite = Sub(strText As String) nsLink.Write(Text.Encoding.ASCII.GetBytes(strText), 0, strText.Length)
+                    Dim thService As New Thread(Sub()
+                                                    Dim srLink As New StreamReader(nsLink, Text.Encoding.ASCII)
+                                                    srLink.ReadLine()
+                                                    Thread.Sleep(400)
+                                                    subWrite("late reply" & vbCrLf)
+                                                    srLink.ReadLine()
+                                                    subWrite("first part")
+                                                    Thread.Sleep(300)
+                                                    subWrite("second part" & vbCrLf)
+                                                End Sub) With {.IsBackground = True}
+                    thService.Start()
+                    Assert.True(UiThread.WaitFor(Function() classRccClient.Connected, 10000))
+                    Assert.Contains("late reply", UiThread.Run(Function() ftnRcc_Communicate("late", "reply", 2000)))
+                    Dim strSplit As String = UiThread.Run(Function() ftnRcc_Communicate("split", "second", 2000))
+                    Assert.Contains("second part", strSplit)
+                    Assert.Equal(strSplit.IndexOf("first"), strSplit.LastIndexOf("first"))
+                End Using
+            Finally
+                tlsService.Stop()
+            End Try
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ER1_SelectedWithNoDeviceReportsNotConnected()
         Using stsSaved As New SavedState()
