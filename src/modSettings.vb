@@ -462,7 +462,7 @@ Public Module modSettings
         ByVal _xml_sngCcDelayS As Single,
         ByVal _xml_tbpBotPose As typeBotPose,
         ByVal _xml_tlmLandMarkArray As typeLandMark(),
-        ByVal _xml_taoObjectArray As typeLandMark(),
+        ByVal _xml_taoObjectArray As frmArm.typeArmObject(),
         ByVal _xml_boolSimulatedMovement As Boolean,
         ByVal _xml_boolUseBotIpAddr As Boolean,
         ByVal _xml_mnuEnableRcc As Boolean,
@@ -501,98 +501,98 @@ Public Module modSettings
         )
       Try
 
-        ' Apply the staged settings to operational parameters
-        tmcDock = xml_tmcDock
-        boolDockBackIn = xml_boolDockBackIn
-        intDockOrientation = xml_intDockOrientation
-        intDockTriggerPC = xml_intDockTriggerPC
-        sngDockTriggerBot = xml_sngDockTriggerBot
-        intSettingsVersion = xml_intSettingsVersion
-        sngScanFOV = xml_sngScanFOV
-        sngScannerCalibrate = xml_sngScannerCalibrate
-        sngScannerCurveAdjust = xml_sngScannerCurveAdjust
-        intScanOffsetDegrees = xml_intScanOffsetDegrees
-        tmcScanVectorOffset = xml_tmcScanVectorOffset
-        intDefaultElevation = xml_intDefaultElevation
-        sngLocalizationTime = xml_sngLocalizationTime
-        sngSteeringBiasOffsetCorrection = CInt(xml_sngSteeringBiasOffsetCorrection)
-        If xml_sngDistanceCorrectionCoeff_x0 = 0 And xml_sngDistanceCorrectionCoeff_x1 <> 0 And xml_sngDistanceCorrectionCoeff_x2 = 0 Then
-          sngDistanceCorrectionCoeff_x1 = xml_sngDistanceCorrectionCoeff_x1
+        ' Apply the given settings to operational parameters
+        tmcDock = _xml_tmcDock
+        boolDockBackIn = _xml_boolDockBackIn
+        intDockOrientation = _xml_intDockOrientation
+        intDockTriggerPC = _xml_intDockTriggerPC
+        sngDockTriggerBot = _xml_sngDockTriggerBot
+        intSettingsVersion = _xml_intSettingsVersion
+        sngScanFOV = _xml_sngScanFOV
+        sngScannerCalibrate = _xml_sngScannerCalibrate
+        sngScannerCurveAdjust = _xml_sngScannerCurveAdjust
+        intScanOffsetDegrees = _xml_intScanOffsetDegrees
+        tmcScanVectorOffset = _xml_tmcScanVectorOffset
+        intDefaultElevation = _xml_intDefaultElevation
+        sngLocalizationTime = _xml_sngLocalizationTime
+        sngSteeringBiasOffsetCorrection = CInt(_xml_sngSteeringBiasOffsetCorrection)
+        If _xml_sngDistanceCorrectionCoeff_x0 = 0 And _xml_sngDistanceCorrectionCoeff_x1 <> 0 And _xml_sngDistanceCorrectionCoeff_x2 = 0 Then
+          sngDistanceCorrectionCoeff_x1 = _xml_sngDistanceCorrectionCoeff_x1
         Else
           sngDistanceCorrectionCoeff_x0 = 0
           sngDistanceCorrectionCoeff_x1 = 1
           sngDistanceCorrectionCoeff_x2 = 0
         End If
-        sngBotLinearAcceleration_cmps2 = xml_sngBotLinearAcceleration
-        sngBotLinearVelocity_cmps = xml_sngBotLinearVelocity
-        sngBotAngularVelocity_dps = xml_sngBotAngularVelocity
-        sngBotAngularVelocityMax_dps = xml_sngBotAngularVelocity
-        sngBotAngularAcceleration_dps2 = xml_sngBotAngularAcceleration
-        sngBotWheelSeparation_cm = xml_sngBotWheelSeparation
-        sngPenToBotCenter_mm = xml_sngPenToBotCenter_mm
-        sngCurveCompensation = xml_sngCurveCompensation
-        intPowerMoving = xml_intPowerMoving
-        intPowerStopped = xml_intPowerStopped
+        sngBotLinearAcceleration_cmps2 = _xml_sngBotLinearAcceleration
+        sngBotLinearVelocity_cmps = _xml_sngBotLinearVelocity
+        sngBotAngularVelocity_dps = _xml_sngBotAngularVelocity
+        sngBotAngularVelocityMax_dps = _xml_sngBotAngularVelocity
+        sngBotAngularAcceleration_dps2 = _xml_sngBotAngularAcceleration
+        sngBotWheelSeparation_cm = _xml_sngBotWheelSeparation
+        sngPenToBotCenter_mm = _xml_sngPenToBotCenter_mm
+        sngCurveCompensation = _xml_sngCurveCompensation
+        intPowerMoving = _xml_intPowerMoving
+        intPowerStopped = _xml_intPowerStopped
         ' An empty password leaves the current strApiPassword unchanged.
-        If xml_strApiPassword <> "" Then strApiPassword = xml_strApiPassword
-        strBotComName = xml_strBotComName
-        strBotIpAddr = xml_strBotIpAddr
+        If _xml_strApiPassword <> "" Then strApiPassword = _xml_strApiPassword
+        strBotComName = _xml_strBotComName
+        strBotIpAddr = _xml_strBotIpAddr
         comBot.PortName = strBotComName
-        strGBot825SNR = xml_strGBot825SNR
-        strGBot825SNL = xml_strGBot825SNL
-        strSerialNumber = xml_strSerialNumber
-        strFaceSubscriptionKey = xml_strFaceSubscriptionKey
-        strVisionSubscriptionKey = xml_strVisionSubscriptionKey
-        strFaceEndPoint = xml_strFaceEndPoint
-        strVisionEndPoint = xml_strVisionEndPoint
-        sngBotDiameter_i = xml_sngBotDiameter
-        frmArm.sngArmShoulderFlexFactor = xml_sngArmShoulderFlexFactor
-        frmArm.sngArmElbowFlexFactor = xml_sngArmElbowFlexFactor
-        sngCameraOffset = xml_sngCameraOffset
-        sngCameraFOV = xml_sngCameraFOV
-        sngCameraOffsetDegrees = xml_sngCameraOffsetDegrees
-        ticCameraResolution = xml_ticCameraResolution
-        sngZoom = xml_sngZoom
-        sngCcDelayS = xml_sngCcDelayS
-        tbpBotPose = xml_tbpBotPose
-        tlmLandMarkArray = xml_tlmLandMarkArray
-        frmArm.taoObjectArray = xml_taoObjectArray
-        boolSimulatedMovement = xml_boolSimulatedMovement
-        frmTorreRioTop.frmMain.mnuIPAddress.Checked = xml_boolUseBotIpAddr
-        boolEnableRcc = xml_mnuEnableRcc
-        frmArm.boolEnableArm = xml_mnuEnableArm
-        frmArm.boolEnableCoolDown = xml_boolEnableCoolDown
-        frmArm.boolEnable4ServoShoulder = xml_mnuEnable4ServoShoulder
-        boolEnableFaceRecognition = xml_mnuboolEnableFaceRecognition
-        boolEnableAzure = xml_mnuboolEnableAzure
-        boolEnableVideo = xml_mnuboolEnableVideo
-        boolViewLM = xml_boolViewLM
-        boolViewDebug = xml_boolViewDebug
+        strGBot825SNR = _xml_strGBot825SNR
+        strGBot825SNL = _xml_strGBot825SNL
+        strSerialNumber = _xml_strSerialNumber
+        strFaceSubscriptionKey = _xml_strFaceSubscriptionKey
+        strVisionSubscriptionKey = _xml_strVisionSubscriptionKey
+        strFaceEndPoint = _xml_strFaceEndPoint
+        strVisionEndPoint = _xml_strVisionEndPoint
+        sngBotDiameter_i = _xml_sngBotDiameter
+        frmArm.sngArmShoulderFlexFactor = _xml_sngArmShoulderFlexFactor
+        frmArm.sngArmElbowFlexFactor = _xml_sngArmElbowFlexFactor
+        sngCameraOffset = _xml_sngCameraOffset
+        sngCameraFOV = _xml_sngCameraFOV
+        sngCameraOffsetDegrees = _xml_sngCameraOffsetDegrees
+        ticCameraResolution = _xml_ticCameraResolution
+        sngZoom = _xml_sngZoom
+        sngCcDelayS = _xml_sngCcDelayS
+        tbpBotPose = _xml_tbpBotPose
+        tlmLandMarkArray = _xml_tlmLandMarkArray
+        frmArm.taoObjectArray = _xml_taoObjectArray
+        boolSimulatedMovement = _xml_boolSimulatedMovement
+        frmTorreRioTop.frmMain.mnuIPAddress.Checked = _xml_boolUseBotIpAddr
+        boolEnableRcc = _xml_mnuEnableRcc
+        frmArm.boolEnableArm = _xml_mnuEnableArm
+        frmArm.boolEnableCoolDown = _xml_boolEnableCoolDown
+        frmArm.boolEnable4ServoShoulder = _xml_mnuEnable4ServoShoulder
+        boolEnableFaceRecognition = _xml_mnuboolEnableFaceRecognition
+        boolEnableAzure = _xml_mnuboolEnableAzure
+        boolEnableVideo = _xml_mnuboolEnableVideo
+        boolViewLM = _xml_boolViewLM
+        boolViewDebug = _xml_boolViewDebug
         ' boolSlamMode is not part of the saved settings and is always reset to False here.
         boolSlamMode = False
-        boolMute = xml_boolMute
-        boolTiltDetectEnable = xml_boolTiltDetectEnable
-        boolLogFileEnable = xml_boolLogFileEnable
-        boolHeroSelected = xml_boolHeroSelected
-        boolER1Selected = xml_boolER1Selected
-        boolGBotSelected = xml_boolGBotSelected
-        boolVectorSelected = xml_boolVectorSelected
-        boolSwapWheels = xml_boolSwapWheels
-        boolCarpetCompensation = xml_boolCarpetCompensation
-        boolEnableBumperSwitches_ER1 = xml_boolEnableBumperSwitches_ER1
-        boolPatrolMode = xml_boolPatrolMode
-        tmcPatrolDestination = xml_tmcPatrolDestination
-        intPatrolInterval_min = xml_intPatrolInterval_min
-        intVideoSource = xml_intVideoSource
-        frmArm.intShoulderToElbow_mm = xml_intShoulderToElbow_mm
-        frmArm.intElbowToWristR_mm = xml_intElbowToWristR_mm
-        frmArm.intWristToGripperEnd_mm = xml_intWristToGripperEnd_mm
-        frmArm.intShoulderBaseY_mm = xml_intShoulderBaseY_mm
-        frmArm.intShoulderBaseZ_mm = xml_intShoulderBaseZ_mm
-        frmArm.intGripperRangeDegrees = xml_intGripperRangeDegrees
-        intCameraY_mm = xml_intCameraY_mm
-        intCameraZ_mm = xml_intCameraZ_mm
-        intCameraTiltAngle = xml_intCameraTiltAngle
+        boolMute = _xml_boolMute
+        boolTiltDetectEnable = _xml_boolTiltDetectEnable
+        boolLogFileEnable = _xml_boolLogFileEnable
+        boolHeroSelected = _xml_boolHeroSelected
+        boolER1Selected = _xml_boolER1Selected
+        boolGBotSelected = _xml_boolGBotSelected
+        boolVectorSelected = _xml_boolVectorSelected
+        boolSwapWheels = _xml_boolSwapWheels
+        boolCarpetCompensation = _xml_boolCarpetCompensation
+        boolEnableBumperSwitches_ER1 = _xml_boolEnableBumperSwitches_ER1
+        boolPatrolMode = _xml_boolPatrolMode
+        tmcPatrolDestination = _xml_tmcPatrolDestination
+        intPatrolInterval_min = _xml_intPatrolInterval_min
+        intVideoSource = _xml_intVideoSource
+        frmArm.intShoulderToElbow_mm = _xml_intShoulderToElbow_mm
+        frmArm.intElbowToWristR_mm = _xml_intElbowToWristR_mm
+        frmArm.intWristToGripperEnd_mm = _xml_intWristToGripperEnd_mm
+        frmArm.intShoulderBaseY_mm = _xml_intShoulderBaseY_mm
+        frmArm.intShoulderBaseZ_mm = _xml_intShoulderBaseZ_mm
+        frmArm.intGripperRangeDegrees = _xml_intGripperRangeDegrees
+        intCameraY_mm = _xml_intCameraY_mm
+        intCameraZ_mm = _xml_intCameraZ_mm
+        intCameraTiltAngle = _xml_intCameraTiltAngle
         ' Defaults apply only when all five placement values are zero, taken as never set. One
         ' non-zero value keeps all five as given.
         If frmArm.intShoulderBaseY_mm = 0 And frmArm.intShoulderBaseZ_mm = 0 And intCameraY_mm = 0 And intCameraZ_mm = 0 And intCameraTiltAngle = 0 Then
@@ -602,7 +602,7 @@ Public Module modSettings
           intCameraZ_mm = 55
           intCameraTiltAngle = -10
         End If
-        frmArm.intArmComPort = xml_intArmComPort
+        frmArm.intArmComPort = _xml_intArmComPort
       Catch excError As System.Exception
         ' Only the location is logged, not the exception text.
         frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in New")
