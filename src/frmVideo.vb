@@ -229,10 +229,8 @@ Partial Public Class frmVideo
                 intVideoSource = 0
             End If
 
-            ' With Vector listed, entry 0 is Vector and entry 1 is device 0, so the combo index is
-            ' shifted down by one (clamped at 0) to get the DirectShow device index. vidDevices
-            ' must not be empty here, or the indexing throws and is logged.
-            strCamReso = ftnGetAllAvailableResolution(vidDevices(Math.Max(intVideoSource - If(boolVectorSelected, 1, 0), 0)))
+            ' vidDevices must not be empty here, or the indexing throws and is logged.
+            strCamReso = ftnGetAllAvailableResolution(vidDevices(ftnCaptureDeviceIndex()))
             mnuResolutionSelectComboBox.Items.Clear()
             For Each strTemp In strCamReso
                 mnuResolutionSelectComboBox.Items.Add(strTemp)
@@ -254,9 +252,7 @@ Partial Public Class frmVideo
                 AddHandler timerFrameCapture.Tick, AddressOf subFrameGrabber
                 timerFrameCapture.Enabled = True
             ElseIf boolEnableFaceRecognition Or boolEnableVideo And mnuVidSelectComboBox.Items(intVideoSource) IsNot Nothing Then
-                ' Uses the same index shift as subPopulateCameraList: with Vector listed, combo entry
-                ' n opens capture device n - 1, never below 0.
-                grabber = New Capture(Math.Max(intVideoSource - If(boolVectorSelected, 1, 0), 0))
+                grabber = New Capture(ftnCaptureDeviceIndex())
                 subWait_ms(25)
                 grabber.QueryFrame()
                 subWait_ms(25)
@@ -276,6 +272,14 @@ Partial Public Class frmVideo
             frmDebug.subWriteLogs(ftnElapsedTimeS() & " EXCEPTION in subInitializeCapture :  " & ex.ToString)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The capture device of the camera picked. With Vector listed, entry 0 is Vector and entry 1 is
+    ''' device 0, so the combo index is shifted down by one (clamped at 0).
+    ''' </summary>
+    Private Function ftnCaptureDeviceIndex() As Integer
+        Return Math.Max(intVideoSource - If(boolVectorSelected, 1, 0), 0)
+    End Function
 
     Private Sub subStopCapture()
         ' RemoveHandler does nothing when no handler is attached, so this is safe to call before
@@ -672,7 +676,7 @@ Partial Public Class frmVideo
                 ticCameraResolution.X = 640
                 ticCameraResolution.Y = 480
                 Dim vidDevices() As DirectShowLib.DsDevice = DirectShowLib.DsDevice.GetDevicesOfCat(DirectShowLib.FilterCategory.VideoInputDevice)
-                Dim strCamReso = ftnGetAllAvailableResolution(vidDevices(Math.Max(intVideoSource - If(boolVectorSelected, 1, 0), 0)))
+                Dim strCamReso = ftnGetAllAvailableResolution(vidDevices(ftnCaptureDeviceIndex()))
                 mnuResolutionSelectComboBox.Items.Clear()
                 For Each strTemp In strCamReso
                     mnuResolutionSelectComboBox.Items.Add(strTemp)

@@ -216,11 +216,12 @@ Module modRccClient
                         ' 100-byte chunk is kept only while under 3995 characters are held. A
                         ' larger chunk is dropped.
                         If sock.sbReceivedData.Length < UBound(sock.byteReceiveBuffer) - intReceivedLength Then
-                            sock.sbReceivedData.Append(System.Text.Encoding.ASCII.GetString(sock.byteReceiveBuffer, 0, intReceivedLength) & " ")
+                            Dim strChunk As String = System.Text.Encoding.ASCII.GetString(sock.byteReceiveBuffer, 0, intReceivedLength)
+                            sock.sbReceivedData.Append(strChunk & " ")
                             sock.sbReceivedData.Append(" ")
                             If strRccReceiveMessage.Length + intReceivedLength < UBound(sock.byteReceiveBuffer) Then
                                 ' Only this chunk: the text held before it is in the reply already.
-                                strRccReceiveMessage &= System.Text.Encoding.ASCII.GetString(sock.byteReceiveBuffer, 0, intReceivedLength) & "  "
+                                strRccReceiveMessage &= strChunk & "  "
                             End If
                         End If
                         ' Text is handed over only while a reader waits in ftnGetTextRcc, and only
